@@ -1,0 +1,7 @@
+namespace SimpleCoverSheetShared
+{
+    public static class Variables
+    {
+        public static bool IsTemplate = false;
+    }
+}

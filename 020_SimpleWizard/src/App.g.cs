@@ -1,0 +1,12 @@
+namespace Simple.Wizard {
+    
+    
+    /// <summary>
+    /// App
+    /// </summary>
+    public partial class App : System.Windows.Application {
+        
+        public App() {
+        }
+    }
+}
