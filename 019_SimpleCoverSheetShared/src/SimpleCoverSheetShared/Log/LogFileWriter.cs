@@ -76,10 +76,29 @@ namespace SimpleCoverSheetShared.Log
 
         private void CheckFile( string filename )
         {
+            if ( File.Exists( filename ) )
+                return;
+            try
+            {
+                File.WriteAllText( filename, string.Empty );
+            }
+            catch ( Exception ex )
+            {
+                throw new IOException( SharedLocalizer.LogFileWriter_LogFileDoesNotExistAndCannotBeCreated, ex );
+            }
         }
 
         private void WriteToLogFile( string text )
         {
+            try
+            {
+                CheckFile( strLogFile );
+                File.AppendAllText( strLogFile, text );
+            }
+            catch ( Exception ex )
+            {
+                Trace.WriteLine( SharedLocalizer.Common_UnableToWriteToLog + ": " + ex.Message );
+            }
         }
 
         #region ILogWriter Members
@@ -91,6 +110,7 @@ namespace SimpleCoverSheetShared.Log
 
         public void LogMessage( string message, LogMessageType msgType )
         {
+            WriteToLogFile( DateTime.Now.ToString() + TabSymbol + msgType + TabSymbol + message + "\r\n" );
         }
 
         public void LogMessage( Exception ex )
@@ -104,7 +124,7 @@ namespace SimpleCoverSheetShared.Log
             strMsg.Append( TabSymbol + "Message : " );
             strMsg.Append( TabSymbol + ex.Message + "\r\n" );
             strMsg.Append( TabSymbol + "TargetSite : " );
-            strMsg.Append( TabSymbol + ex.TargetSite.Name + "\r\n" );
+            strMsg.Append( TabSymbol + ex.TargetSite?.Name + "\r\n" );
             strMsg.Append( TabSymbol + "Source: " );
             strMsg.Append( TabSymbol + ex.Source + "\r\n" );
             strMsg.Append( "\r\n" );

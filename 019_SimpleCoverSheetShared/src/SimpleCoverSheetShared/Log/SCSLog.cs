@@ -32,18 +32,22 @@ namespace SimpleCoverSheetShared.Log
         public static void WriteInfo( string message )
         {
             Trace.Assert( ilwLogger != null );
+            ilwLogger.LogMessage( message, LogMessageType.Information );
         }
         public static void WriteError( string message )
         {
             Trace.Assert( ilwLogger != null );
+            ilwLogger.LogMessage( message, LogMessageType.Error );
         }
         public static void WriteError( Exception ex )
         {
             Trace.Assert( ilwLogger != null );
+            ilwLogger.LogMessage( ex );
         }
         public static void WriteWarning( string message )
         {
             Trace.Assert( ilwLogger != null );
+            ilwLogger.LogMessage( message, LogMessageType.Warning );
         }
         public static void ShowError( string message )
         {
