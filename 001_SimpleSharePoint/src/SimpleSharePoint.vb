@@ -110,7 +110,7 @@ Public Class SimpleSharePoint
     Private Function GetRelativePath(FolderPath As String) As String
         If FolderPath.StartsWith("http", StringComparison.OrdinalIgnoreCase) Then
             FolderPath = FolderPath.Substring(FolderPath.IndexOf("//") + 2)
-            FolderPath = FolderPath.Substring(FolderPath.IndexOf("/"))
+            FolderPath = If(FolderPath.IndexOf("/") < 0, "/", FolderPath.Substring(FolderPath.IndexOf("/")))
         End If
 
         Return FolderPath
