@@ -192,7 +192,7 @@ namespace SimpleCoversheet
             // RA sizes share this list with SRA, so the one SRA filter flag shows both.
             return new CPaperSize[] { 
                 new CPaperSize("SRA0", 3543, 5039, measureUnits), new CPaperSize("SRA1", 2520, 3543, measureUnits), new CPaperSize("SRA2", 1772, 2520, measureUnits), 
-                new CPaperSize("SRA3", 1259, 1772, measureUnits), new CPaperSize("SRA4", 886, 1259, measureUnits), new CPaperSize("RA0", 3386, 5039, measureUnits),
+                new CPaperSize("SRA3", 1259, 1772, measureUnits), new CPaperSize("SRA4", 886, 1259, measureUnits), new CPaperSize("RA0", 3386, 4803, measureUnits),
                 new CPaperSize("RA1", 2402, 3386, measureUnits), new CPaperSize("RA2", 1693, 2402, measureUnits), new CPaperSize("RA3", 1201, 1693, measureUnits),
                 new CPaperSize("RA4", 847, 1201, measureUnits)                        
             };
@@ -205,7 +205,7 @@ namespace SimpleCoversheet
                 new CPaperSize("C3", 1280, 1800, measureUnits), new CPaperSize("C4", 900, 1280, measureUnits), new CPaperSize("C5", 640, 900, measureUnits),
                 new CPaperSize("C6", 450, 640, measureUnits), new CPaperSize("C7", 320, 450, measureUnits), new CPaperSize("C7/6", 320, 640, measureUnits),
                 new CPaperSize("C8", 220, 320, measureUnits), new CPaperSize("C9", 160, 220, measureUnits), new CPaperSize("C10", 110, 160, measureUnits),
-                new CPaperSize("DL", 460, 860, measureUnits)
+                new CPaperSize("DL", 433, 866, measureUnits)
             };
         }
 
@@ -219,8 +219,8 @@ namespace SimpleCoversheet
         private CPaperSize[] GetAmerican_PaperSizes(GraphicsUnit measureUnits)
         {
             return new CPaperSize[] { 
-                new CPaperSize("Letter", 850, 1100, measureUnits), new CPaperSize("Legal", 850, 1400, measureUnits), new CPaperSize("Ledger", 1100, 1700, measureUnits), 
-                new CPaperSize("Tabloid", 1700, 1100, measureUnits), new CPaperSize("Executive", 725, 1055, measureUnits) 
+                new CPaperSize("Letter", 850, 1100, measureUnits), new CPaperSize("Legal", 850, 1400, measureUnits), new CPaperSize("Ledger", 1700, 1100, measureUnits), 
+                new CPaperSize("Tabloid", 1100, 1700, measureUnits), new CPaperSize("Executive", 725, 1055, measureUnits) 
             };
         }
 

@@ -107,7 +107,7 @@ namespace SimpleCoversheet.Controls
         {
             get 
             {
-                if (m_DatabaseType != null)
+                if (m_DatabaseType == null)
                     m_DatabaseType = Connection.DatabaseType;
 
                 return m_DatabaseType; 

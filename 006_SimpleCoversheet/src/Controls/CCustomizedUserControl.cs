@@ -1966,7 +1966,7 @@ namespace SimpleCoversheet.Controls
                         CurrencyManager cmNewBindingManager = null;
                         if (dataSource != null && BindingContext != null && !Convert.IsDBNull(dataSource))
                         {
-                            cmNewBindingManager = BindingManager;
+                            cmNewBindingManager = (CurrencyManager)BindingContext[dataSource, displayMember.BindingPath];
                         }
 
                         // The ItemChanged handler moves from the old manager to the new one, so at

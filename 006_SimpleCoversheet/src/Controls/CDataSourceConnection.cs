@@ -17,6 +17,8 @@ using SimpleCoversheet.Controls.Utils;
 
 namespace SimpleCoversheet.Controls
 {
+	using DataService = SimpleCoverSheet.Designer.Services.DataService;
+
 	/// <summary>
 	/// <para>Represents DataSourceConnection component. Allows you to specify connection properties</para>
 	/// </summary>

@@ -190,7 +190,7 @@ namespace SimpleCoversheet.Controls
                 }
             }
         }
-        [DefaultValue(typeof(SystemColors), "144,153,174")]
+        [DefaultValue(typeof(Color), "144,153,174")]
         public Color DocumentHostPanelBackColor
         {
             get
