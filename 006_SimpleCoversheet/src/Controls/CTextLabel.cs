@@ -147,7 +147,7 @@ namespace SimpleCoversheet.Controls
 			}
 			else
 			{
-				lblText.Size = this.Size - DisplayRectangle.Size;
+				lblText.Size = DisplayRectangle.Size;
 			}
 		}
 
