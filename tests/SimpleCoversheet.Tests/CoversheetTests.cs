@@ -1,0 +1,119 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Data;
+using System.Drawing;
+using System.IO;
+using System.Text;
+using System.Xml;
+using System.Xml.Serialization;
+using SimpleCoversheet;
+using SimpleCoversheet.Controls;
+using SimpleCoversheet.Controls.Utils;
+using Xunit;
+
+public class CoversheetTests
+{
+    [Fact]
+    public void UnitsConvertThroughEveryPairAndRejectOthers()
+    {
+        Assert.Equal(793.7f, CUtils.Convert(GraphicsUnit.Millimeter, GraphicsUnit.Pixel, 210, 96), 1);
+        Assert.Equal(25.4f, CUtils.Convert(GraphicsUnit.Inch, GraphicsUnit.Millimeter, 1, 96), 3);
+        Assert.Equal(2f, CUtils.Convert(GraphicsUnit.Pixel, GraphicsUnit.Inch, 192, 96), 3);
+        Assert.Equal(300f, CUtils.Convert(GraphicsUnit.Point, GraphicsUnit.Document, 72, 96), 2);
+        Assert.Equal(72f, CUtils.Convert(GraphicsUnit.Document, GraphicsUnit.Pixel, 300, 72), 3);
+        Assert.Equal(5f, CUtils.Convert(GraphicsUnit.Millimeter, GraphicsUnit.Millimeter, 5, 96));
+        var ex = Assert.Throws<NotSupportedException>(() => CUtils.Convert(GraphicsUnit.Display, GraphicsUnit.Pixel, 1, 96));
+        Assert.Equal("The conversion between these measure units is not supported.", ex.Message);
+    }
+
+    [Fact]
+    public void PaperSizeTableGivesTheSeriesOfTheFilterInTheChosenUnits()
+    {
+        var papers = new CPaperSizeCollection(GraphicsUnit.Millimeter,
+            new CPaperSizesFilter(EPaperSizes.epsISO217_SRA | EPaperSizes.epsISO269_C | EPaperSizes.epsAmerican));
+        Assert.False(papers.Contains("A4"));
+        Assert.Throws<KeyNotFoundException>(() => papers["A4"]);
+        Assert.Equal("RA0, 860 x 1220 mm", papers["RA0"].ToString());
+        Assert.Equal("DL, 110 x 220 mm", papers["DL"].ToString());
+        Assert.Equal("Tabloid, 279 x 432 mm", papers["Tabloid"].ToString());
+        Assert.Equal("Ledger, 432 x 279 mm", papers["Ledger"].ToString());
+
+        CPaperSize letter = papers["Letter"];
+        letter.MeasureUnits = GraphicsUnit.Inch;
+        Assert.Equal("Letter, 8.5 x 11 in", letter.PaperName);
+        Assert.Equal("Letter, 816 x 1056 px", letter.GetName(GraphicsUnit.Pixel));
+        Assert.Throws<NotSupportedException>(() => letter.GetName(GraphicsUnit.Point));
+        Assert.Equal(11, new CPaperSizeCollection().Count);
+    }
+
+    [Fact]
+    public void TextLabelXmlHoldsItsPropertiesAndReadsTheUnitsFirst()
+    {
+        var label = new CTextLabel { Name = "Title", Text = "Hello", AutoSize = false };
+        label.MeasureUnits = GraphicsUnit.Inch;
+        label.Position = new PointF(1.5f, 2);
+        label.SizeF = new SizeF(2, 0.5f);
+        var sb = new StringBuilder();
+        using (var writer = XmlWriter.Create(sb))
+            new XmlSerializer(typeof(CTextLabel)).Serialize(writer, label);
+        string xml = sb.ToString();
+        Assert.Contains("<Text>Hello</Text>", xml);
+        Assert.Contains("<Position>1.5; 2</Position>", xml);
+        Assert.Contains("<MeasureUnits>Inch</MeasureUnits>", xml);
+        Assert.DoesNotContain("<Location>", xml);
+        Assert.True(xml.IndexOf("<Position>") < xml.IndexOf("<MeasureUnits>"));
+
+        var copy = (CTextLabel)new XmlSerializer(typeof(CTextLabel)).Deserialize(new StringReader(xml));
+        Assert.Equal("Title", copy.Name);
+        Assert.Equal("Hello", copy.Text);
+        Assert.Equal(GraphicsUnit.Inch, copy.MeasureUnits);
+        Assert.Equal(new PointF(1.5f, 2), copy.Position);
+        Assert.Equal(new Point(144, 192), copy.Location);
+        Assert.Equal(new Size(192, 48), copy.Size);
+    }
+
+    [Fact]
+    public void BindingSourceXmlReadsColumnsThenConnectionAndType()
+    {
+        var source = new CBindingSource();
+        source.ReadXml(XmlReader.Create(new StringReader(
+            "<CBindingSource><Name>Orders</Name><TableName>orders</TableName>" +
+            "<DataSourceColumns><string>Id</string><string>Total</string></DataSourceColumns>" +
+            "<ConnectionName>Connection1</ConnectionName><DatabaseType>MySQL</DatabaseType></CBindingSource>")));
+        Assert.Equal("Orders", source.Name);
+        Assert.Equal("orders", source.TableName);
+        Assert.Equal(new[] { "Id", "Total" }, source.DataSourceColumns);
+        Assert.True(source.ContainsColumn("Total"));
+        Assert.Equal("Connection1", source.ConnectionName);
+        Assert.Equal("MySQL", source.DatabaseType);
+
+        var sb = new StringBuilder();
+        using (var writer = XmlWriter.Create(sb, new XmlWriterSettings { ConformanceLevel = ConformanceLevel.Fragment }))
+            SerializeHelper.SerializeStringArray(writer, new string[0], "DataSourceColumns");
+        var reader = XmlReader.Create(new StringReader(sb + "<Next />"), new XmlReaderSettings { ConformanceLevel = ConformanceLevel.Fragment });
+        Assert.Empty(SerializeHelper.DeserializeStringArray(reader));
+        Assert.Equal("Next", reader.LocalName);
+    }
+
+    class ListControl : CCustomizedUserControl
+    {
+        public IList Items;
+        protected override void SetItemsList(IList items) { Items = items; }
+    }
+
+    [Fact]
+    public void BoundControlReceivesTheRowsOfItsDataSource()
+    {
+        var table = new DataTable();
+        table.Columns.Add("Name");
+        table.Rows.Add("Bob");
+        table.Rows.Add("Ann");
+        var control = new ListControl();
+        control.DataSource = table;
+        control.DisplayMember = "Name";
+        Assert.NotNull(control.Items);
+        Assert.Equal(2, control.Items.Count);
+        Assert.Equal("Name", control.DisplayMember);
+    }
+}
