@@ -5,8 +5,7 @@ using System.Threading;
 
 namespace Simple.ControlLibrary
 {
-    public partial class BusyWindow : Window
-
+    public partial class BusyWindow : Window, INotifyPropertyChanged
     {
         #region Private variables
 

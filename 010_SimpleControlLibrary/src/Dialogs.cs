@@ -239,13 +239,13 @@ namespace Simple.ControlLibrary
             _busyWindow.Show();
         }
         /// <summary>
-        /// Hides the window rather than closing it, then drops the reference, so the next
-        /// ShowBusyWindow builds a new window.
+        /// Stops and closes the window, then drops the reference, so the next ShowBusyWindow
+        /// builds a new window.
         /// </summary>
         public static void HideBusyWindow()
         {
             if (_busyWindow != null)
-                _busyWindow.Hide();
+                _busyWindow.Stop();
             _busyWindow = null;
         }
         /// <summary>
@@ -299,7 +299,7 @@ namespace Simple.ControlLibrary
             {
                 // Gives null when the button's root visual is not a Window.
                 if (sender != null) return System.Windows.PresentationSource.FromVisual((System.Windows.Media.Visual)sender).RootVisual as Window;
-                else System.Windows.Interop.HwndSource.FromHwnd(ApplicationInfo.GetForegroundWindow());
+                else return System.Windows.Interop.HwndSource.FromHwnd(ApplicationInfo.GetForegroundWindow())?.RootVisual as Window;
             }
             catch { }
             return null;

@@ -30,7 +30,7 @@ namespace Simple.ControlLibrary.DatabaseControl
 		/// Get a Dictionary of database table names and field names
 		/// </summary>
 		/// <param name="dsnDataSource">DSN or FileDSN to get datasource</param>
-		public void LoadDsnDatabase(string dsnDataSource, List<string> ActiveTables, string selectedTable = "", bool LoadInBackground = false)
+		public void LoadDsnDatabase(string dsnDataSource, List<string> activeTables, string activeTable = "", bool readHidden = false)
 		{
 			// Create dictionary
 			TableFields = new Dictionary<string, List<string>>();
@@ -54,7 +54,7 @@ namespace Simple.ControlLibrary.DatabaseControl
 
 			// An empty result means success. Errors come back as message text instead of being
 			// thrown.
-			string result = ConnectDSN(connString, ActiveTables, selectedTable);
+			string result = ConnectDSN(connString, activeTables, activeTable);
 			if (result.Length > 0)
 			{
 				MessageBox.Show(result, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
