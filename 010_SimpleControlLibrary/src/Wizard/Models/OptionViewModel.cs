@@ -23,8 +23,8 @@ namespace Simple.ControlLibrary.Wizard.Models
         {
             get
             {
-                var field = typeof(TValue).GetField(_value.ToString());
-                var attributes = field == null ? new object[0] : field.GetCustomAttributes(typeof(DescriptionAttribute), false);
+                var member = typeof(TValue).GetField(_value.ToString());
+                var attributes = member == null ? new object[0] : member.GetCustomAttributes(typeof(DescriptionAttribute), false);
                 return attributes.Length > 0 ? ((DescriptionAttribute)attributes[0]).Description : _value.ToString();
             }
         }

@@ -95,10 +95,13 @@ namespace Simple.ControlLibrary.Wizard.Models
         private void CancelOrder()
         {
             // Listeners of RequestClose see Canceled as true and a default BusinessObject.
-            // Canceled is set before the event is raised so handlers can read it.
+            // Canceled is set before the event is raised so handlers can read it. A listener that
+            // declines the cancel sets Canceled back to false, and the wizard keeps its object.
+            var businessObject = _businessObject;
             _businessObject = default(WizardBusinessObject);
             this._Canceled = true;
             this.OnRequestClose();
+            if (!this._Canceled) _businessObject = businessObject;
         }
 
         public ICommand CancelCommand
