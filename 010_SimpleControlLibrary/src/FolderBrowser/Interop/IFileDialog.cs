@@ -4,14 +4,15 @@ using System.Runtime.InteropServices;
 namespace Simple.ControlLibrary.FolderBrowser.Interop
 {
     /// <summary>
-    /// The common item dialog, in vtable order up to GetResult (IModalWindow.Show first).
+    /// The common item dialog, in vtable order up to GetResult. COM interop lays out only the
+    /// methods declared here, so IModalWindow.Show is declared again first.
     /// </summary>
     [ComImport, Guid("42f85136-db7e-439c-85f1-e4075d135fc8"),
     InterfaceType(ComInterfaceType.InterfaceIsIUnknown)]
-    internal interface IFileDialog
+    internal interface IFileDialog : IModalWindow
     {
         [PreserveSig]
-        int Show([In] IntPtr parent);
+        new int Show([In] IntPtr parent);
         void SetFileTypes([In] uint cFileTypes, [In] IntPtr rgFilterSpec);
         void SetFileTypeIndex([In] uint iFileType);
         void GetFileTypeIndex(out uint piFileType);
