@@ -317,7 +317,6 @@ namespace Simple.Export
 
         public void New()
         {
-            New();
         }
 
         public void RunJob()
@@ -734,8 +733,8 @@ namespace Simple.Export
                         if ((VarType == "Variable") || (VarType == "Variables"))
                         {
                             tableVariables.Rows.Add();
-                            tableVariables.Rows[i]["Name"] = VarName;
-                            tableVariables.Rows[i]["Value"] = VarValue;
+                            tableVariables.Rows[tableVariables.Rows.Count - 1]["Name"] = VarName;
+                            tableVariables.Rows[tableVariables.Rows.Count - 1]["Value"] = VarValue;
                         }
 
                         if ((VarType == "Settings") || (VarType == "Setting"))
@@ -785,7 +784,7 @@ namespace Simple.Export
             }
             catch (Exception ex)
             {
-                WriteProcessingLog("Failed Taking DATASET snapshot: " + Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + @"\JalnoNix\SimpleExport\SimpleExportDataSetDataSet.xml", ex.Message);
+                WriteProcessingLog("Failed Taking DATASET snapshot: " + Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + @"\Simple Software\SimpleExport\SimpleExportDataSet.xml", ex.Message);
                 return false;
             }
           }
@@ -806,6 +805,7 @@ namespace Simple.Export
             _tableImages.Columns.Add("Source");
             _tableImages.Columns.Add("Target");
             _arrayIndexFileLine = new List<string>();
+            bool skipHeaderRow = mSkipHeaderRow;
 
             try
             {
@@ -813,9 +813,9 @@ namespace Simple.Export
                 {
                     try
                     {
-                        if (mSkipHeaderRow)
+                        if (skipHeaderRow)
                         {
-                            mSkipHeaderRow = false;
+                            skipHeaderRow = false;
                             _streamReader.ReadLine();
                             continue;
                         }
@@ -2008,7 +2008,7 @@ namespace Simple.Export
 
         private void WriteProcessingLog(string EntryMessage, string ErrorMessage = "")
         {
-            if (errorMessage.Length > 0)
+            if (errorMessage.Length == 0)
             {
                 errorMessage = EntryMessage;
             }
@@ -2233,7 +2233,7 @@ namespace Simple.Export
 
                         string fileExtension = Path.GetExtension(outputFile);
                         string fileNew = Path.ChangeExtension(dtImages.Rows[i][1].ToString(), fileExtension);
-                        outputFile = Path.GetDirectoryName(sourceFile) + fileNew;
+                        outputFile = Folders.Combine(Path.GetDirectoryName(sourceFile), fileNew);
 
                         FileTransform(myDataSet, outputFile, encoding);
                     }

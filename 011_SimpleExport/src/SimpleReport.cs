@@ -94,8 +94,7 @@ namespace Simple.Export
             {
                 this._indexPath = value;
                 // Assigning a non-XML path parses the file at once, so Delimiter must already be
-                // set before IndexPath is assigned. The parameterised constructor sets IndexPath
-                // first, so that parse always uses the default comma.
+                // set before IndexPath is assigned.
                 if (Path.GetExtension(this._indexPath).ToLower() != ".xml")
                 {
                     this._index = this.IndexParse();
@@ -118,14 +117,13 @@ namespace Simple.Export
         #region constructor
 
         /// <summary>
-        /// IndexPath is assigned before Delimiter here, so the index is parsed with the default
-        /// delimiter, not iDelimiter.
+        /// Delimiter is assigned before IndexPath, so the index is parsed with iDelimiter.
         /// </summary>
         public SimpleReport(string iIndexPath, string iReportPath, string iDelimiter)
         {
+            this.Delimiter = iDelimiter;
             this.IndexPath = iIndexPath;
             this.ReportPath = iReportPath;
-            this.Delimiter = iDelimiter;
         }
         public SimpleReport()
         {
