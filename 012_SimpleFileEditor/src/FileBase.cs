@@ -21,6 +21,9 @@ namespace Simple.FileEditor
             JPEG,
             JPEG7,
             J2000,
+            Deflate = LZW,
+            Jpeg = JPEG,
+            Jpeg2000 = J2000,
         }
 
         public enum ConvertOption
@@ -28,7 +31,9 @@ namespace Simple.FileEditor
             Auto,
             BlackAndWhite,
             Color,
-            Grayscale
+            Grayscale,
+            NoConvert = Auto,
+            Binarize = BlackAndWhite
         }
 
         public int JpegQuality = 100;

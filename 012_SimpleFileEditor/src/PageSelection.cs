@@ -6,7 +6,7 @@ using System.IO;
 namespace Simple.FileEditor
 {
     [Serializable()]
-    public struct FileFramePair
+    public class FileFramePair
     {
         private string _fileName;
         private int _frame;
@@ -38,7 +38,7 @@ namespace Simple.FileEditor
         /// <summary>
         /// Null or empty input leaves Items and Pages null and SourceFile empty.
         /// </summary>
-        public PageSelection(FileFramePair[] pageList)
+        public PageSelection(params FileFramePair[] pageList)
         {
             if (pageList == null)
             {

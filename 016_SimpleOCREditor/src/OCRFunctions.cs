@@ -10,9 +10,9 @@ using System.Data.OleDb;
 using System.IO;
 using System.Text.RegularExpressions;
 
-namespace Simple.OCREditor
+namespace Simple.OCREdit
 {
-    public class OCRFunctions
+    public class OCRMatch
     {
 
         public int OCRProgress = 0;
@@ -452,13 +452,13 @@ namespace Simple.OCREditor
                             {
                                 if (sChar == "\\")
                                 {
-                                    ret = ret.Substring(ret.Length - 1);
-                                    sMaxTemplate = sMaxTemplate.Substring(sMaxTemplate.Length - 2);
+                                    ret = ret.Substring(0, ret.Length - 1);
+                                    sMaxTemplate = sMaxTemplate.Substring(0, sMaxTemplate.Length - 2);
                                 }
                                 else
                                 {
-                                    ret = ret.Substring(ret.Length - 1);
-                                    sMaxTemplate = sMaxTemplate.Substring(sMaxTemplate.Length - 1);
+                                    ret = ret.Substring(0, ret.Length - 1);
+                                    sMaxTemplate = sMaxTemplate.Substring(0, sMaxTemplate.Length - 1);
                                 }
 
                                 sChar = sMaxTemplate.Substring(sMaxTemplate.Length - 2);
@@ -474,13 +474,13 @@ namespace Simple.OCREditor
                             {
                                 if (sChar == "\\")
                                 {
-                                    ret = ret.Substring(ret.Length - 1 - 1);
-                                    sMaxTemplate = sMaxTemplate.Substring(sMaxTemplate.Length - 2 - 1);
+                                    ret = ret.Substring(0, ret.Length - 1);
+                                    sMaxTemplate = sMaxTemplate.Substring(0, sMaxTemplate.Length - 2);
                                 }
                                 else
                                 {
-                                    ret = ret.Substring(ret.Length - 1 - 1);
-                                    sMaxTemplate = sMaxTemplate.Substring(sMaxTemplate.Length - 1 - 1);
+                                    ret = ret.Substring(0, ret.Length - 1);
+                                    sMaxTemplate = sMaxTemplate.Substring(0, sMaxTemplate.Length - 1);
                                 }
 
                                 sChar = sMaxTemplate.Substring(sMaxTemplate.Length - 2);
@@ -828,7 +828,7 @@ namespace Simple.OCREditor
                     if (intOCRFieldLength > 0)
                     {
                         if (intOCRFieldLength <= arrResult[j].Length)
-                            cur = arrResult[j].Substring(0, intOCRFieldLength - 1);
+                            cur = arrResult[j].Substring(0, intOCRFieldLength);
                         else
                             cur = arrResult[j];
                     }
