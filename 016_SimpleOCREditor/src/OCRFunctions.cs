@@ -193,7 +193,7 @@ namespace Simple.OCREdit
                     // Text shorter than the template is rejected up front. For example "##/##"
                     // needs at least 5 characters. Any exception, such as an index running past
                     // the end of the template, is reported as no match.
-                    if (text.Length >= template.Length - (Strings.CountChar(template, "?") - Strings.CountChar(template, "\\")))
+                    if (text.Length >= template.Length - (Strings.CountChar(template, "?") + Strings.CountChar(template, "\\")))
                     {
                         string strTemplateChar;
                         string strTextChar;
@@ -204,7 +204,7 @@ namespace Simple.OCREdit
                         iTemplate = 1;
                         nOffset = 0;
                         //Loop through all of the text
-                        for (i = 1; (i - nOffset) <= text.Length; i++)
+                        for (i = 1; i <= text.Length; i++)
                         {
                             //Get the template char
                             strTemplateChar = template.Substring(i + nOffset - 1, 1);
@@ -361,7 +361,7 @@ namespace Simple.OCREdit
                         {
                             if (bsubStr)
                             {
-                                for (int i = (int)text.Length; i >= (sMaxTemplate.Length - nOffset + 1); i--)
+                                for (int i = (int)text.Length - (sMaxTemplate.Length - nOffset) + 1; i >= 1; i--)
                                 {
                                     string strSubStr = text.Substring(i - 1, sMaxTemplate.Length - nOffset);
                                     if (MatchTemplate(strSubStr, sMaxTemplate, bUseRegex))
@@ -386,6 +386,8 @@ namespace Simple.OCREdit
                                     }
                                 }
                             }
+                            if (ret.Length > 0)
+                                break;
                         }
                     }
                 }

@@ -12,7 +12,6 @@ using ZXing;
 
 namespace Atalasoft.Barcoding.Reading
 {
-    [Flags]
     public enum Symbologies : long
     {
         None = 0, NoSymbology = 0,
