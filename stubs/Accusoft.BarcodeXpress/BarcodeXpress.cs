@@ -1,6 +1,7 @@
 // Stand-in for Accusoft BarcodeXpress (not served), reading with ZXing.Net. Types ZXing lacks
-// read nothing; ZXing gives no confidence, so a decoded read has 100. The licensing calls do
-// nothing and grant nothing.
+// read nothing; ZXing gives no confidence, so a decoded read has 100; the checksum counts as
+// valid for the types whose check ZXing verifies (not Code 39, Codabar, 2 of 5). The
+// licensing calls do nothing and grant nothing.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -72,7 +73,7 @@ namespace Accusoft.BarcodeXpressSdk
                 {
                     BarcodeValue = r.Text,
                     BarcodeType = wanted.First(f => f.Value == r.BarcodeFormat).Key,
-                    ValidCheckSum = true,
+                    ValidCheckSum = r.BarcodeFormat != BarcodeFormat.CODE_39 && r.BarcodeFormat != BarcodeFormat.CODABAR && r.BarcodeFormat != BarcodeFormat.ITF,
                     Confidence = 100,
                     Area = new Rectangle(Area.X + x, Area.Y + y, (int)pts.Max(p => p.X) - x, (int)pts.Max(p => p.Y) - y),
                 };
