@@ -400,8 +400,9 @@ namespace Simple.BarcodeEdit
 
                 // This branch runs only when a check character was found and checksum handling is
                 // on. Every other read, including one without a check character or any read while
-                // checksum handling is off, goes to the poor-read handling below.
-                if (barStat.CheckSumOK && this.BarcodeSettings.BarcodeChecksum)
+                // checksum handling is off, goes to the poor-read handling below. Without job
+                // settings the value is kept as read.
+                if (barStat.CheckSumOK && this.BarcodeSettings != null && this.BarcodeSettings.BarcodeChecksum)
                 {
                     if (this.BarcodeSettings.BarcodeChecksumDelete)
                     {
@@ -419,7 +420,7 @@ namespace Simple.BarcodeEdit
                         }
                     }
                 }
-                else 
+                else if (this.BarcodeSettings != null)
                 {
                     // The setting names are compared after ToUpper, so any casing of "Use barcode
                     // value" or "Do nothing" is recognised. The value is replaced only when the
