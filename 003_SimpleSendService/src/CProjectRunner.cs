@@ -199,9 +199,9 @@ namespace SimpleSendService
                         
                         // Every folder holding a listed file gets the same lock check, so a file
                         // set spread over several folders takes a lock in each.
-                        if (!textWriters.ContainsKey(directory + "\\" + RegSettings.Instance.StopFileName))
+                        if (!textWriters.ContainsKey(Path.Combine(directory, RegSettings.Instance.StopFileName)))
                         {
-                            for (int iwhile = 0; File.Exists(directory + "\\" + RegSettings.Instance.StopFileName) && iwhile < 60; iwhile++)
+                            for (int iwhile = 0; File.Exists(Path.Combine(directory, RegSettings.Instance.StopFileName)) && iwhile < 60; iwhile++)
                             {
                                 Thread.Sleep(5000);
                             }
@@ -209,11 +209,11 @@ namespace SimpleSendService
                             if (lstFileSets[iIndex].Options.UseStopFiles)
                             {
                                 TextWriter writer;
-                                writer = new StreamWriter(directory + "\\" + RegSettings.Instance.StopFileName);
+                                writer = new StreamWriter(Path.Combine(directory, RegSettings.Instance.StopFileName));
                                 writer.Write(" ");
                                 writer.Close();
 
-                                textWriters.Add(directory + "\\" + RegSettings.Instance.StopFileName, writer);
+                                textWriters.Add(Path.Combine(directory, RegSettings.Instance.StopFileName), writer);
                             }
                         }
 
@@ -358,7 +358,7 @@ namespace SimpleSendService
                                 }
                                 else
                                 {
-                                    SimpleSendLog.AddLogMoveAndRemove(string.Format("  {0} was not moved due to a previous error.\n", fileInfos[iIndex].FullPath));
+                                    SimpleSendLog.AddLogMoveAndRemove(string.Format("  {0} was not removed due to a previous error.\n", fileInfos[iIndex].FullPath));
                                 }
                             }
                         }
@@ -483,7 +483,7 @@ namespace SimpleSendService
 
         private void FileDownloaded(object sender, UploadedFileEventArgs e)
         {
-            SimpleSendLog.AddLogSync(string.Format("    {0} {1}.\n", e.FileName, Localizer.GetString("TransferStatusForm_NotUploaded")));
+            SimpleSendLog.AddLogSync(string.Format("    {0} {1}.\n", e.FileName, Localizer.GetString("TransferStatusForm_Downloaded")));
         }
 
         private void RemoteFileRemoved(object sender, UploadedFileEventArgs e)
