@@ -133,6 +133,7 @@ namespace SimpleSendService
                 for (int iIndex = 0; iIndex < Project.FTPTransfers.Count; iIndex++)
                 {
                     CFtpTransfer ftpTransfer = (CFtpTransfer)Project.FTPTransfers[iIndex];
+                    ftpTransfer.LoggingEvent += new EventHandler<SimpleSend.Utils.Network.BrowserLoggingEventArgs>(ftpTransfer_LoggingEvent);
                     lstTransfers.Add((ITransfer)ftpTransfer);
                 }
 
