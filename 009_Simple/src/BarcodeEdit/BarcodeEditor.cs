@@ -521,7 +521,7 @@ namespace Simple.BarcodeEdit
                     {
                         foreach (IndexField field in this.JobSettings.ConfigFile.Job.Index.FieldList)
                         {
-                            if (field.Type == "Barcode")
+                            if (field.Type.ToUpper() == "BARCODE")
                             {
                                 if (!field.UseDictionary.Value && string.IsNullOrEmpty(field.Template))
                                 {
