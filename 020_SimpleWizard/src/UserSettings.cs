@@ -49,7 +49,7 @@ namespace Simple.Wizard
             LoadContextJobs();
 
             //If the config is predefined (for OEM) do not copy sample configs
-            string settingConfigFolder = Reg32.GetLMSetting("JalnoNix", "DefaultFolders", ConfigFolder, null);
+            string settingConfigFolder = Reg32.GetLMSetting("JalnoNix", "DefaultFolders", "Config", string.Empty);
             if (settingConfigFolder.Length > 0) 
                 CopyConfigs = false;           
         }
@@ -118,7 +118,7 @@ namespace Simple.Wizard
             {
                 try
                 {
-                    System.Diagnostics.Process.Start(Path.Combine(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase), "JalnoNix.exe"));
+                    System.Diagnostics.Process.Start(Path.Combine(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "JalnoNix.exe"));
                 }
                 catch
                 {
@@ -1027,11 +1027,11 @@ namespace Simple.Wizard
             if (!Directory.Exists(tempFolder))
                 Folders.CreateAnyFolder(tempFolder);
 
-            if (System.IO.File.Exists(Path.Combine(tempFolder, url)))
+            if (System.IO.File.Exists(Path.Combine(tempFolder, Path.GetFileName(url))))
             {
                 try
                 {
-                    System.IO.File.Delete(Path.Combine(tempFolder, url));
+                    System.IO.File.Delete(Path.Combine(tempFolder, Path.GetFileName(url)));
                 }
                 catch (Exception e)
                 {
@@ -1049,7 +1049,10 @@ namespace Simple.Wizard
                 wc.DownloadFileCompleted += delegate(object o, System.ComponentModel.AsyncCompletedEventArgs e)
                 {
                     IsDownloading = false;
-                    InstallSharePoint(Path.Combine(tempFolder, Path.GetFileName(url)));
+                    if (e.Error != null)
+                        DownloadWizardStatus = e.Error.Message;
+                    else
+                        InstallSharePoint(Path.Combine(tempFolder, Path.GetFileName(url)));
                 };
 
                 DownloadWizardStatus = DownloadStatus.Downloading.ToString();
@@ -1060,9 +1063,9 @@ namespace Simple.Wizard
 
         private void InstallSharePoint(string sharePointExePath)
         {
+            if (System.IO.File.Exists(sharePointExePath) == false) return;
             DownloadWizardStatus = DownloadStatus.Installing.ToString();
             IsInstalling = true;
-            if (System.IO.File.Exists(sharePointExePath) == false) return;
 
             int exitCode = 0;
             System.Diagnostics.Process p = new System.Diagnostics.Process();
@@ -1105,7 +1108,7 @@ namespace Simple.Wizard
                 if (System.IO.File.Exists(Path.Combine(installPath, dllName)) == true)
                 {
                     RegisterDll(true, regasm, dllName);
-                    System.IO.File.Delete(dllName);
+                    System.IO.File.Delete(Path.Combine(installPath, dllName));
                 }
 
                 System.IO.File.Copy(Path.Combine(installPath, origDLLName), Path.Combine(installPath, dllName), true);
@@ -1123,6 +1126,7 @@ namespace Simple.Wizard
         {
             System.Diagnostics.ProcessStartInfo psi = new System.Diagnostics.ProcessStartInfo();
             psi.FileName = command;
+            psi.WorkingDirectory = installPath;
 
             if (unregister)
                 psi.Arguments = "/unregister " + dllPath;
@@ -1276,7 +1280,7 @@ namespace Simple.Wizard
         {
             if (SCSIstalled == false)
             {
-                DownloadManager DM = new DownloadManager(SimpleProduct.SimpleSend);
+                DownloadManager DM = new DownloadManager(SimpleProduct.SimpleCoversheet);
                 DM.ShowDialog();
                 return;
             }
@@ -1293,7 +1297,9 @@ namespace Simple.Wizard
                     CanExecuteDelegate = x => true,
                     ExecuteDelegate = x =>
                     {
-                        JalnoNixJobs.Add(ControlLibrary.Dialogs.OpenDialog(_ConfigFolder, "JalnoNix config file (.sic)|*.sic", ".sic"));
+                        string job = ControlLibrary.Dialogs.OpenDialog(_ConfigFolder, "JalnoNix config file (.sic)|*.sic", ".sic");
+                        if (job.Length > 0)
+                            JalnoNixJobs.Add(job);
                     },
                 };
             }
@@ -1347,7 +1353,7 @@ namespace Simple.Wizard
             if (installPath.Length == 0)
                 return;
 
-            string simpleViewPath = installPath + @"SimpleView.exe";
+            string simpleViewPath = Path.Combine(installPath, "SimpleView.exe");
 
             try
             {
@@ -1481,11 +1487,12 @@ namespace Simple.Wizard
             switch ((string)e.UserState)
             {
                 case "FREngine.exe":
-                    if (e.Cancelled == true)
+                    if (e.Cancelled == true || e.Error != null)
                     {
                         IsDownloading = false;
                         MessageOCRSpeed = string.Empty;
-                        MessageOCR = DownloadStatus.Cancelled.ToString();
+                        MessageOCR = e.Error == null ? DownloadStatus.Cancelled.ToString() : e.Error.Message;
+                        ButtonDownloadOCR = "Download";
                         DownloadProgress = 0;
                         swOCR.Stop();
                         if (System.IO.File.Exists(Path.Combine(appFolder, "FREngine.exe")))
@@ -1545,11 +1552,12 @@ namespace Simple.Wizard
                     break;
 
                 case "FRLanguagePack.exe":
-                    if (e.Cancelled == true)
+                    if (e.Cancelled == true || e.Error != null)
                     {
                         IsDownloading = false;
                         MessageLPSpeed = string.Empty;
-                        MessageLP = DownloadStatus.Cancelled.ToString();
+                        MessageLP = e.Error == null ? DownloadStatus.Cancelled.ToString() : e.Error.Message;
+                        ButtonDownloadLP = "Download";
                         DownloadProgressLangPack = 0;
                         swLP.Stop();
                         if (System.IO.File.Exists(Path.Combine(appFolder, "FRLanguagePack.exe")))
@@ -1664,6 +1672,11 @@ namespace Simple.Wizard
         private void wc_DownloadFileCompleted(object sender, System.ComponentModel.AsyncCompletedEventArgs e)
         {
             DownloadProgress = 0;
+            if (e.Error != null)
+            {
+                DownloadWizardStatus = e.Error.Message;
+                return;
+            }
             DownloadWizardStatus = DownloadStatus.Unzipping.ToString();
             UnzipFile();
         }

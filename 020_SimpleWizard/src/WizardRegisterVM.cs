@@ -43,11 +43,11 @@ namespace Simple.Wizard
               
                 // Only installed products are checked. The Activated flags of products that aren't
                 // installed keep their previous value.
-                if (BusinessObject.SSIstalled) BusinessObject.SSActivated = this.BusinessObject.IsLicenseActive(SimpleRegister.SimpleProgram.SimpleServer, false);
+                if (BusinessObject.SSIstalled) BusinessObject.SSActivated = this.BusinessObject.IsLicenseActive(SimpleRegister.SimpleProgram.SimpleSend, false);
                 if (BusinessObject.SEInstalled) BusinessObject.SEActivated = this.BusinessObject.IsLicenseActive(SimpleRegister.SimpleProgram.SimpleExport, false);
                 if (BusinessObject.SIIstalled) BusinessObject.SIActivated = this.BusinessObject.IsLicenseActive(SimpleRegister.SimpleProgram.JalnoNix, false);
                 if (BusinessObject.SVIstalled) BusinessObject.SVActivated = this.BusinessObject.IsLicenseActive(SimpleRegister.SimpleProgram.SimpleView, false);
-                if (BusinessObject.SCSIstalled) BusinessObject.SCSActivated = this.BusinessObject.IsLicenseActive(SimpleRegister.SimpleProgram.SimpleSend, false);
+                if (BusinessObject.SCSIstalled) BusinessObject.SCSActivated = this.BusinessObject.IsLicenseActive(SimpleRegister.SimpleProgram.SimpleCoversheet, false);
                 if (BusinessObject.SQBIstalled) BusinessObject.SQBActivated = this.BusinessObject.IsLicenseActive(SimpleRegister.SimpleProgram.SimpleQB, false);
                 // Set only after every check returns. If one throws, the next call runs all of
                 // them again.

@@ -2,8 +2,32 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Markup;
 
+using Simple.ControlLibrary.Wizard.Models;
+
 namespace Simple.Wizard
 {
+    /// <summary>
+    /// View model for the optional FineReader step. Like the SharePoint step, it holds the wizard
+    /// while a download or install runs.
+    /// </summary>
+    public class WizardFinereaderVM : WizardStepViewModelBase<UserSettings>
+    {
+        public WizardFinereaderVM(UserSettings u)
+            : base(u)
+        {
+        }
+
+        public override string DisplayName
+        {
+            get { return "FineReader OCR"; }
+        }
+
+        public override bool IsValid()
+        {
+            return !BusinessObject.IsDownloading && !BusinessObject.IsInstalling;
+        }
+    }
+
     public partial class WizardFinereader : UserControl
     {
         public WizardFinereader()

@@ -34,6 +34,16 @@ namespace Simple.Wizard
 
   }
 
+  /// <summary>
+  /// The download step's page: the settings file URL, its download and its state.
+  /// </summary>
+  public partial class WizardDownload : System.Windows.Controls.UserControl
+  {
+    public WizardDownload()
+    {
+      InitializeComponent();
+    }
+  }
 
   /// <summary>
   /// Interaction logic for DownloadManager.xaml
@@ -73,7 +83,7 @@ namespace Simple.Wizard
         case SimpleProduct.SimpleSend:
           SetDownloadFields
             ("http://downloads.example/SimpleSend3.exe",
-            "SimpleSend", new Uri("pack://application:,,,/Images/SimpleeSend.png"));
+            "SimpleSend", new Uri("pack://application:,,,/Images/SimpleSend.png"));
           break;
         case SimpleProduct.SimpleView:
           SetDownloadFields
@@ -222,6 +232,7 @@ namespace Simple.Wizard
     public void DownloadFile(String FilePath)
     {
       this.filePath = Path.Combine(tempFolder, Path.GetFileName(FilePath));
+      FileFunctions.Folders.CreateAnyFolder(tempFolder);
       using (WebClient wc = new WebClient())
       {
         this.Status = "Downloading";
@@ -255,10 +266,10 @@ namespace Simple.Wizard
     {
       this.ButtonContent = "Download";
       this.DownloadProgress = 0;
-      this.Status = "Completed";
+      this.Status = e.Error == null ? "Completed" : e.Error.Message;
       this.DownloadSpeed = String.Empty;
       // install the file
-      if (!e.Cancelled)
+      if (!e.Cancelled && e.Error == null)
         RunSetup();
       if (e.Cancelled)
       {
