@@ -21,6 +21,12 @@ Public Class FormMain
     ''' when the service is not running.
     ''' </summary>
     Public ServiceStopRequested As Boolean = False
+    ''' <summary>
+    ''' Set when a drag and drop has moved a row.
+    ''' </summary>
+    Private IsJobListSorted As Boolean = False
+    Private WithEvents bgwServiceStart As System.ComponentModel.BackgroundWorker
+    Private WithEvents bgwServiceStop As System.ComponentModel.BackgroundWorker
 
     Private Sub FormMain_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         My.Settings.Width = Me.Width
@@ -175,8 +181,8 @@ Public Class FormMain
         Try
             I = 1
             ' Later code appends "JalnoNixService.exe" with no separator, so the folder read
-            ' here is expected to end in a backslash.
-            strPathInstall = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\JalnoNix\DefaultFolders", "Install", Application.StartupPath).ToString
+            ' here is expected to end in a backslash, as the default does.
+            strPathInstall = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\JalnoNix\DefaultFolders", "Install", Application.StartupPath & "\").ToString
             ' "/u" or "-u" uninstalls and "/s" or "-s" stops the service; each closes the form
             ' straight after. Other arguments are ignored.
             If My.Application.CommandLineArgs.Count > 0 Then
@@ -201,6 +207,8 @@ Public Class FormMain
     '**********************************************************************
     Private Sub ddlServiceAccount_DrawItem(ByVal sender As Object, ByVal e As System.Windows.Forms.DrawItemEventArgs) Handles ddlServiceAccount.DrawItem
         ' The text starts 18 px from the left, leaving room for the 16 px icon plus a 2 px margin.
+        ' With no account selected (index -1) there is nothing to draw.
+        If e.Index < 0 Then Exit Sub
         e.Graphics.DrawImage(ImageList1.Images(e.Index), e.Bounds.Left + 2, e.Bounds.Top)
         e.Graphics.DrawString(ddlServiceAccount.Items(e.Index).ToString, ddlServiceAccount.Font, Brushes.Black, New RectangleF(e.Bounds.X + 18, e.Bounds.Y + 2, e.Bounds.Width, e.Bounds.Height))
     End Sub
@@ -281,8 +289,8 @@ Public Class FormMain
                     End If
                     ' Shell returns without waiting for installutil. The Jobs key creation and the
                     ' "Service installed" message can therefore run before installation finishes.
-                    ' The path is fixed to the .NET 2.0 Framework folder under SystemRoot.
-                    Shell(Environment.GetEnvironmentVariable("SystemRoot") & "\Microsoft.NET\Framework\v2.0.50727\installutil.exe /LogFile= """ & strPathInstall & "JalnoNixService.exe""", AppWinStyle.Hide)
+                    ' The path is fixed to the .NET 4 Framework folder under SystemRoot.
+                    Shell(Environment.GetEnvironmentVariable("SystemRoot") & "\Microsoft.NET\Framework\v4.0.30319\installutil.exe /LogFile= """ & strPathInstall & "JalnoNixService.exe""", AppWinStyle.Hide)
 
                     My.Computer.Registry.LocalMachine.CreateSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs")
                     MessageBox.Show("Service installed", "Service Control", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -567,7 +575,7 @@ Public Class FormMain
 
     Private Function GetJobSettings(ByVal JobName As String) As Boolean
         Try
-            Dim JobKey As RegistryKey = GetKey(JobName)
+            Dim JobKey As RegistryKey = GetKey(Path.GetFileNameWithoutExtension(JobName))
 
             dtpStartDate.Value = DateTime.Parse(CStr(JobKey.GetValue("StartDate")))
             dtpStartTime.Value = DateTime.Parse(CStr(JobKey.GetValue("StartTime")))
@@ -1169,12 +1177,73 @@ Public Class FormMain
         End If
     End Sub
 
+    Private Sub bgwServiceStart_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bgwServiceStart.DoWork
+        ServiceStart()
+    End Sub
+
+    Private Sub bgwServiceStop_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bgwServiceStop.DoWork
+        ServiceStop()
+    End Sub
+
+    Private Sub ServiceStart()
+        Try
+            Dim sc As New System.ServiceProcess.ServiceController("JalnoNixService")
+            sc.Start()
+            sc.WaitForStatus(System.ServiceProcess.ServiceControllerStatus.Running, TimeSpan.FromMinutes(1))
+        Catch exp As Exception
+            MessageBox.Show("Failed to Start Service." & vbNewLine & exp.Message, strOEM, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Waits up to a minute for the service to stop, so that callers can change the jobs and start it
+    ''' again.
+    ''' </summary>
+    Private Sub ServiceStop()
+        ServiceStopRequested = True
+        Try
+            Dim sc As New System.ServiceProcess.ServiceController("JalnoNixService")
+            sc.Stop()
+            sc.WaitForStatus(System.ServiceProcess.ServiceControllerStatus.Stopped, TimeSpan.FromMinutes(1))
+        Catch exp As Exception
+            MessageBox.Show("Failed to Stop Service." & vbNewLine & exp.Message, strOEM, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
+    End Sub
+
+    Private Sub ServiceUninstall()
+        If GetServiceStatus() = ServiceStatus.Running Then
+            ServiceStop()
+        End If
+        ServiceRemove()
+    End Sub
+
+    ''' <summary>
+    ''' Selects the account the service was installed with, or none.
+    ''' </summary>
+    Private Sub ServiceAccountCheck()
+        ddlServiceAccount.SelectedIndex = ddlServiceAccount.FindStringExact(Convert.ToString(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\JalnoNixService", "ServiceAccount", String.Empty)))
+    End Sub
+
+    ''' <summary>
+    ''' No part of the suite reads the content of a job file, so every job file that is there is taken.
+    ''' </summary>
+    Private Function CheckPreIndexBatch(ByVal JobFilePath As String) As Boolean
+        Return File.Exists(JobFilePath)
+    End Function
+
+    ''' <summary>
+    ''' Adds a row with the columns Status, Path, Step, Last Batch, Last Run and PID.
+    ''' </summary>
+    Private Sub JobAddToListView(ByVal Status As String, ByVal JobFilePath As String, ByVal LastRun As String, ByVal PID As String)
+        ListViewJobFiles.Items.Add(New ListViewItem(New String() {Status, JobFilePath, String.Empty, String.Empty, LastRun, PID}))
+    End Sub
+
     Private Sub ServiceRemove()
         Try
             If File.Exists(strPathInstall & "JalnoNixService.exe") Then
                 ' Shell does not wait, so a fixed 2 second pause follows before the uninstall
                 ' message. Here the installutil window is shown, unlike on install.
-                Shell(Environment.GetEnvironmentVariable("SystemRoot") & "\Microsoft.NET\Framework\v2.0.50727\installutil.exe /u /LogFile= """ & strPathInstall & "JalnoNixService.exe""", AppWinStyle.NormalFocus)
+                Shell(Environment.GetEnvironmentVariable("SystemRoot") & "\Microsoft.NET\Framework\v4.0.30319\installutil.exe /u /LogFile= """ & strPathInstall & "JalnoNixService.exe""", AppWinStyle.NormalFocus)
                 Thread.Sleep(2000)
             Else
                 MessageBox.Show("Could Not Find File: " & strPathInstall & "JalnoNixService.exe", strOEM, MessageBoxButtons.OK, MessageBoxIcon.Error)
