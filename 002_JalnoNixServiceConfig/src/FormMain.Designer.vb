@@ -552,6 +552,7 @@ Partial Class FormMain
         Me.txtJobTimeout.Name = "txtJobTimeout"
         Me.txtJobTimeout.Size = New System.Drawing.Size(50, 20)
         Me.txtJobTimeout.TabIndex = 24
+        Me.txtJobTimeout.Text = "60"
         Me.ToolTip1.SetToolTip(Me.txtJobTimeout, "Job Delay in minutes")
         '
         'StatusStrip1

@@ -854,7 +854,7 @@ Public Class FormMain
                         IsJobRunning = True
                     Catch exp As Exception
                         My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\JalnoNixService\" & JobName, "JobPID", "", RegistryValueKind.String)
-                        My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\JalnoNixService\" & JobName, "JobRunCompleted", DateTime.Now(), RegistryValueKind.String)
+                        My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\JalnoNixService\" & JobName, "JobRunCompleted", DateTime.Now.ToString(), RegistryValueKind.String)
                         IsJobRunning = False
                     End Try
                 End If
