@@ -32,17 +32,17 @@ Public Class FormMainTests
         Directory.Delete(dir, True)
     End Sub
 
-    ' Shows the form and waits for its first heartbeat, which enables the job buttons.
+    ' Shows the form and waits for its first heartbeat, which enables the job buttons (or Install).
     Private Function Show() As FormMain
         form = New FormMain()
         form.Show()
-        Pump(1300)
+        Pump(Function() form.cmdAddJobFile.Enabled OrElse form.cmdServiceInstall.Enabled)
         Return form
     End Function
 
-    Private Shared Sub Pump(ms As Integer)
+    Private Shared Sub Pump(Optional done As Func(Of Boolean) = Nothing, Optional ms As Integer = 10000)
         Dim sw = Diagnostics.Stopwatch.StartNew()
-        While sw.ElapsedMilliseconds < ms
+        While sw.ElapsedMilliseconds < ms AndAlso (done Is Nothing OrElse Not done())
             Application.DoEvents()
             Threading.Thread.Sleep(10)
         End While
@@ -62,7 +62,7 @@ Public Class FormMainTests
                            End Sub
         t.Start()
         action()
-        Pump(100)
+        Pump(ms:=100)
         t.Stop()
         Assert.Empty(pending)
         Assert.DoesNotContain(messages, Function(m) m.StartsWith("unexpected"))
@@ -285,7 +285,7 @@ Public Class FormMainTests
         Assert.Equal("Pending|||" & lastRun & "|" & dead.Id, row("ended"))
         Assert.Equal("", JobValue("ended", "JobPID"))
         Assert.NotNull(JobValue("ended", "JobRunCompleted"))
-        Pump(1100)
+        Pump(Function() row("ended").EndsWith("|"))
         Assert.Equal("Pending|||" & lastRun & "|", row("ended"))
         Assert.StartsWith("Stopping|", row("stopping"))
         Assert.StartsWith("Scheduled|", row("new"))
