@@ -12,7 +12,7 @@ namespace Atalasoft.Imaging
             Image = image;
         }
 
-        public AtalaImage Image { get; private set; }
+        public AtalaImage Image { get; set; }
     }
 
     public abstract class ImageSource : IDisposable
@@ -33,6 +33,14 @@ namespace Atalasoft.Imaging
 
         public void Reset() { LowLevelReset(); }
 
+        /// <summary>Keeps an acquired image for another user; images here are not pooled.</summary>
+        public void ReAcquire(AtalaImage image) { }
+
+        /// <summary>Drops cached images; images here are not cached.</summary>
+        public void Flush() { }
+
+        public bool ImmediateUnload { get; set; }
+
         public int TotalImages { get { return LowLevelTotalImages(); } }
 
         public void Dispose() { LowLevelDispose(); }
@@ -42,6 +50,9 @@ namespace Atalasoft.Imaging
         protected abstract void LowLevelReset();
         protected abstract int LowLevelTotalImages();
         protected virtual void LowLevelDispose() { }
+        protected virtual bool LowLevelFlushOnReset() { return false; }
+        protected virtual void LowLevelSkipNextImage() { }
+        protected virtual bool LowLevelTotalImagesKnown() { return true; }
     }
 
     public abstract class RandomAccessImageSource : ImageSource

@@ -28,7 +28,7 @@ using System.Windows.Media;
 
 namespace Simple.ImageEdit
 {
-    public class AnnoEditor : Simple.FileEditor.FileClient
+    public class AnnoEditor : FileClient
     {
         #region local properties
         public AtalaAnnotationViewer ataAnno;
@@ -818,7 +818,7 @@ namespace Simple.ImageEdit
                         // least one FindNext before the loop depends on the last match.
                         firstCall = true;
                         _pdfSearch.currentFile = tmpFile;
-                        _pdfSearch.ResetSearch();
+                        _pdfSearch.ResetSearch(0);
                         pfh = new PdfFindHighlighter(this, loopTemp, PDFXResolution, tmpFile, Redact);
                         if (Redact)
                         {
