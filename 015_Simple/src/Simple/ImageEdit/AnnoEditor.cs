@@ -110,12 +110,12 @@ namespace Simple.ImageEdit
         {
             try
             {
-                string fileToSave = Dialogs.SaveDialog("XMP Data (*.xml)|*.xml|WANG Data (*.wng)|*.wng", "PDF files|*.pdf|TIFF files|*.tif|JPEG files|*.jpg", ".pdf");
+                string fileToSave = Dialogs.SaveDialog(string.Empty, "XMP Data (*.xml)|*.xml|WANG Data (*.wng)|*.wng", ".xml");
                 if (!string.IsNullOrEmpty(fileToSave))
                 {
-                    // Checks for an "xmp" ending; any other name, including the .xml files offered
-                    // by the filter, goes to the WANG formatter.
-                    if (fileToSave.EndsWith("xmp", StringComparison.CurrentCultureIgnoreCase))
+                    // The .xml files offered by the filter are XMP data; any other name goes to the
+                    // WANG formatter.
+                    if (fileToSave.EndsWith("xml", StringComparison.CurrentCultureIgnoreCase))
                     {
                         ataAnno.Annotations.Save(fileToSave, new XmpFormatter());
                     }
@@ -137,7 +137,7 @@ namespace Simple.ImageEdit
                 string fileToOpen = Dialogs.OpenDialog(string.Empty, "XMP Data (*.xml)|*.xml|WANG Data (*.wng)|*.wng", ".xml");
                 if (!string.IsNullOrEmpty(fileToOpen))
                 {
-                    if (fileToOpen.EndsWith("xmp", StringComparison.CurrentCultureIgnoreCase))
+                    if (fileToOpen.EndsWith("xml", StringComparison.CurrentCultureIgnoreCase))
                     {
                         ataAnno.Annotations.Load(fileToOpen, new XmpFormatter());
                     }
@@ -324,6 +324,31 @@ namespace Simple.ImageEdit
         /// </summary>
         /// <param name="index">the file and page combo to investigate.</param>
         /// <returns>boolean</returns>
+        /// <summary>The pages of the file that carry annotations.</summary>
+        public FileFramePair[] DetectAnnotatedPages(string FileName)
+        {
+            return SelectMatchingFrames(PagesWithAnnotations, FileName);
+        }
+
+        /// <summary>The blank pages of the file; the blank-page command's own threshold decides.</summary>
+        public FileFramePair[] DetectBlankPages(string FileName, double Threshold)
+        {
+            return SelectMatchingFrames(PagesThatAreBlank, FileName);
+        }
+
+        /// <summary>Reloads the folder thumbnails of a file that has changed.</summary>
+        public void UpdateThumb(string FileName)
+        {
+            for (int i = 0; i < ataThumbFolder.Items.Count; i++)
+            {
+                Thumbnail t = ataThumbFolder.Items[i];
+                if (t.FilePath == FileName)
+                {
+                    ataThumbFolder.Items[i] = new Thumbnail(FileName, t.FrameIndex, t.Text) { Tag = t.Tag, Selected = t.Selected };
+                }
+            }
+        }
+
         public bool PageHasAnnotation(FileFramePair index)
         {
             bool returnValue = false;

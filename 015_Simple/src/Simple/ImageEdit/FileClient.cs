@@ -2046,6 +2046,12 @@ namespace Simple.ImageEdit {
       }
       return false;
     }
+    /// <summary>
+    /// Saves a single page image (its first page) to DestFile.
+    /// </summary>
+    public bool SaveImageAs(string SourceFile, string DestFile) {
+      return SaveImageAs(SourceFile, DestFile, 1);
+    }
     private bool SaveImageAs(AtalaFileStream afs, string DestFile) {
       try {
         afs.Seek(0, SeekOrigin.Begin);

@@ -25,8 +25,8 @@ namespace Simple.ImageEdit
 
             if (index < this.LowLevelTotalImages())
             {
-                // Moves the stream to byte offset index before decoding frame index.
-                fs.Seek(index, SeekOrigin.Begin);
+                // Frame index is decoded from the start of the stream.
+                fs.Seek(0, SeekOrigin.Begin);
 
                 ImageSourceNode ret = new ImageSourceNode(new AtalaImage(fs, index, null));
                 if (PagesToProcess == null)

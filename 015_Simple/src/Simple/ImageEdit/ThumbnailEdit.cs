@@ -321,6 +321,18 @@ namespace Simple.ImageEdit
                 }
             }
         }
+        /// <summary>Selects just the pages of the selection (thumbnail index = frame).</summary>
+        public static void SelectPages(ThumbnailView ataThumbs, PageSelection SelPages)
+        {
+            ataThumbs.ClearSelection();
+            if (SelPages.Pages != null)
+            {
+                foreach (int i in SelPages.Pages)
+                {
+                    ataThumbs.Items[i].Selected = true;
+                }
+            }
+        }
         #endregion
         /// <summary>
         /// Method to renumber the thumbnails after thumbnail modification.
@@ -375,8 +387,9 @@ namespace Simple.ImageEdit
 
                 string pageDescription = string.Empty;
 
-                // Loop through all of the thumbnails and find duplicates (they're in order)
-                foreach (Thumbnail tn in ataThumbs.Items)
+                // Loop through all of the thumbnails and find duplicates (they're in order); a copy
+                // is walked so removing from the view does not end the loop.
+                foreach (Thumbnail tn in ataThumbs.Items.ToArray())
                 {
                     if (tn.Text == pageDescription)
                     {
@@ -385,7 +398,7 @@ namespace Simple.ImageEdit
                     }
                     else
                     {
-                        pageDescription = ataThumbs.Text;
+                        pageDescription = tn.Text;
                     }
                 }
             }
