@@ -1,5 +1,7 @@
-// Stand-in for Atalasoft DotImage's WPF viewers (not served): plain controls that hold the page
-// image and its annotation layer and paint nothing. WPF does not run under Mono: these compile.
+// Stand-in for Atalasoft DotImage's WPF viewers (not served), painting nothing. The annotation
+// viewer is a plain object (not a WPF element) that holds the page image and its annotation
+// layer, so the code that keeps one loads under Mono, which has no WPF; its image viewer is a
+// WPF ScrollViewer made on first use and shows the annotation viewer's image.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -17,7 +19,10 @@ namespace Atalasoft.Imaging.Wpf
 {
     public class AtalaImageViewer : ScrollViewer
     {
-        public AtalaImage Image { get; set; }
+        private readonly Atalasoft.Annotate.Wpf.AtalaAnnotationViewer _owner;
+        public AtalaImageViewer() : this(new Atalasoft.Annotate.Wpf.AtalaAnnotationViewer()) { }
+        internal AtalaImageViewer(Atalasoft.Annotate.Wpf.AtalaAnnotationViewer owner) { _owner = owner; }
+        public AtalaImage Image { get { return _owner.Image; } set { _owner.Image = value; } }
         public Point ScrollPosition { get; set; }
         public double Zoom { get; set; } = 1;
 
@@ -44,16 +49,18 @@ namespace Atalasoft.Annotate.Wpf
         public void Load(string fileName, IAnnotationDataFormatter formatter) { }
     }
 
-    public class AtalaAnnotationViewer : Control
+    public class AtalaAnnotationViewer : DependencyObject
     {
-        public AtalaImageViewer ImageViewer { get; private set; } = new AtalaImageViewer();
+        private object _imageViewer;
+        internal AtalaImage Image;
+        public AtalaImageViewer ImageViewer { get { return (AtalaImageViewer)(_imageViewer ?? (_imageViewer = new AtalaImageViewer(this))); } }
         public WpfAnnotationController Annotations { get; private set; } = new WpfAnnotationController();
 
         public void Open(string fileName) { Open(fileName, 0); }
 
         public void Open(string fileName, int frame)
         {
-            ImageViewer.Image = new AtalaImage(fileName, frame);
+            Image = new AtalaImage(fileName, frame);
             Annotations.Layers.Clear();
             if (!fileName.EndsWith(".pdf", StringComparison.OrdinalIgnoreCase)) return;
             using (var fs = File.OpenRead(fileName))
@@ -63,6 +70,6 @@ namespace Atalasoft.Annotate.Wpf
             }
         }
 
-        public void Save(string fileName, ImageEncoder encoder) { ImageViewer.Save(fileName, encoder); }
+        public void Save(string fileName, ImageEncoder encoder) { Image.Save(fileName, encoder, null); }
     }
 }
