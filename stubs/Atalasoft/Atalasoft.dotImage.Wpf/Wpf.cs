@@ -1,7 +1,5 @@
-// Stand-in for Atalasoft DotImage's WPF viewers (not served), painting nothing. The annotation
-// viewer is a plain object (not a WPF element) that holds the page image and its annotation
-// layer, so the code that keeps one loads under Mono, which has no WPF; its image viewer is a
-// WPF ScrollViewer made on first use and shows the annotation viewer's image.
+// Stand-in for Atalasoft DotImage's WPF viewers (not served): plain controls that hold the page
+// image and its annotation layer and paint nothing. WPF does not run under Mono: these compile.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -19,10 +17,7 @@ namespace Atalasoft.Imaging.Wpf
 {
     public class AtalaImageViewer : ScrollViewer
     {
-        private readonly Atalasoft.Annotate.Wpf.AtalaAnnotationViewer _owner;
-        public AtalaImageViewer() : this(new Atalasoft.Annotate.Wpf.AtalaAnnotationViewer()) { }
-        internal AtalaImageViewer(Atalasoft.Annotate.Wpf.AtalaAnnotationViewer owner) { _owner = owner; }
-        public AtalaImage Image { get { return _owner.Image; } set { _owner.Image = value; } }
+        public AtalaImage Image { get; set; }
         public Point ScrollPosition { get; set; }
         public double Zoom { get; set; } = 1;
 
@@ -49,18 +44,16 @@ namespace Atalasoft.Annotate.Wpf
         public void Load(string fileName, IAnnotationDataFormatter formatter) { }
     }
 
-    public class AtalaAnnotationViewer : DependencyObject
+    public class AtalaAnnotationViewer : Control
     {
-        private object _imageViewer;
-        internal AtalaImage Image;
-        public AtalaImageViewer ImageViewer { get { return (AtalaImageViewer)(_imageViewer ?? (_imageViewer = new AtalaImageViewer(this))); } }
+        public AtalaImageViewer ImageViewer { get; private set; } = new AtalaImageViewer();
         public WpfAnnotationController Annotations { get; private set; } = new WpfAnnotationController();
 
         public void Open(string fileName) { Open(fileName, 0); }
 
         public void Open(string fileName, int frame)
         {
-            Image = new AtalaImage(fileName, frame);
+            ImageViewer.Image = new AtalaImage(fileName, frame);
             Annotations.Layers.Clear();
             if (!fileName.EndsWith(".pdf", StringComparison.OrdinalIgnoreCase)) return;
             using (var fs = File.OpenRead(fileName))
@@ -70,6 +63,6 @@ namespace Atalasoft.Annotate.Wpf
             }
         }
 
-        public void Save(string fileName, ImageEncoder encoder) { Image.Save(fileName, encoder, null); }
+        public void Save(string fileName, ImageEncoder encoder) { ImageViewer.Save(fileName, encoder); }
     }
 }
