@@ -91,10 +91,18 @@ namespace Atalasoft.Imaging.Codec
     public class TlaDecoder : GdiDecoder { public TlaDecoder() : base(null) { } }
     public class PcdDecoder : GdiDecoder { public PcdDecoder() : base(null) { } }
 
+    /// <summary>The registered decoders; changed and read from several threads.</summary>
+    public class DecoderCollection : System.Collections.ObjectModel.Collection<ImageDecoder>
+    {
+        protected override void InsertItem(int index, ImageDecoder item) { lock (this) base.InsertItem(index, item); }
+        protected override void RemoveItem(int index) { lock (this) base.RemoveItem(index); }
+        internal ImageDecoder[] Snapshot() { lock (this) return this.ToArray(); }
+    }
+
     /// <summary>The decoders AtalaImage and the frame counts use, in order.</summary>
     public static class RegisteredDecoders
     {
-        public static readonly List<ImageDecoder> Decoders = new List<ImageDecoder>
+        public static readonly DecoderCollection Decoders = new DecoderCollection
         {
             new JpegDecoder(), new PngDecoder(), new GifDecoder(), new BmpDecoder(), new Tiff.TiffDecoder(),
         };
@@ -102,14 +110,14 @@ namespace Atalasoft.Imaging.Codec
         /// <summary>The registered decoder of exactly that type; throws when none is.</summary>
         public static ImageDecoder GetDecoderFromType(Type type)
         {
-            ImageDecoder d = Decoders.FirstOrDefault(x => x.GetType() == type);
+            ImageDecoder d = Decoders.Snapshot().FirstOrDefault(x => x.GetType() == type);
             if (d == null) throw new CodecException("No decoder of type " + type.Name + " is registered.");
             return d;
         }
 
         public static ImageDecoder GetDecoder(Stream stream)
         {
-            return Decoders.FirstOrDefault(d => d.IsValidFormat(stream));
+            return Decoders.Snapshot().FirstOrDefault(d => d.IsValidFormat(stream));
         }
 
         public static ImageInfo GetImageInfo(string fileName)

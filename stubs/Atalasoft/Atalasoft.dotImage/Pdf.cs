@@ -390,13 +390,13 @@ namespace Atalasoft.PdfDoc.Generating.Annotations
 {
     using Atalasoft.PdfDoc.Generating.Forms;
 
-    /// <summary>A text field of the form.</summary>
+    /// <summary>A text field of the form (its /T name and /V value).</summary>
     public class TextWidgetAnnotation : IFormElement
     {
-        private readonly Sharp.AcroForms.PdfTextField _field;
-        internal TextWidgetAnnotation(Sharp.AcroForms.PdfTextField field) { _field = field; }
-        public string FieldName { get { return _field.Name; } }
-        public string TextValue { get { return _field.Text; } set { _field.Text = value; } }
+        private readonly Sharp.PdfDictionary _field;
+        internal TextWidgetAnnotation(Sharp.PdfDictionary field) { _field = field; }
+        public string FieldName { get { return _field.Elements.GetString("/T"); } }
+        public string TextValue { get { return _field.Elements.GetString("/V"); } set { _field.Elements.SetString("/V", value); } }
     }
 
     internal class OtherField : IFormElement
@@ -419,14 +419,14 @@ namespace Atalasoft.PdfDoc.Generating
         public PdfGeneratedDocument(Stream stream)
         {
             using (MemoryStream ms = Atalasoft.Imaging.Codec.ImageDecoder.Copy(stream)) _doc = PdfReader.Open(ms, PdfDocumentOpenMode.Modify);
-            Sharp.AcroForms.PdfAcroForm form = _doc.AcroForm;
+            Sharp.PdfDictionary form = _doc.Internals.Catalog.Elements.GetDictionary("/AcroForm");
             if (form == null) return;
             var fields = new List<IFormElement>();
-            for (int i = 0; i < form.Fields.Count; i++)
+            foreach (Sharp.PdfItem item in form.Elements.GetArray("/Fields") ?? new Sharp.PdfArray())
             {
-                Sharp.AcroForms.PdfAcroField f = form.Fields[i];
-                var text = f as Sharp.AcroForms.PdfTextField;
-                fields.Add(text != null ? (IFormElement)new TextWidgetAnnotation(text) : new OtherField(f.Name));
+                var f = (item is Sharp.Advanced.PdfReference ? ((Sharp.Advanced.PdfReference)item).Value : item) as Sharp.PdfDictionary;
+                if (f == null) continue;
+                fields.Add(f.Elements.GetName("/FT") == "/Tx" ? (IFormElement)new TextWidgetAnnotation(f) : new OtherField(f.Elements.GetString("/T")));
             }
             Form = new PdfForm(fields);
         }
@@ -435,7 +435,7 @@ namespace Atalasoft.PdfDoc.Generating
 
         public void Save(Stream stream)
         {
-            if (_doc.AcroForm != null) _doc.AcroForm.Elements.SetBoolean("/NeedAppearances", true);
+            if (Form != null) _doc.Internals.Catalog.Elements.GetDictionary("/AcroForm").Elements.SetBoolean("/NeedAppearances", true);
             _doc.Save(stream, false);
         }
 

@@ -300,11 +300,14 @@ namespace Simple.ImageEdit
                                 {
                                     ie = DefaultPdfEncoder;
                                 }
-                                using (Stream stream = File.Open(fn[i], FileMode.Create, FileAccess.ReadWrite, FileShare.Read))
+                                // The source reads the page file while the burned page is written, so it
+                                // goes to a file beside it first.
+                                using (Stream stream = File.Open(fn[i] + ".burn", FileMode.Create, FileAccess.ReadWrite, FileShare.Read))
                                 {
                                     ie.Save(stream, ise, null);
                                 }
                             }
+                            Files.Move(fn[i] + ".burn", fn[i], true, true, false);
                         }
                     }
                     File.Delete(FileName);
