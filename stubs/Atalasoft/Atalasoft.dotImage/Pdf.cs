@@ -287,9 +287,9 @@ namespace Atalasoft.PdfDoc
 
         public static void Repair(string inputFile, string outputFile, RepairOptions options)
         {
-            using (var input = new MemoryStream(File.ReadAllBytes(inputFile)))
-            using (var output = File.Create(outputFile))
-                Repair(input, output, options);
+            var output = new MemoryStream();
+            using (var input = new MemoryStream(File.ReadAllBytes(inputFile))) Repair(input, output, options);
+            File.WriteAllBytes(outputFile, output.ToArray());
         }
 
         /// <summary>

@@ -83,9 +83,11 @@ namespace Atalasoft.Pdf.TextExtract
             Letter last = null;
             foreach (Letter l in page.Letters)
             {
-                if (last != null && Math.Abs(l.StartBaseLine.Y - last.StartBaseLine.Y) > l.PointSize / 2)
+                // A gap from the last letter's end starts a new line when it is wide, else a word.
+                double gap = last == null ? 0 : Math.Sqrt(Math.Pow(l.StartBaseLine.X - last.EndBaseLine.X, 2) + Math.Pow(l.StartBaseLine.Y - last.EndBaseLine.Y, 2));
+                if (gap > l.PointSize * 1.5)
                     Add(sb, lineEnds ? Environment.NewLine : " ", RectangleF.Empty);
-                else if (last != null && l.StartBaseLine.X - last.EndBaseLine.X > l.PointSize / 4 && l.Value != " " && last.Value != " ")
+                else if (gap > l.PointSize / 4 && l.Value != " " && last.Value != " ")
                     Add(sb, " ", RectangleF.Empty);
                 var r = l.GlyphRectangle;
                 Add(sb, l.Value, new RectangleF((float)r.Left, (float)r.Bottom, (float)r.Width, (float)r.Height));
