@@ -118,7 +118,7 @@ namespace Atalasoft.Imaging
         }
 
         /// <summary>Frame of a System.Drawing image, with the pixel format it holds.</summary>
-        public static AtalaImage FromImage(Image img, int frame)
+        internal static AtalaImage FromImage(Image img, int frame)
         {
             if (frame > 0) img.SelectActiveFrame(FrameDimension.Page, frame);
             var bmp = new Bitmap(img.Width, img.Height, System.Drawing.Imaging.PixelFormat.Format32bppArgb);
@@ -202,7 +202,7 @@ namespace Atalasoft.Imaging
         public Graphics GetGraphics() { return Graphics.FromImage(_bitmap); }
 
         /// <summary>Changes every pixel through the function.</summary>
-        public void MapPixels(Func<Color, Color> map)
+        internal void MapPixels(Func<Color, Color> map)
         {
             var rect = new Rectangle(0, 0, Width, Height);
             BitmapData data = _bitmap.LockBits(rect, ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format32bppArgb);
@@ -214,7 +214,7 @@ namespace Atalasoft.Imaging
         }
 
         /// <summary>The pixels as 32bpp ARGB values, row by row.</summary>
-        public int[] GetPixels()
+        internal int[] GetPixels()
         {
             BitmapData data = _bitmap.LockBits(new Rectangle(0, 0, Width, Height), ImageLockMode.ReadOnly, System.Drawing.Imaging.PixelFormat.Format32bppArgb);
             var px = new int[Width * Height];
@@ -224,7 +224,7 @@ namespace Atalasoft.Imaging
         }
 
         /// <summary>A new image from a bitmap made from this one, in the given format.</summary>
-        public AtalaImage Derive(Bitmap bitmap, PixelFormat format) { return new AtalaImage(bitmap, format); }
+        internal AtalaImage Derive(Bitmap bitmap, PixelFormat format) { return new AtalaImage(bitmap, format); }
 
         public void Save(string fileName, ImageEncoder encoder, ProgressEventHandler progress)
         {
