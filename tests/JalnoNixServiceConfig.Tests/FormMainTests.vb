@@ -25,6 +25,7 @@ Public Class FormMainTests
         Registry.LocalMachine.DeleteSubKeyTree("SYSTEM\CurrentControlSet\Services\JalnoNixService", False)
         Registry.SetValue(SvcKey, "ImagePath", Path.Combine(dir, "JalnoNixService.exe"))
         Registry.SetValue(SvcKey, "DisplayRefreshRate", 1)
+        Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\JalnoNix\DefaultFolders", "Config", dir)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -49,7 +50,7 @@ Public Class FormMainTests
     End Sub
 
     ' Runs the action; each modal window it opens gets the next reply, and a window with no reply
-    ' left is closed and recorded as unexpected.
+    ' left is closed, with the windows under it, and recorded as unexpected.
     Private Sub Act(action As Action, ParamArray replies As Action(Of Form)())
         Dim pending As New Queue(Of Action(Of Form))(replies)
         Dim handled As New HashSet(Of Form)
@@ -74,6 +75,7 @@ Public Class FormMainTests
                    Dim text = CStr(dlg.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(dlg))
                    messages.Add(If(button = "unexpected", "unexpected: " & dlg.Text & " " & text, text))
                    dlg.Controls.OfType(Of Button).First(Function(b) button = "unexpected" OrElse b.Text = button).PerformClick()
+                   If button = "unexpected" Then Application.OpenForms.Cast(Of Form).Where(Function(g) g.Modal AndAlso g IsNot dlg).ToList().ForEach(Sub(g) g.Close())
                End Sub
     End Function
 
