@@ -44,6 +44,7 @@ namespace Atalasoft.Annotate
     public class AnnotationImage
     {
         public AnnotationImage(Bitmap bitmap) { Bitmap = bitmap; }
+        public AnnotationImage(string fileName) : this(new Bitmap(fileName)) { }
         public Bitmap Bitmap { get; private set; }
     }
 }

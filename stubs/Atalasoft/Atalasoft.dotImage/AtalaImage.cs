@@ -40,7 +40,7 @@ namespace Atalasoft.Imaging
             : base(path, mode, access, access == FileAccess.Read ? FileShare.ReadWrite | FileShare.Delete : FileShare.Read) { }
     }
 
-    public class ImageCollection : List<AtalaImage>
+    public class ImageCollection : List<AtalaImage>, IDisposable
     {
         public ImageCollection() { }
 
@@ -56,6 +56,11 @@ namespace Atalasoft.Imaging
         {
             int n = RegisteredDecoders.GetImageInfo(stream).FrameCount;
             for (int i = 0; i < n; i++) Add(new AtalaImage(stream, i, null));
+        }
+
+        public void Dispose()
+        {
+            ForEach(i => i.Dispose());
         }
     }
 

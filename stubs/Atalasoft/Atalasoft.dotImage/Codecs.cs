@@ -104,7 +104,7 @@ namespace Atalasoft.Imaging.Codec
     {
         public static readonly DecoderCollection Decoders = new DecoderCollection
         {
-            new JpegDecoder(), new PngDecoder(), new GifDecoder(), new BmpDecoder(), new Tiff.TiffDecoder(),
+            new JpegDecoder(), new PngDecoder(), new GifDecoder(), new BmpDecoder(), new TiffDecoder(),
         };
 
         /// <summary>The registered decoder of exactly that type; throws when none is.</summary>

@@ -39,23 +39,6 @@ namespace Atalasoft.Imaging.ImageProcessing
         protected abstract ImageResults PerformActualCommand(AtalaImage image);
     }
 
-    /// <summary>The commands one after the other.</summary>
-    public class CompositeCommand : ImageCommand
-    {
-        public List<ImageCommand> Commands { get; private set; } = new List<ImageCommand>();
-
-        protected override ImageResults PerformActualCommand(AtalaImage image)
-        {
-            AtalaImage current = image;
-            foreach (ImageCommand c in Commands)
-            {
-                c.ApplyToAnyPixelFormat |= ApplyToAnyPixelFormat;
-                current = c.Apply(current).Image;
-            }
-            return new ImageResults(current);
-        }
-    }
-
     public class ChangePixelFormatCommand : ImageCommand
     {
         private readonly PixelFormat _format;
@@ -83,6 +66,8 @@ namespace Atalasoft.Imaging.ImageProcessing
     public class ResampleCommand : ImageCommand
     {
         private readonly Size _size;
+        /// <summary>Without a size the callers work out the size from the resolution they want.</summary>
+        public ResampleCommand() { }
         public ResampleCommand(Size size) { _size = size; }
 
         protected override ImageResults PerformActualCommand(AtalaImage image)
@@ -96,6 +81,33 @@ namespace Atalasoft.Imaging.ImageProcessing
                     g.InterpolationMode = InterpolationMode.HighQualityBicubic;
                     g.DrawImage(src, 0, 0, _size.Width, _size.Height);
                 }
+                return new ImageResults(image.Derive(dst, image.PixelFormat));
+            }
+        }
+    }
+
+    /// <summary>The part of the image a command works on.</summary>
+    public class RegionOfInterest
+    {
+        public RegionOfInterest(Rectangle bounds) { Bounds = bounds; }
+        public Rectangle Bounds { get; private set; }
+    }
+
+    /// <summary>Cuts the rectangle out of the image.</summary>
+    public class CropCommand : ImageCommand
+    {
+        private readonly Rectangle _area;
+        public CropCommand(Rectangle area) { _area = area; }
+
+        protected override ImageResults PerformActualCommand(AtalaImage image)
+        {
+            using (Bitmap src = image.ToBitmap())
+            {
+                Rectangle r = Rectangle.Intersect(_area, new Rectangle(0, 0, src.Width, src.Height));
+                var dst = new Bitmap(r.Width, r.Height);
+                dst.SetResolution(src.HorizontalResolution, src.VerticalResolution);
+                using (Graphics g = Graphics.FromImage(dst))
+                    g.DrawImage(src, new Rectangle(0, 0, r.Width, r.Height), r, GraphicsUnit.Pixel);
                 return new ImageResults(image.Derive(dst, image.PixelFormat));
             }
         }
@@ -155,7 +167,7 @@ namespace Atalasoft.Imaging.ImageProcessing.Document
 {
     public class DocumentDespeckleCommand : PassThroughCommand { }
 
-    public enum AutoDeskewCropMode { CropToOriginalSize, ExpandToFit }
+    public enum AutoDeskewCropMode { CropToOriginalSize, Resize }
 
     public class AutoDeskewCommand : PassThroughCommand
     {
@@ -164,6 +176,13 @@ namespace Atalasoft.Imaging.ImageProcessing.Document
     }
 
     public class BorderRemovalCommand : PassThroughCommand { }
+
+    public class BlobRemovalCommand : PassThroughCommand
+    {
+        public Size MinObjectSize { get; set; }
+        public Size MaxObjectSize { get; set; }
+        public RegionOfInterest RegionOfInterest { get; set; }
+    }
 
     public class HolePunchRemovalCommand : PassThroughCommand
     {
@@ -175,6 +194,7 @@ namespace Atalasoft.Imaging.ImageProcessing.Document
     /// <summary>Makes a 1bpp image: dark pixels black, others white.</summary>
     public class BinarizeCommand : ImageCommand
     {
+        public BinarizeCommand() : this(BinarizeMethod.Fixed) { }
         public BinarizeCommand(BinarizeMethod method) { Method = method; }
         public BinarizeMethod Method { get; set; }
 

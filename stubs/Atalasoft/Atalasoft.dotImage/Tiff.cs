@@ -22,9 +22,28 @@ namespace Atalasoft.Imaging.Codec.Tiff
         public int JpegQuality { get; set; } = 80;
     }
 
+}
+
+namespace Atalasoft.Imaging.Codec
+{
     public class TiffDecoder : MultiFramedImageDecoder
     {
         public override bool IsValidFormat(Stream stream) { return StartsWith(stream, "II*\0") || StartsWith(stream, "MM\0*"); }
+
+        /// <summary>A numeric tag of a page (0-based), or null when the page has none.</summary>
+        public static Metadata.TiffTag GetTiffTag(int id, string fileName, int frameIndex)
+        {
+            using (var fs = File.OpenRead(fileName)) return GetTiffTag(id, fs, frameIndex);
+        }
+
+        public static Metadata.TiffTag GetTiffTag(int id, Stream stream, int frameIndex)
+        {
+            using (LibTiff t = Open(stream))
+            {
+                FieldValue[] v = t.SetDirectory((short)frameIndex) ? t.GetField((Tag)id) : null;
+                return v == null ? null : new Metadata.TiffTag((TiffTagID)id, (ushort)v[0].ToInt(), TiffTagDataType.Short);
+            }
+        }
 
         private static LibTiff Open(Stream stream)
         {
@@ -72,6 +91,10 @@ namespace Atalasoft.Imaging.Codec.Tiff
         }
     }
 
+}
+
+namespace Atalasoft.Imaging.Codec.Tiff
+{
     public class TiffEncoder : MultiFramedImageEncoder
     {
         public TiffCompression Compression { get; set; }

@@ -543,6 +543,15 @@ namespace Simple.ImageEdit {
     /// <summary>
     /// This always returns true. Problems are reported only through StatusMessage.
     /// </summary>
+    /// <summary>Repairs a PDF in place; the number of problems found (0 for a sound file).</summary>
+    public int FixOneFile(string fileName) {
+      string problems = FixPDF(fileName, fileName);
+      if (problems.StartsWith("FAILED!")) {
+        this.StatusMessage = string.Format("PDF Error {0} found in {1}", problems, fileName);
+        return 0;
+      }
+      return problems.Split(new[] { Environment.NewLine }, StringSplitOptions.RemoveEmptyEntries).Length;
+    }
     public bool FixPDF(string fileName) {
       string errmsg = FixPDF(fileName, fileName);
       if (!string.IsNullOrEmpty(errmsg)) {
