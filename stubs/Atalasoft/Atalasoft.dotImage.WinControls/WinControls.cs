@@ -1,6 +1,5 @@
-// Stand-in for Atalasoft DotImage's Windows Forms controls (not served): the thumbnail view as a
-// list of thumbnails (file, frame, text, tag, selection) on a plain control that paints nothing,
-// and the Windows Forms annotation viewer, which opens a page and its PDF annotation layer.
+// Stand-in for Atalasoft DotImage's Windows Forms annotation viewer (not served), which opens a
+// page and its PDF annotation layer and shows nothing. The thumbnail views are in ThumbnailView.cs.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -10,35 +9,6 @@ using System.Windows.Forms;
 using Atalasoft.Annotate;
 using Atalasoft.Annotate.Importers;
 using Atalasoft.Imaging;
-
-namespace Atalasoft.Imaging.WinControls
-{
-    public enum ThumbLoadMethod { WhenVisible, OnDemand }
-
-    public class Thumbnail
-    {
-        public Thumbnail(string filePath, int frameIndex, string text) { FilePath = filePath; FrameIndex = frameIndex; Text = text; }
-        public string FilePath { get; set; }
-        public int FrameIndex { get; set; }
-        public string Text { get; set; }
-        public object Tag { get; set; }
-        public bool Selected { get; set; }
-    }
-
-    public class ThumbnailCollection : List<Thumbnail>
-    {
-        public void Add(string filePath, int frameIndex, string text) { Add(new Thumbnail(filePath, frameIndex, text)); }
-    }
-
-    public class ThumbnailView : Control
-    {
-        public ThumbnailCollection Items { get; private set; } = new ThumbnailCollection();
-        public ThumbLoadMethod LoadMethod { get; set; }
-        public List<Thumbnail> SelectedItems { get { return Items.Where(t => t.Selected).ToList(); } }
-        public int[] SelectedIndices { get { return Enumerable.Range(0, Items.Count).Where(i => Items[i].Selected).ToArray(); } }
-        public void ClearSelection() { Items.ForEach(t => t.Selected = false); }
-    }
-}
 
 namespace Atalasoft.Annotate.UI
 {
