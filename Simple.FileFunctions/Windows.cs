@@ -154,3 +154,33 @@ namespace Simple.FileFunctions
         static extern int MAPISendMail(IntPtr session, IntPtr hwnd, MapiMessage message, int flags, int reserved);
     }
 }
+
+namespace Simple.FileFunctions
+{
+    public class MailAttachment
+    {
+        public MailAttachment(string filePath) { FilePath = filePath; }
+        public string FilePath { get; private set; }
+    }
+
+    /// <summary>A message shown in the MAPI client's send dialog.</summary>
+    public class MailMessage
+    {
+        private readonly string _subject, _body;
+        private readonly List<MailAttachment> _attachments;
+        private readonly List<string> _to;
+
+        public MailMessage(string subject, string body, List<MailAttachment> attachments, List<string> to)
+        {
+            _subject = subject;
+            _body = body;
+            _attachments = attachments ?? new List<MailAttachment>();
+            _to = to ?? new List<string>();
+        }
+
+        public bool ShowDialog()
+        {
+            return MAPIMail.EmailFies(_attachments.ConvertAll(a => a.FilePath).ToArray(), string.Join(";", _to), _subject, _body);
+        }
+    }
+}
