@@ -32,17 +32,17 @@ namespace Simple.ImageControls
         public AutofillDialog()
         {
             InitializeComponent();
-            if (Settings.Default.UpgradeRequired)
+            if (Properties.Settings.Default.UpgradeRequired)
             {
-                Settings.Default.Upgrade();
-                Settings.Default.UpgradeRequired = false;
-                Settings.Default.Save();
+                Properties.Settings.Default.Upgrade();
+                Properties.Settings.Default.UpgradeRequired = false;
+                Properties.Settings.Default.Save();
             }
 
-            this.Left = Settings.Default.AutofillLeft;
-            this.Top = Settings.Default.AutofillTop;
-            this.Width = Settings.Default.AutofillWidth;
-            this.Height = Settings.Default.AutofillHeight;
+            this.Left = Properties.Settings.Default.AutofillLeft;
+            this.Top = Properties.Settings.Default.AutofillTop;
+            this.Width = Properties.Settings.Default.AutofillWidth;
+            this.Height = Properties.Settings.Default.AutofillHeight;
         }
 
         public string Value1
@@ -227,11 +227,11 @@ namespace Simple.ImageControls
             }
             else
             {
-                Settings.Default.AutofillLeft = this.Left;
-                Settings.Default.AutofillTop = this.Top;
-                Settings.Default.AutofillWidth = this.Width;
-                Settings.Default.AutofillHeight = this.Height;
-                Settings.Default.Save();
+                Properties.Settings.Default.AutofillLeft = this.Left;
+                Properties.Settings.Default.AutofillTop = this.Top;
+                Properties.Settings.Default.AutofillWidth = this.Width;
+                Properties.Settings.Default.AutofillHeight = this.Height;
+                Properties.Settings.Default.Save();
             }
 
         }

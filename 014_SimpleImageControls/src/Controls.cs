@@ -35,7 +35,7 @@ namespace Simple.ImageControls
         /// Invalidates the control, then asks Windows whether any of that area is waiting to be
         /// repainted. Any exception counts as not visible.
         /// </summary>
-        public static bool IsControlVisibleToUser(Control control)
+        public static bool IsControlVisibleToUser(this Control control)
         {
             // http://stackoverflow.com/questions/329461/actual-visibility-of-control
 

@@ -28,6 +28,9 @@ namespace Simple.ImageControls
 
         private void listFiles_SelectionChanged(object sender, SelectionChangedEventArgs e)
         {
+            // The file picked in the list (or by NextFile/LastFile) is shown.
+            if (listFiles.SelectedItem != null)
+                bd.DisplayFile = listFiles.SelectedItem.ToString();
         }
 
         /// <summary>

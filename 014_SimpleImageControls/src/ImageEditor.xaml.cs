@@ -67,7 +67,7 @@ namespace Simple.ImageControls
 	
 	public partial class ImageEditor : UserControl, INotifyPropertyChanged
 	{
-		public static readonly DependencyProperty ImageProperty = DependencyPropertyStatics.Register<string>("ImageEdit", typeof(ImageEditor));
+		public static readonly DependencyProperty ImageProperty = DependencyPropertyStatics.Register<string>("Image", typeof(ImageEditor));
 
 		public static DependencyProperty PageNumberProperty = DependencyPropertyStatics.Register<int>("PageNumber", typeof(ImageEditor));
 		public static DependencyProperty ImageWidthProperty = DependencyPropertyStatics.Register<int>("ImageWidth", typeof(ImageEditor));
@@ -101,6 +101,11 @@ namespace Simple.ImageControls
 			thumbFolder.SetDataObject(bd);
 			thumbPage.SetDataObject(bd);
 			spProcess.SetDataObject(bd);
+			folderTree.SetDataObject(bd);
+			fileList.SetDataObject(bd);
+			Menu.OpenLayout += (s, e) => LoadLayout();
+			Menu.SaveLayout += (s, e) => SaveLayout();
+			Menu.DefaultLayout += (s, e) => ResetLayout();
 			Menu.SetDataObject(bd);
 
 			CommandBinding cmdCopy = new CommandBinding(ApplicationCommands.Copy, bd.CopyCommand, bd.CopyCommandEnabled);

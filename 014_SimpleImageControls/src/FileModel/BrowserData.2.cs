@@ -21,7 +21,6 @@ using System.Windows.Forms;
 using System.Drawing;
 using System.Diagnostics;
 using Simple.ControlLibrary;
-using Atalasoft.Imaging.AtalaUI;
 using Atalasoft.PdfDoc;
 using static Simple.FileFunctions.FileTypes;
 
@@ -395,14 +394,14 @@ namespace Simple.ImageControls.FileModel
                 // removing the last favourite does not clear what was saved before.
                 if ((FolderFavorites != null) && (FolderFavorites.Count > 0))
                 {
-                    if (Settings.Default.Favorites == null)
-                        Settings.Default.Favorites = new StringCollection();
+                    if (Properties.Settings.Default.Favorites == null)
+                        Properties.Settings.Default.Favorites = new StringCollection();
                     // The stored collection is rebuilt from scratch so its order matches the
                     // in-memory list.
-                    Settings.Default.Favorites.Clear();
+                    Properties.Settings.Default.Favorites.Clear();
                     foreach (string fav in FolderFavorites)
                     {
-                        Settings.Default.Favorites.Add(fav);
+                        Properties.Settings.Default.Favorites.Add(fav);
                     }
                 }
             }
@@ -412,12 +411,12 @@ namespace Simple.ImageControls.FileModel
             {
                 if ((SearchFavorites != null) && (SearchFavorites.Count > 0))
                 {
-                    if (Settings.Default.Searches == null)
-                        Settings.Default.Searches = new StringCollection();
-                    Settings.Default.Searches.Clear();
+                    if (Properties.Settings.Default.Searches == null)
+                        Properties.Settings.Default.Searches = new StringCollection();
+                    Properties.Settings.Default.Searches.Clear();
                     foreach (string fav in SearchFavorites)
                     {
-                        Settings.Default.Searches.Add(fav);
+                        Properties.Settings.Default.Searches.Add(fav);
                     }
                 }
             }
@@ -427,17 +426,17 @@ namespace Simple.ImageControls.FileModel
             // them being written.
             try
             {
-                Settings.Default.ThumbSizeFolder = ThumbSizeFolder;
-                Settings.Default.ThumbSizePage = ThumbSizePage;
+                Properties.Settings.Default.ThumbSizeFolder = ThumbSizeFolder;
+                Properties.Settings.Default.ThumbSizePage = ThumbSizePage;
                 // Zoom is stored as a float and the auto-zoom mode as its integer value.
-                Settings.Default.Zoom = (float)ataViewer.Zoom;
-                Settings.Default.ZoomMode = (int)ataViewer.AutoZoom;
-                Settings.Default.AnnotationLineColor = GetDrawingColor(LineColor);
-                Settings.Default.AnnotationFillColor = GetDrawingColor(FillColor);
-                Settings.Default.AnnotationFontSize = FontSize;
+                Properties.Settings.Default.Zoom = (float)ataViewer.Zoom;
+                Properties.Settings.Default.ZoomMode = (int)ataViewer.AutoZoom;
+                Properties.Settings.Default.AnnotationLineColor = GetDrawingColor(LineColor);
+                Properties.Settings.Default.AnnotationFillColor = GetDrawingColor(FillColor);
+                Properties.Settings.Default.AnnotationFontSize = FontSize;
                 // Save is only called here, so favourite changes reach disk only together with the
                 // view settings.
-                Settings.Default.Save();
+                Properties.Settings.Default.Save();
             }
             catch (Exception ex) { HandleErr(ex, true, "Save View Settings"); }
         }
@@ -446,9 +445,9 @@ namespace Simple.ImageControls.FileModel
         {
             try
             {
-                if ((Settings.Default.Favorites != null))
+                if ((Properties.Settings.Default.Favorites != null))
                 {
-                    foreach (string fav in Settings.Default.Favorites)
+                    foreach (string fav in Properties.Settings.Default.Favorites)
                     {
                         // FolderFavorites and SearchFavorites must already exist here; loaded
                         // entries are appended, not de-duplicated.
@@ -460,9 +459,9 @@ namespace Simple.ImageControls.FileModel
 
             try
             {
-                if ((Settings.Default.Searches != null))
+                if ((Properties.Settings.Default.Searches != null))
                 {
-                    foreach (string fav in Settings.Default.Searches)
+                    foreach (string fav in Properties.Settings.Default.Searches)
                     {
                         SearchFavorites.Add(fav);
                     }
@@ -472,13 +471,13 @@ namespace Simple.ImageControls.FileModel
 
             try
             {
-                ThumbSizeFolder = Settings.Default.ThumbSizeFolder;
-                ThumbSizePage = Settings.Default.ThumbSizePage;
+                ThumbSizeFolder = Properties.Settings.Default.ThumbSizeFolder;
+                ThumbSizePage = Properties.Settings.Default.ThumbSizePage;
                 // The auto-zoom mode is restored first; a fixed zoom is only applied when no auto
                 // mode is set and a positive value was stored.
-                ataViewer.AutoZoom = (Atalasoft.Imaging.Wpf.AutoZoomMode)Settings.Default.ZoomMode;
-                if ((ataViewer.AutoZoom == Atalasoft.Imaging.Wpf.AutoZoomMode.None) && (Settings.Default.Zoom > 0))
-                    ataViewer.Zoom = Settings.Default.Zoom;
+                ataViewer.AutoZoom = (Atalasoft.Imaging.Wpf.AutoZoomMode)Properties.Settings.Default.ZoomMode;
+                if ((ataViewer.AutoZoom == Atalasoft.Imaging.Wpf.AutoZoomMode.None) && (Properties.Settings.Default.Zoom > 0))
+                    ataViewer.Zoom = Properties.Settings.Default.Zoom;
                 // The backing field is set directly and the change raised by hand.
                 _PageZoom = ataViewer.Zoom;
                 NotifyPropertyChanged("PageZoom");
@@ -706,7 +705,7 @@ namespace Simple.ImageControls.FileModel
             }
         }
 
-        private void ClearImage(bool Save, bool ClearThumbs = true)
+        private void ClearImage(bool Save = true, bool ClearThumbs = true)
         {
             try
             {
@@ -761,7 +760,7 @@ namespace Simple.ImageControls.FileModel
             return false;
         }
 
-        private bool FileOrPageSelected(int minSelected, bool AllowAnyType = false)
+        private bool FileOrPageSelected(int minSelected = 1, bool AllowAnyType = false)
         {
             if ((ataThumbFolder != null) && (ataThumbPage != null) && !ProcessingInBackground)
             {
@@ -891,8 +890,8 @@ namespace Simple.ImageControls.FileModel
             {
                 _AutoFixPDF = value;
                 // Each change is written to the settings file at once.
-                Settings.Default.AutoFixPDF = _AutoFixPDF;
-                Settings.Default.Save();
+                Properties.Settings.Default.AutoFixPDF = _AutoFixPDF;
+                Properties.Settings.Default.Save();
             }
         }
 

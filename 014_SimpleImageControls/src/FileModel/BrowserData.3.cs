@@ -355,7 +355,7 @@ namespace Simple.ImageControls.FileModel
           /// Exports selected pages when in page mode with a stored selection, otherwise the
           /// selected files. Always restores the render resolution afterwards.
           /// </summary>
-          public void ExportSelectedFiles(string DestFile, bool Overwrite, bool RemoveOriginals)
+          public void ExportSelectedFiles(string DestFile, bool Overwrite, bool RemoveOriginals = false)
         {
             try
             {
@@ -415,7 +415,7 @@ namespace Simple.ImageControls.FileModel
         /// Image destinations (jpg, jpe, gif, png) are written directly; other types go through a
         /// temp file so they can be appended to or moved onto DestFile.
         /// </summary>
-        public void ExportSelectedPages(string DestFile, bool Overwrite, bool RemoveOriginals, PageSelection SelPages = null)
+        public void ExportSelectedPages(string DestFile, bool Overwrite, bool RemoveOriginals = false, PageSelection SelPages = null)
         {
             try
             {

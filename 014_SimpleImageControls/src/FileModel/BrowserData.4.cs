@@ -565,7 +565,7 @@ namespace Simple.ImageControls.FileModel
    /// total is fixed at 100 because the work reports no count of its own. Refresh is passed on to
    /// StopTimer.
    /// </summary>
-   public void ProcessSpawn(Action ProcessFunction, string ProcessName, bool Clear, bool Refresh = false)
+   public void ProcessSpawn(Action ProcessFunction, string ProcessName, bool Clear = false, bool Refresh = false)
    {
      if (Clear)
      {

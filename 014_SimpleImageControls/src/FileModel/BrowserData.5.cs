@@ -14,8 +14,6 @@ using Atalasoft.Annotate.Wpf;
 using Atalasoft.Annotate.Wpf.Pdf;
 using Atalasoft.Imaging.Codec;
 using Atalasoft.Imaging.Codec.Pdf;
-using Atalasoft.Imaging.DrawingFx;
-using Atalasoft.Imaging.ImageProcessing.TextRemoval;
 using Atalasoft.Imaging.WinControls;
 using Atalasoft.Utils.Geometry;
 using Simple.ControlLibrary;
@@ -559,9 +557,8 @@ namespace Simple.ImageControls.FileModel
                 foreach (string file in selFiles)
                 {
                     StatusMessage = "Saving Annotations to " + file;
-                    // Each file is both source and destination, so its annotations become part of
-                    // the file itself.
-                    annoEdit.BurnAnnotations(file, file);
+                    // The annotations are burned into the file itself.
+                    annoEdit.BurnAnnotations(file);
                 }
             },
                            "Burn Annotations", true, false);
@@ -815,6 +812,76 @@ namespace Simple.ImageControls.FileModel
                 };
             }
         }
+
+        /*****************************************************/
+        private void AddRectangleAnnotation()
+        {
+            _annotationChanged = true;
+            // An empty rectangle is used; the rectangle gets its size when it is drawn.
+            ataAnno.Annotations.CreateAnnotation(new WpfRectangleAnnotation(new Rect(0, 0, 0, 0),
+                                                                            new AnnotationBrush(Dialogs.DrawingColor(_FillColor)),
+                                                                            new AnnotationPen(Dialogs.DrawingColor(_LineColor), 1)));
+        }
+
+        public ICommand RectangleCommand => new SimpleCommand
+        {
+            CanExecuteDelegate = x => AnnotationEnabled(),
+            ExecuteDelegate = x => AddRectangleAnnotation()
+        };
+
+        /*****************************************************/
+        private void AddReferencedImage()
+        {
+            string fileName = Dialogs.OpenDialog(_DisplayFolder, "Images|*.jpg;*.png;*.tif", ".jpg");
+            // Unlike an embedded image, only the file name is kept in the annotation.
+            if (!string.IsNullOrEmpty(fileName))
+            {
+                _annotationChanged = true;
+                ataAnno.Annotations.CreateAnnotation(new WpfReferencedImageAnnotation(fileName, new Point(0, 0), null, new Point(0, 0)));
+            }
+        }
+
+        public ICommand ReferencedImageCommand => new SimpleCommand
+        {
+            CanExecuteDelegate = x => AnnotationEnabled(),
+            ExecuteDelegate = x => AddReferencedImage()
+        };
+
+        /*****************************************************/
+        private void AddRubberStamp()
+        {
+            _annotationChanged = true;
+            ataAnno.Annotations.CreateAnnotation(new WpfRubberStampAnnotation(_RubberStampText,
+                                                                              new AnnotationFont("Verdana", _FontSize),
+                                                                              new AnnotationBrush(Dialogs.DrawingColor(_LineColor)),
+                                                                              new Rect(0, 0, 0, 0), null,
+                                                                              new AnnotationPen(Dialogs.DrawingColor(_LineColor), 2)));
+        }
+
+        public ICommand RubberStampCommand => new SimpleCommand
+        {
+            CanExecuteDelegate = x => AnnotationEnabled(),
+            ExecuteDelegate = x => AddRubberStamp()
+        };
+
+        /*****************************************************/
+        private void AddText()
+        {
+            _annotationChanged = true;
+            WpfTextAnnotation anno = new WpfTextAnnotation("Text", new AnnotationFont("Verdana", _FontSize),
+                                                           new AnnotationBrush(Dialogs.DrawingColor(_LineColor)),
+                                                           new Rect(0, 0, 0, 0),
+                                                           new AnnotationBrush(Dialogs.DrawingColor(_FillColor)), null);
+            anno.CanEditMirrored = _mirroredTextEditing;
+            anno.CanEditRotated = _rotatedTextEditing;
+            ataAnno.Annotations.CreateAnnotation(anno);
+        }
+
+        public ICommand TextCommand => new SimpleCommand
+        {
+            CanExecuteDelegate = x => AnnotationEnabled(),
+            ExecuteDelegate = x => AddText()
+        };
 
         /*****************************************************/
         public void AddRectangles(string[] coordinates)

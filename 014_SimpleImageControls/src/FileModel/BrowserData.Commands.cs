@@ -20,7 +20,7 @@ namespace Simple.ImageControls.FileModel
     {
         #region CutCommand
 
-        public void CutCommand(object target, ExecutedRoutedEventArgs e)
+        public void CutCommand(object target = null, ExecutedRoutedEventArgs e = null)
         {
             _CutNotCopy = true;
             // Selected annotations take priority over selected pages, and pages over files. The
@@ -37,7 +37,7 @@ namespace Simple.ImageControls.FileModel
 
         #region PasteCommand
 
-        public void PasteCommand(object target, ExecutedRoutedEventArgs e)
+        public void PasteCommand(object target = null, ExecutedRoutedEventArgs e = null)
         {
             // Annotation paste takes priority, then pages this instance put on the clipboard, and
             // otherwise files are pasted into the current folder.
@@ -935,7 +935,7 @@ namespace Simple.ImageControls.FileModel
                     // highlights. Further typing does nothing until _newSearch is reset.
                     if (!_newSearch)
                     {
-                        if (_SearchText && this._DisplayFileType == FileTypes.DocFileTypes.ALL)
+                        if (_SearchText && this._DisplayFileType == FileTypes.DocFileTypes.PDF)
                             ataAnno.Annotations.Layers[0].Remove();  //remove the search highlights
 
                         _newSearch = true;                        
@@ -1112,7 +1112,7 @@ namespace Simple.ImageControls.FileModel
             {
                 return new SimpleCommand
                 {
-                    CanExecuteDelegate = x => this._DisplayFileType == FileTypes.DocFileTypes.ALL,
+                    CanExecuteDelegate = x => this._DisplayFileType == FileTypes.DocFileTypes.PDF,
                     ExecuteDelegate = x => 
                     { 
                         // The markup type is stored in a field that SearchHighlight's thread
@@ -1130,7 +1130,7 @@ namespace Simple.ImageControls.FileModel
             {
                 return new SimpleCommand
                 {
-                    CanExecuteDelegate = x => this._DisplayFileType == FileTypes.DocFileTypes.ALL,
+                    CanExecuteDelegate = x => this._DisplayFileType == FileTypes.DocFileTypes.PDF,
                     ExecuteDelegate = x => 
                     {
                         SearchHighlight(true);
@@ -1145,7 +1145,7 @@ namespace Simple.ImageControls.FileModel
             {
                 return new SimpleCommand
                 {
-                    CanExecuteDelegate = x => this._DisplayFileType == FileTypes.DocFileTypes.ALL,
+                    CanExecuteDelegate = x => this._DisplayFileType == FileTypes.DocFileTypes.PDF,
                     ExecuteDelegate = x => 
                     {
                         _PdfMarkup = PdfMarkupType.StrikeOut;
@@ -1161,7 +1161,7 @@ namespace Simple.ImageControls.FileModel
             {
                 return new SimpleCommand
                 {
-                    CanExecuteDelegate = x => this._DisplayFileType == FileTypes.DocFileTypes.ALL,
+                    CanExecuteDelegate = x => this._DisplayFileType == FileTypes.DocFileTypes.PDF,
                     ExecuteDelegate = x =>
                     {
                         _PdfMarkup = PdfMarkupType.Underline;

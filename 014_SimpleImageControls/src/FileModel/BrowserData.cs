@@ -12,15 +12,12 @@ using System.Windows;
 using System.Windows.Input;
 using System.Windows.Media;
 using System.Windows.Threading;
-using Xceed.Wpf.AvalonDock.Controls;
 
 using Atalasoft.Annotate.Wpf;
 using Atalasoft.Imaging;
 using Atalasoft.Imaging.Wpf;
 using Atalasoft.Imaging.WinControls;
 using Atalasoft.Imaging.ImageProcessing;
-using Atalasoft.Imaging.ImageProcessing.Drawing;
-using Atalasoft.Imaging.ImageProcessing.Transform;
 using Atalasoft.Annotate;
 using Atalasoft.Annotate.Pdf;
 
@@ -33,6 +30,9 @@ using Simple.ControlLibrary;
 
 namespace Simple.ImageControls.FileModel
 {
+	/// <summary>What changed in the file list when a process finished.</summary>
+	public enum FileListUpdateType { None, Files, Pages }
+
 	public partial class BrowserData : INotifyPropertyChanged
     {
 		#region Interface Implementation
@@ -319,7 +319,7 @@ namespace Simple.ImageControls.FileModel
 		public delegate void FinishEventHandler(String StatusMessage, FileListUpdateType Change);
 		public event FinishEventHandler FinishEvent;
 
-		public delegate void FileListUpdatedHandler(string folder);
+		public delegate void FileListUpdatedHandler();
 		public event FileListUpdatedHandler FileListUpdated;
 
 		public delegate void SelectionRectDrawnHandler();
@@ -328,10 +328,10 @@ namespace Simple.ImageControls.FileModel
 		public delegate void OCRClickHandler(string ClickText);
 		public event OCRClickHandler OCRClickDone;
 
-		public delegate void FileChangedHandler(string FilePath, string FileName);
+		public delegate void FileChangedHandler(string FilePath);
 		public event FileChangedHandler FileChanged;
 
-		public delegate void PageChangedHandler(int PageNumber, int PageCount);
+		public delegate void PageChangedHandler(int PageNumber);
 		public event PageChangedHandler PageChanged;
 
 
@@ -411,6 +411,12 @@ namespace Simple.ImageControls.FileModel
 				}
 		}
 
+		/// <summary>The PDF repairs run through the same file client as the annotation editor.</summary>
+		private FileClient pdfEdit
+		{
+			get { return annoEdit; }
+		}
+
 		public Simple.OCREdit.OCREditor imgOCR
 		{
 			get {
@@ -444,7 +450,7 @@ namespace Simple.ImageControls.FileModel
 		/// <summary>
 		/// The status always shows the message. A dialog appears only when warn is true.
 		/// </summary>
-		public void HandleErr(Exception ex, bool warn, string title="")
+		public void HandleErr(Exception ex, bool warn = false, string title="")
 		{
 			if (string.IsNullOrEmpty(title)) title = "Unexpected Error";
 			if (warn)
@@ -604,7 +610,7 @@ namespace Simple.ImageControls.FileModel
         /// <summary>
         /// Open the displayed file in the default application
         /// </summary>
-        public void OpenCommand(object target, ExecutedRoutedEventArgs e)
+        public void OpenCommand(object target = null, ExecutedRoutedEventArgs e = null)
         {
             OpenImageInDefaultApp(this._DisplayFile);
         }
@@ -710,7 +716,7 @@ namespace Simple.ImageControls.FileModel
 		/// <summary>
 		/// Delete selected files or pages and handle updates to display
 		/// </summary>
-		public void DeleteCommand(object target, ExecutedRoutedEventArgs e)
+		public void DeleteCommand(object target = null, ExecutedRoutedEventArgs e = null)
 		{
 			// The first argument selects files, so page mode deletes pages.
 			this.DeleteSelected(!this.OpOnPages, false, null);
@@ -1111,7 +1117,7 @@ namespace Simple.ImageControls.FileModel
 		/// <summary>
 		/// Copy command handles both pages and annotations
 		/// </summary>
-		public void CopyCommand(object target, ExecutedRoutedEventArgs e)
+		public void CopyCommand(object target = null, ExecutedRoutedEventArgs e = null)
 		{
 			// Order of precedence: drawn region, then selected annotations, then selected pages
 			// when operating on pages, else selected files. The cut flag is reset so an earlier

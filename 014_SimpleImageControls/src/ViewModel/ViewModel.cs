@@ -536,9 +536,8 @@ namespace Simple.ImageControls.ViewModel
         }
 
         /// <summary>
-        /// Group header stored under the key "Undo", the same key the Undo button uses. Whichever
-        /// of Oops or Undo is read first creates the shared entry, and the other getter then
-        /// returns that same object.
+        /// Group header labelled "Undo", stored under its own key so that it stays apart from the
+        /// Undo button.
         /// </summary>
         public static ControlData Oops
         {
@@ -546,13 +545,11 @@ namespace Simple.ImageControls.ViewModel
             {
                 lock (_lockObject)
                 {
-                    // Shared with Undo. This getter's GroupData is stored only if Oops is read
-                    // before Undo.
-                    String key = "Undo";
+                    String key = "Oops";
 
                     if (!_dataCollection.ContainsKey(key))
                     {
-                        var item = new GroupData(key)
+                        var item = new GroupData("Undo")
                         {
                             SmallImage = new Uri(_uriBase + "Images/Undo_16.png"),
                             LargeImage = new Uri(_uriBase + "Images/Undo_32.png"),                            
@@ -565,18 +562,12 @@ namespace Simple.ImageControls.ViewModel
             }
         }
 
-        /// <summary>
-        /// Stored under "Undo", the same key as Oops. If Oops was read first, this returns Oops's
-        /// GroupData instead of the button built below.
-        /// </summary>
         public static ControlData Undo
         {
             get
             {
                 lock (_lockObject)
                 {
-                    // Shared with Oops. The ButtonData below is stored only if this getter runs
-                    // first.
                     String key = "Undo";
 
                     if (!_dataCollection.ContainsKey(key))
