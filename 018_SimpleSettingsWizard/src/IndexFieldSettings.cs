@@ -1,11 +1,8 @@
 using Simple.ControlLibrary;
 using Simple.ControlLibrary.DatabaseControl;
 using Simple.ControlLibrary.Wizard.Models;
-using Simple.Drawing;
 using Simple.FileFunctions;
-using Simple.ScanControls.ScanControl;
 using Simple.Settings.Import;
-using Simple.SimpleOCR;
 using Simple.WizardControls;
 using System;
 using System.Collections.Generic;

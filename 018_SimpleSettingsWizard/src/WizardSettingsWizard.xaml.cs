@@ -7,7 +7,6 @@ using System.Windows.Controls;
 using System.Windows;
 
 using Simple.Settings;
-using Simple.Settings.Import.Models;
 using Simple.ImageControls;
 using Simple.ControlLibrary;
 using System.Windows.Interop;
