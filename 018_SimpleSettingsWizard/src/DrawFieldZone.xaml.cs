@@ -2,6 +2,7 @@ using System.ComponentModel;
 using System.Windows;
 using System.Linq.Expressions;
 using System.CodeDom.Compiler;
+using Simple.Settings.Import;
 
 namespace Simple.Settings.Wizard
 {
