@@ -571,6 +571,7 @@ namespace Simple.Settings.Wizard
             IndexField.OcrPagenum = dlg.PageNumber;
             // Keeps the image chosen in the dialog, so the next zone edit opens with it.
             SampleImage = dlg.ImageFile;
+            PropertyChanged.Notify(() => IndexField);
         }
 
         /// <summary>
@@ -659,6 +660,7 @@ namespace Simple.Settings.Wizard
                             // The chosen path is passed through InsertKeywordsForDefaultFolders,
                             // relative to the config file path, before it is stored.
                             IndexField.DictFile = Folders.InsertKeywordsForDefaultFolders(dictFile, WizardReferences.UserSettingsRef.ConfigFilePath);
+                            PropertyChanged.Notify(() => IndexField);
                         }
                     }
                 };

@@ -10,6 +10,11 @@ namespace Simple.Settings.Wizard
             InitializeComponent();
             Instructions.Text = "Job configuration is complete! Click 'Save As...' to save settings to a new file or 'Finish' to overwrite the current file.";
         }
+
+        private void SaveAs_Click(object sender, RoutedEventArgs e)
+        {
+            WizardReferences.UserSettingsRef.SaveConfigFile(WizardReferences.UserSettingsRef.ConfigFilePath, true);
+        }
     }
 
     internal class WizardCompleteVM : Simple.ControlLibrary.Wizard.Models.WizardStepViewModelBase<UserSettings>

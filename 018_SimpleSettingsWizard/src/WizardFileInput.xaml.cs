@@ -12,6 +12,14 @@ namespace Simple.Settings.Wizard
             InitializeComponent();
             Instructions.Text = "Select the folder that contains the files you want to process and set import properties.";
         }
+
+        private void Browse_Click(object sender, RoutedEventArgs e)
+        {
+            var settings = WizardReferences.UserSettingsRef;
+            string folder = Dialogs.BrowseFolder(Folders.ReplaceDefaultSpecialFolders(combo.Text, settings.ConfigFilePath), "Select the input folder");
+            if (Directory.Exists(folder))
+                combo.Text = Folders.InsertKeywordsForDefaultFolders(folder, settings.ConfigFilePath);
+        }
     }
 
     internal class WizardFileInputVM : Simple.ControlLibrary.Wizard.Models.WizardStepViewModelBase<UserSettings>

@@ -217,9 +217,8 @@ namespace Simple.Settings.Wizard
 
                 _OptionSelected = true;
 
-                // This compares the display name with the enum name "Full", so file types are
-                // enabled only when those two strings are equal.
-                if (option.DisplayName == WizardType.Full.ToString())
+                // File types are enabled for the Folder route only.
+                if (option.GetValue() == WizardType.Full)
                 {
                     BusinessObject.IsFileTypesEnabled = true;
                 }
