@@ -620,6 +620,7 @@ namespace Simple.ControlLibrary.DatabaseControl
 				try
 				{
 					item = ((KeyValuePair<string, List<string>>)e.AddedItems[0]);
+					Table = item.Key;
 
 					// An empty list means the columns were not loaded with the table list, so they
 					// are fetched now with the stored connection string.
