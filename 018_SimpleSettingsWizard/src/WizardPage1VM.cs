@@ -126,7 +126,8 @@ namespace Simple.Settings.Wizard
         }
 
         /// <summary>
-        /// Builds the option group. It is called lazily the first time WizardTypes is read.
+        /// Builds the option group. It is called lazily the first time WizardTypes is read, and
+        /// again once a job file is loaded.
         /// </summary>
         public void CreateOptions()
         {
@@ -180,6 +181,7 @@ namespace Simple.Settings.Wizard
                 _OptionSelected = false;
                 WizardTypes.RouteOptionViewModels[0].IsSelected = false;
             }
+            OnPropertyChanged("WizardTypes");
         }
 
         // Option selection changed

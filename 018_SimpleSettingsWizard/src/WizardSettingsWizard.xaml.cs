@@ -228,6 +228,8 @@ namespace Simple.Settings.Wizard
                     // The config file is opened only after the view and steps exist, so the loaded
                     // values reach an already built wizard.
                     model.BusinessObject.OpenConfigFile(ConfigFile);
+                    // The input type options are built again, now from the loaded job.
+                    wiz1.CreateOptions();
                 }
             }
             catch
