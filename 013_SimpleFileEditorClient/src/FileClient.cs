@@ -78,7 +78,6 @@ namespace Simple.FileEditor.Client
 
         public void New()
         {
-            New();
         }
 
         public Atalasoft.Imaging.Codec.ImageDecoder GetImageDecoder(string FilePath)
@@ -145,7 +144,7 @@ namespace Simple.FileEditor.Client
             return ExportSelectedFiles(ref x, DestFile, Overwrite, RemoveOriginals);
         }
 
-        private bool ExportSelectedFrames(Simple.ImageEdit.FileFramePair[] SourceFiles, string DestFile, bool Overwrite, bool RemoveOriginals)
+        private bool ExportSelectedFrames(Simple.FileEditor.FileFramePair[] SourceFiles, string DestFile, bool Overwrite, bool RemoveOriginals)
         {
             return fc.ExportSelectedFrames(SourceFiles, DestFile, Overwrite, RemoveOriginals);
         }

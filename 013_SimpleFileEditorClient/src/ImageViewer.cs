@@ -127,7 +127,7 @@ namespace Simple.FileEditor.Client
 
         #region 'Image Viewer Behavior'
 
-        private ImageEditor imgEdit;
+        private Simple.ImageControls.ImageEditor imgEdit;
         private ElementHost imgEditHost;
 
         /// <summary>
@@ -536,7 +536,7 @@ namespace Simple.FileEditor.Client
         private void InitializeComponent()
         {
             imgEditHost = new ElementHost();
-            imgEdit = new ImageEditor();
+            imgEdit = new Simple.ImageControls.ImageEditor();
             SuspendLayout();
             imgEditHost.Dock = DockStyle.Fill;
             imgEditHost.Location = new System.Drawing.Point(0, 0);

@@ -9,6 +9,7 @@ using Atalasoft.Imaging.Codec;
 using Atalasoft.Imaging.Codec.Pdf;
 using Atalasoft.Imaging.WinControls;
 using Atalasoft.Licensing;
+using Simple.ImageEdit;
 
 namespace Simple.FileEditor.Client
 {

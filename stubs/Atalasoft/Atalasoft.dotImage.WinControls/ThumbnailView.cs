@@ -166,7 +166,7 @@ namespace Atalasoft.Imaging.WinControls
         public Thumbnail[] Items { get; private set; }
     }
 
-    public class ThumbnailView : Control
+    public partial class ThumbnailView : Control
     {
         private const int Gap = 8;
         private Thumbnail _focused;
