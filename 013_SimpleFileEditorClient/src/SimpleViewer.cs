@@ -98,7 +98,7 @@ namespace Simple.FileEditor.Client
                     AtalaFileStream afs = new AtalaFileStream(_Image, FileMode.Open, FileAccess.Read);
                     // GetImageInfo reads from the stream, so it is rewound before Open, which must
                     // start at the beginning.
-                    _PageCount = _pdfd.GetImageInfo(afs).FrameCount;
+                    _PageCount = RegisteredDecoders.GetImageInfo(afs).FrameCount;
                     afs.Seek(0, SeekOrigin.Begin);
                     // The password must be on the decoder before Open, or an encrypted PDF cannot
                     // be decoded.

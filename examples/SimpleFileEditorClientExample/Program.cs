@@ -3,7 +3,7 @@
 //   pages FILE                       page count
 //   split FILE DEST                  one file a page, DEST_0001.ext ...
 //   merge DEST FILE...               the files joined into DEST (the sources stay)
-//   delete FILE PAGE...              pages deleted (1-based)
+//   delete FILE PAGE...              pages deleted (0-based)
 //   pdftotiff PDF DEST               a TIFF a page, DEST_0001.tif ...
 //   barcodes IMAGE TYPES [JOB.sic]   ReadBarcodes (with the job's settings when given)
 //   match EXPR TEXT | replace FIND REPL TEXT
