@@ -1,6 +1,7 @@
 // Stand-in for Atalasoft DotImage's Windows Forms image and annotation viewer (not served): a
-// scrolling control that opens a frame of an image file or stream and paints it at a zoom (fixed,
-// best fit or fit to width). Annotations, the magnifier and colour profiles hold no behaviour.
+// scrolling control that paints the frame it opens (from a stream here, from a file with its
+// annotation layer in WinControls.cs) at a zoom (fixed, best fit or fit to width). Annotations
+// are not drawn; the magnifier and colour profiles hold no behaviour.
 using System;
 using System.Drawing;
 using System.Drawing.Drawing2D;
