@@ -58,13 +58,6 @@ namespace Atalasoft.Annotate.UI
         public int RotationSnapInterval { get; set; }
         public int RotationSnapThreshold { get; set; }
 
-        /// <summary>Shows a frame of an image file.</summary>
-        public void Open(string fileName, int frame)
-        {
-            using (FileStream fs = new FileStream(fileName, FileMode.Open, FileAccess.Read))
-                Open(fs, frame);
-        }
-
         /// <summary>Shows a frame of an image stream, read by the registered decoders.</summary>
         public void Open(Stream stream, int frame)
         {

@@ -1,6 +1,6 @@
 // Stand-in for Atalasoft DotImage's image print document (not served): a PrintDocument that
-// prints one image a page, scaled into the page margins; the images come from a collection or,
-// page by page, from the GetImage event.
+// prints one image a page into the page margins (its own size, shrunk only, or fitted); the
+// images come from a collection or, page by page, from the GetImage event.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -8,7 +8,7 @@ using System.Drawing.Printing;
 
 namespace Atalasoft.Imaging.WinControls
 {
-    public enum PrintScaleMode { None, BestFit, FitToEdges }
+    public enum PrintScaleMode { None, FitToEdges, Flexible, BestFit }
 
     public class PrintImageEventArgs : EventArgs
     {
@@ -23,58 +23,57 @@ namespace Atalasoft.Imaging.WinControls
     public class ImagePrintDocument : PrintDocument
     {
         private readonly List<AtalaImage> _images = new List<AtalaImage>();
-        private int _index;
+        private int _next;
+
+        public ImagePrintDocument(ImageCollection images) { SetImagesFromImageCollection(images); }
 
         public ImagePrintDocument(AtalaImage image)
         {
             if (image != null) _images.Add(image);
         }
 
-        public PrintScaleMode ScaleMode { get; set; } = PrintScaleMode.BestFit;
+        public PrintScaleMode ScaleMode { get; set; }
 
-        /// <summary>Asks for the image of each page; without a handler the collection is printed.</summary>
+        /// <summary>Asks for the image of each page; without a handler the images given are printed.</summary>
         public event PrintImageEventHandler GetImage;
 
         public void SetImagesFromImageCollection(ImageCollection images)
         {
             _images.Clear();
-            foreach (AtalaImage img in images) _images.Add(img);
+            _images.AddRange(images);
         }
 
         protected override void OnBeginPrint(PrintEventArgs e)
         {
-            _index = 0;
+            _next = 0;
             base.OnBeginPrint(e);
         }
 
         protected override void OnPrintPage(PrintPageEventArgs e)
         {
-            AtalaImage image;
+            AtalaImage image = null;
             if (GetImage != null)
             {
-                var args = new PrintImageEventArgs(_index);
+                var args = new PrintImageEventArgs(_next++);
                 GetImage(this, args);
                 image = args.Image;
                 e.HasMorePages = args.HasMorePages;
             }
             else
             {
-                image = _index < _images.Count ? _images[_index] : null;
-                e.HasMorePages = _index < _images.Count - 1;
+                if (_next < _images.Count) image = _images[_next++];
+                e.HasMorePages = _next < _images.Count;
             }
-            _index++;
             if (image != null)
-                using (Bitmap bmp = image.ToBitmap())
-                    e.Graphics.DrawImage(bmp, Fit(bmp.Size, ScaleMode == PrintScaleMode.FitToEdges ? e.PageBounds : e.MarginBounds));
+                using (Bitmap b = image.ToBitmap())
+                {
+                    Rectangle m = e.MarginBounds;
+                    float w = b.Width * 100f / b.HorizontalResolution, h = b.Height * 100f / b.VerticalResolution;
+                    float scale = ScaleMode == PrintScaleMode.None ? 1 : Math.Min(m.Width / w, m.Height / h);
+                    if (ScaleMode == PrintScaleMode.Flexible) scale = Math.Min(1, scale);
+                    e.Graphics.DrawImage(b, m.Left, m.Top, w * scale, h * scale);
+                }
             base.OnPrintPage(e);
-        }
-
-        /// <summary>The image's rectangle in the page area: a pixel a hundredth of an inch, or scaled to fit.</summary>
-        private Rectangle Fit(Size size, Rectangle area)
-        {
-            if (ScaleMode == PrintScaleMode.None) return new Rectangle(area.Location, size);
-            double scale = Math.Min((double)area.Width / size.Width, (double)area.Height / size.Height);
-            return new Rectangle(area.X, area.Y, (int)(size.Width * scale), (int)(size.Height * scale));
         }
     }
 }

@@ -1,9 +1,9 @@
-// Stand-in for Atalasoft DotImage's Windows Forms thumbnail views, image printing and image
-// clipboard copy (not served). A thumbnail view is a control that keeps a list of file/frame
-// thumbnails, their selection in the order it was made, a grid layout for hit tests, dragging
-// of the selection (moved inside the view with AutoDragDrop), and a plain painting of each cell
-// (a frame and its text). The folder view lists the files of a folder that match its extension
-// filter.
+// Stand-in for Atalasoft DotImage's Windows Forms thumbnail views and image clipboard copy (not
+// served; image printing is in ImagePrintDocument.cs). A thumbnail view is a control that keeps a
+// list of file/frame thumbnails, their selection in the order it was made, a grid layout for hit
+// tests, dragging of the selection (moved inside the view with AutoDragDrop), and a plain
+// painting of each cell (a frame and its text). The folder view lists the files of a folder that
+// match its extension filter.
 using System;
 using System.Collections.ObjectModel;
 using System.Drawing;
@@ -105,19 +105,15 @@ namespace Atalasoft.Imaging.WinControls
             _view.Invalidate();
         }
 
-        /// <summary>Empties the view; the selection change is told once.</summary>
         protected override void ClearItems()
         {
-            bool hadSelection = _view.SelectedItems.Count > 0;
             foreach (Thumbnail t in ToArray())
             {
-                t.View = null;
                 t.Selected = false;
-                _view.SelectedItems.RemoveSelected(t);
+                t.View = null;
             }
             base.ClearItems();
-            if (hadSelection) _view.OnSelectionChanged(null, false);
-            else _view.Invalidate();
+            _view.Invalidate();
         }
     }
 
@@ -340,43 +336,6 @@ namespace Atalasoft.Imaging.WinControls
                     Items.Add(t);
                 }
             }
-        }
-    }
-}
-
-namespace Atalasoft.Imaging.WinControls
-{
-    public enum PrintScaleMode { None, FitToEdges, Flexible }
-
-    /// <summary>Prints the images one a page, each shrunk to the margins unless ScaleMode is None.</summary>
-    public class ImagePrintDocument : System.Drawing.Printing.PrintDocument
-    {
-        private readonly ImageCollection _images;
-        private int _next;
-
-        public ImagePrintDocument(ImageCollection images) { _images = images; }
-
-        public PrintScaleMode ScaleMode { get; set; }
-
-        protected override void OnBeginPrint(System.Drawing.Printing.PrintEventArgs e)
-        {
-            _next = 0;
-            base.OnBeginPrint(e);
-        }
-
-        protected override void OnPrintPage(System.Drawing.Printing.PrintPageEventArgs e)
-        {
-            if (_next < _images.Count)
-                using (Bitmap b = _images[_next++].ToBitmap())
-                {
-                    Rectangle m = e.MarginBounds;
-                    float w = b.Width * 100f / b.HorizontalResolution, h = b.Height * 100f / b.VerticalResolution;
-                    float scale = ScaleMode == PrintScaleMode.None ? 1 : Math.Min(m.Width / w, m.Height / h);
-                    if (ScaleMode == PrintScaleMode.Flexible) scale = Math.Min(1, scale);
-                    e.Graphics.DrawImage(b, m.Left, m.Top, w * scale, h * scale);
-                }
-            e.HasMorePages = _next < _images.Count;
-            base.OnPrintPage(e);
         }
     }
 }

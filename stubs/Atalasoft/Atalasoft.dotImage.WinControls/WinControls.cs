@@ -1,5 +1,5 @@
 // Stand-in for Atalasoft DotImage's Windows Forms annotation viewer (not served), which opens a
-// page and its PDF annotation layer and shows nothing. The thumbnail views are in ThumbnailView.cs.
+// page and its PDF annotation layer (annotations are not drawn). The thumbnail views are in ThumbnailView.cs.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -43,10 +43,9 @@ namespace Atalasoft.Annotate.UI
         public void Dispose() { }
     }
 
-    /// <summary>Opens a page and its annotation layer; it shows nothing.</summary>
-    public class AnnotateViewer
+    /// <summary>Opens a page and its annotation layer; the page is shown by AnnotateViewer.cs.</summary>
+    public partial class AnnotateViewer
     {
-        public AtalaImage Image { get; set; }
         public AnnotationController Annotations { get; private set; } = new AnnotationController();
 
         public void Open(string fileName, int frame)
