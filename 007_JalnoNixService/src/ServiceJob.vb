@@ -169,10 +169,10 @@ Public Class ServiceJob
                 If Not Me._boolJobFirstRun Then
                     UpdateCheckinTime()
                     dTimeDifference = Now.TimeOfDay.Subtract(_dateLastCheckin.TimeOfDay)
-                    If dTimeDifference.Minutes > Me._lngMintuesToRecycle Then
+                    If dTimeDifference.TotalMinutes > Me._lngMintuesToRecycle Then
                         'Need to restart
                     Else
-                        If dTimeDifference.Minutes > 1 Then
+                        If dTimeDifference.TotalMinutes > 1 Then
                             If ProcessIsRunning(_intPID) Then
                                 'Still running
                                 boolSkipRecycle = True

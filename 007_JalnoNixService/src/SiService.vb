@@ -69,7 +69,7 @@ Public Class SiService
 		'Lets set the pause between jobchecks
 		'Time elapsed before job check (in milliseconds)
 		Dim JobTimer As New System.Timers.Timer
-		AddHandler JobTimer.Elapsed, AddressOf JobCheckTimerElapsed
+		AddHandler JobTimer.Elapsed, Sub() JobCheckTimerElapsed()
 		'Check every 30 seconds
 		JobTimer.Interval = 30000
 		' AutoReset keeps the timer firing every 30 seconds, not just once.
@@ -130,7 +130,7 @@ Public Class SiService
 		Dim Ixws As System.ServiceProcess.ServiceBase
 		Dim intWaits As Integer = 0
 		Dim WaitPeriod As Integer = 5000
-		Ixws = New ServiceBase
+		Ixws = Me
 		For Each item As ServiceJob In myJobsCollection
 			'wait while the processes stop
 			While ProcessIsRunning(item.ProcessID) And intWaits < 30
