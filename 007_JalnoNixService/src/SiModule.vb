@@ -158,6 +158,7 @@ Module SiModule
         Dim keyOptions As RegistryKey = My.Computer.Registry.CurrentUser.CreateSubKey("Software\VB and VBA Program Settings\" & strOEM & "\" & JobName)
 
         keyOptions.SetValue("JobEnabled", JobEnabled.ToString)
+        keyOptions.Close() ' saved at once: the service may stop right after
 
     End Sub
     Public Sub JobCheck(ByVal ServiceName As String)
