@@ -115,19 +115,18 @@ Public Class ServiceTests
             Assert.Equal(If(Frequency = "Minutes", 3 * 60000.0, 3 * 3600000.0), CType(Member(Job, "JobTimer"), Timers.Timer).Interval)
             Return
         End If
-        Dim NextRun As DateTime
-        If Frequency = "Hourly" Then
+        Dim NextRun As DateTime = Now.Date.Add(Start.TimeOfDay)
+        If Frequency = "Hourly" AndAlso NextRun <= Now Then
+            ' Once today's start time has passed: the next hour at its minutes and seconds.
             NextRun = New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Start.Minute, Start.Second)
             If NextRun <= Now Then NextRun = NextRun.AddHours(1)
-        Else
-            NextRun = Now.Date.Add(Start.TimeOfDay)
-            Do While NextRun <= Now OrElse _
-                (Frequency = "Mon - Fri" AndAlso (NextRun.DayOfWeek = DayOfWeek.Saturday OrElse NextRun.DayOfWeek = DayOfWeek.Sunday)) OrElse _
-                (Frequency = "Weekly" AndAlso NextRun.DayOfWeek <> Start.DayOfWeek) OrElse _
-                (Frequency = "Monthly" AndAlso NextRun.Day <> 1)
-                NextRun = NextRun.AddDays(1)
-            Loop
         End If
+        Do While NextRun <= Now OrElse _
+            (Frequency = "Mon - Fri" AndAlso (NextRun.DayOfWeek = DayOfWeek.Saturday OrElse NextRun.DayOfWeek = DayOfWeek.Sunday)) OrElse _
+            (Frequency = "Weekly" AndAlso NextRun.DayOfWeek <> Start.DayOfWeek) OrElse _
+            (Frequency = "Monthly" AndAlso NextRun.Day <> 1)
+            NextRun = NextRun.AddDays(1)
+        Loop
         Dim Countdown As Double = CType(Member(Job, "JobStartCountdownTimer"), Timers.Timer).Interval
         Assert.InRange(Countdown, NextRun.Subtract(Now).TotalMilliseconds - 5000, NextRun.Subtract(Now).TotalMilliseconds + 5000)
     End Sub
