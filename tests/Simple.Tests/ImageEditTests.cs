@@ -154,6 +154,19 @@ public class ImageEditTests : IDisposable
     }
 
     [Fact]
+    public void ProcessingMostPagesKeepsTheOthersInPlace()
+    {
+        var fc = new FileClient();
+        string tif = Tiff("a.tif");
+        Assert.True(fc.AppendFiles(Tiff("b.tif"), tif));
+        fc.ProcessPages(new InvertCommand(), new[] { 0, 1, 2, 4, 5 }.Select(i => new FileFramePair(tif, i)).ToArray(), 100, 100);
+        Assert.Equal(new[] { 100, 110, 120, 100, 110, 120 }, Widths(tif));
+        Assert.Equal(new[] { true, true, true, false, true, true },
+            Enumerable.Range(0, 6).Select(i => new AtalaImage(tif, i).ToBitmap().GetPixel(5, 5).ToArgb() == Color.Black.ToArgb()));
+        Assert.Null(fc.LastException);
+    }
+
+    [Fact]
     public void ReadsPageTextAndFindsAWordWhereItStands()
     {
         var fc = new FileClient();

@@ -835,7 +835,9 @@ namespace Simple.ImageEdit {
           if (pages == null) this.CurrentProgress = this.CurrentProgress + pagecount;
         } else if (pages == null || pages.Length > pagecount * 0.75) {
           this.ProcessCommandOnPages(command, SourceFile, destFile, pages, resX, resY);
-          Files.Move(destFile, SourceFile, true, true, false);
+          // The sources give only the selected pages, so a partial selection is put back in place.
+          if (pages == null || pages.Length == pagecount) Files.Move(destFile, SourceFile, true, true, false);
+          else { ReplacePages(destFile, SourceFile, pages); Files.Delete(destFile, true, false, 2000); }
         } else {
           string tempFile = SourceFile.TempFileExt("RenraNix");
           // Only the extracted pages are processed. The temp files are then removed and the
