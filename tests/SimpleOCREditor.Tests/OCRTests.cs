@@ -2,6 +2,8 @@ using System;
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.IO;
+using System.Linq;
+using Atalasoft.Imaging;
 using PdfSharp.Pdf.IO;
 using Simple.OCREdit;
 using Xunit;
@@ -41,6 +43,31 @@ public class OCRTests
         Assert.True(File.Exists(Path.ChangeExtension(second, "txt")));
         Assert.False(File.Exists(second));
         Assert.Equal("Processing complete. 1 pages processed.", editor.StatusMessage);
+    }
+
+    [Fact]
+    public void OcrReadsPrintedWordsIntoTextPdfAndTheWordAtAPoint()
+    {
+        string img = Temp("words.png"), txt = Path.ChangeExtension(img, "txt"), pdf = Path.ChangeExtension(img, "pdf");
+        SizeF head, word;
+        using (var bmp = new Bitmap(800, 200))
+        using (var g = Graphics.FromImage(bmp))
+        using (var font = new Font(FontFamily.GenericSansSerif, 48, GraphicsUnit.Pixel))
+        {
+            g.Clear(Color.White);
+            g.DrawString("INVOICE 2041", font, Brushes.Black, 40, 60);
+            head = g.MeasureString("INVOICE ", font);
+            word = g.MeasureString("2041", font);
+            bmp.Save(img, ImageFormat.Png);
+        }
+        var editor = new OCREditor();
+        editor.OCRImages(new[] { img }, txt);
+        Assert.Equal("INVOICE 2041", File.ReadAllText(txt).Trim());
+        new OCRMatch().OCRImage(img, pdf);
+        using (var doc = UglyToad.PdfPig.PdfDocument.Open(pdf))
+            Assert.Equal("INVOICE 2041", string.Join(" ", doc.GetPage(1).GetWords().Select(w => w.Text)));
+        using (var image = new AtalaImage(img))
+            Assert.Equal("2041", editor.GetWordAtPoint((int)(40 + head.Width + word.Width / 2), (int)(60 + word.Height / 2), image));
     }
 
     [Fact]

@@ -1,15 +1,18 @@
-// Stand-in for Atalasoft's OCR engines and translators (an OCR engine is not rebuilt here): the
-// engine walks the images of a source and recognises no text; the translators write what it
-// found, the PDF translator each page image on its own PDF page (with PDFsharp), the text
-// translator the (empty) text of each page.
+// Stand-in for Atalasoft's OCR engines and translators: the engine walks the images of a source
+// and hands each to Debian's tesseract (tesseract-ocr, tesseract-ocr-eng), which gives its words
+// with their boxes and lines and a text-only PDF page; the translators write what it found, the
+// PDF translator each page image over tesseract's invisible text on its own PDF page (with
+// PDFsharp), the text translator the text of each page, a line of text a line.
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.Drawing.Imaging;
 using System.IO;
 using System.Linq;
 using Atalasoft.Imaging;
 using PdfSharp.Drawing;
 using PdfSharp.Pdf;
+using PdfSharp.Pdf.IO;
 
 namespace Atalasoft.Ocr
 {
@@ -17,13 +20,18 @@ namespace Atalasoft.Ocr
     {
         public string Text;
         public System.Drawing.Rectangle Bounds;
+        internal string Line;
     }
 
     public class OcrPage
     {
         public AtalaImage Image;
         public List<OcrWord> Words = new List<OcrWord>();
-        public string Text { get { return string.Join(" ", Words.Select(w => w.Text)); } }
+        internal byte[] TextPdf;
+        public string Text
+        {
+            get { return string.Join(Environment.NewLine, Words.GroupBy(w => w.Line).Select(l => string.Join(" ", l.Select(w => w.Text)))); }
+        }
     }
 
     public interface ITranslator
@@ -74,10 +82,41 @@ namespace Atalasoft.Ocr
                 p.Image.Dispose();
         }
 
-        /// <summary>The words found on an image: none, as this engine recognises nothing.</summary>
+        /// <summary>The words tesseract finds on the image (boxes in its pixels) and its text-only PDF page.</summary>
         public virtual OcrPage Recognize(AtalaImage image)
         {
-            return new OcrPage { Image = image };
+            var page = new OcrPage { Image = image };
+            string tmp = Path.GetTempFileName();
+            try
+            {
+                using (var bmp = image.ToBitmap())
+                    bmp.Save(tmp + ".png", ImageFormat.Png);
+                var psi = new ProcessStartInfo("tesseract", string.Format("\"{0}.png\" \"{0}\" --dpi {1} -l eng -c textonly_pdf=1 tsv pdf", tmp, (int)Math.Round(image.Resolution.X)))
+                { UseShellExecute = false, RedirectStandardError = true };
+                using (Process p = Process.Start(psi))
+                {
+                    string err = p.StandardError.ReadToEnd();
+                    p.WaitForExit();
+                    if (p.ExitCode != 0)
+                        throw new InvalidOperationException("tesseract: " + err);
+                }
+                // level page block par line word left top width height conf text
+                foreach (string[] f in File.ReadAllLines(tmp + ".tsv").Skip(1).Select(l => l.Split('\t')))
+                    if (f.Length == 12 && f[0] == "5" && f[11].Trim().Length > 0)
+                        page.Words.Add(new OcrWord
+                        {
+                            Text = f[11].Trim(),
+                            Bounds = new System.Drawing.Rectangle(int.Parse(f[6]), int.Parse(f[7]), int.Parse(f[8]), int.Parse(f[9])),
+                            Line = f[2] + "." + f[3] + "." + f[4]
+                        });
+                page.TextPdf = File.ReadAllBytes(tmp + ".pdf");
+            }
+            finally
+            {
+                foreach (string ext in new[] { "", ".png", ".tsv", ".pdf" })
+                    File.Delete(tmp + ext);
+            }
+            return page;
         }
     }
 
@@ -114,7 +153,7 @@ namespace Atalasoft.Ocr
             {
                 using (var bmp = p.Image.ToBitmap())
                 {
-                    PdfPage page = doc.AddPage();
+                    PdfPage page = doc.AddPage(PdfReader.Open(new MemoryStream(p.TextPdf), PdfDocumentOpenMode.Import).Pages[0]);
                     page.Width = XUnit.FromPoint(bmp.Width * 72.0 / bmp.HorizontalResolution);
                     page.Height = XUnit.FromPoint(bmp.Height * 72.0 / bmp.VerticalResolution);
                     if (OutputType != PdfTranslatorOutputType.ImageOnText)
@@ -123,7 +162,7 @@ namespace Atalasoft.Ocr
                     var ms = new MemoryStream();
                     bmp.Save(ms, jpeg ? ImageFormat.Jpeg : ImageFormat.Png);
                     ms.Position = 0;
-                    using (XGraphics g = XGraphics.FromPdfPage(page))
+                    using (XGraphics g = XGraphics.FromPdfPage(page, XGraphicsPdfPageOptions.Prepend))
                     using (XImage img = XImage.FromStream(ms))
                         g.DrawImage(img, 0, 0, page.Width.Point, page.Height.Point);
                 }
