@@ -134,6 +134,8 @@ public class ImageEditTests : IDisposable
         Assert.True(fc.ConvertMultiPage(Pdf("b.pdf", null, "one", "two", "three"), F("b.tif")));
         Assert.Equal(new[] { 200, 300, 400 }, Widths(F("b.tif")));
         Assert.Equal(PixelFormat.Pixel1bppIndexed, new AtalaImage(F("b.tif"), 2).PixelFormat);
+        using (Bitmap page = new AtalaImage(F("b.tif"), 0).ToBitmap())   // the text "one" is on the page
+            Assert.True(Enumerable.Range(0, page.Width * page.Height).Any(i => page.GetPixel(i % page.Width, i / page.Width).GetBrightness() < 0.5));
     }
 
     [Fact]

@@ -1,8 +1,8 @@
 // Stand-in for Atalasoft DotImage's codecs (not served): decoders and encoders registered by type.
 // JPEG/PNG/GIF/BMP go through System.Drawing, TIFF through BitMiracle.LibTiff.NET, PDF pages are
-// written with PDFsharp and read as blank pages of the page's size at the asked resolution (a
-// renderer is not rebuilt). The rare formats (PCX, TGA, WMF, EMF, PSD, WBMP, TLA, PCD, Office)
-// are known by name only: they recognise no file and write none.
+// written with PDFsharp and rendered by poppler's pdftoppm at the asked resolution. The rare
+// formats (PCX, TGA, WMF, EMF, PSD, WBMP, TLA, PCD, Office) are known by name only: they
+// recognise no file and write none.
 using System;
 using System.Collections.Generic;
 using System.Drawing;

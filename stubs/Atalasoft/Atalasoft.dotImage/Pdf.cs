@@ -1,7 +1,7 @@
 // Stand-in for Atalasoft DotImage's PDF codec and PDF document library (not served). Pages,
-// combining, re-saving, repair and form fields are done with PDFsharp 6.2.4. Rendering a page to
-// pixels is not rebuilt: the decoder gives a blank white page of the page's size at the asked
-// resolution. The encoder writes each image as one page.
+// combining, re-saving, repair and form fields are done with PDFsharp 6.2.4. The decoder renders a
+// page to pixels through poppler's pdftoppm (Debian's poppler-utils) at the page's size at the
+// asked resolution. The encoder writes each image as one page.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -48,13 +48,29 @@ namespace Atalasoft.Imaging.Codec.Pdf
 
         public override AtalaImage Read(Stream stream, ProgressEventHandler progress) { return Read(stream, 0, progress); }
 
-        /// <summary>The page as a blank white 24bpp image of its size at Resolution.</summary>
+        /// <summary>The page as shown, rendered by poppler's pdftoppm at Resolution (from a temp copy of the PDF).</summary>
         public override AtalaImage Read(Stream stream, int frameIndex, ProgressEventHandler progress)
         {
-            Size s = GetImageInfo(stream, frameIndex).Size;
-            var img = new AtalaImage(Math.Max(1, s.Width), Math.Max(1, s.Height), PixelFormat.Pixel24bppBgr, Color.White);
-            img.Resolution = new Dpi(Resolution, Resolution, ResolutionUnit.DotsPerInch);
-            return img;
+            string dir = Path.Combine(Path.GetTempPath(), "pdfpage-" + Guid.NewGuid().ToString("N")), pdf = Path.Combine(dir, "in.pdf");
+            Directory.CreateDirectory(dir);
+            try
+            {
+                using (MemoryStream ms = ImageDecoder.Copy(stream)) File.WriteAllBytes(pdf, ms.ToArray());
+                string args = string.Format("-r {0} -f {1} -l {1} -png -singlefile{2} \"{3}\" \"{4}\"", Resolution, frameIndex + 1,
+                    string.IsNullOrEmpty(Password) ? "" : " -upw \"" + Password + "\"", pdf, Path.Combine(dir, "page"));
+                var psi = new System.Diagnostics.ProcessStartInfo("pdftoppm", args) { UseShellExecute = false, RedirectStandardError = true };
+                using (var p = System.Diagnostics.Process.Start(psi))
+                {
+                    string err = p.StandardError.ReadToEnd();
+                    p.WaitForExit();
+                    if (p.ExitCode != 0) throw new CodecException("pdftoppm could not render page " + (frameIndex + 1) + ": " + err.Trim());
+                }
+                AtalaImage img;
+                using (var png = Image.FromFile(Path.Combine(dir, "page.png"))) img = AtalaImage.FromImage(png, 0);
+                img.Resolution = new Dpi(Resolution, Resolution, ResolutionUnit.DotsPerInch);
+                return img;
+            }
+            finally { Directory.Delete(dir, true); }
         }
     }
 
