@@ -93,6 +93,8 @@ namespace Simple.FileEditor.Client
             set
             {
                 _Image = value;
+                // Every new or cleared file starts again at the first page.
+                _PageNumber = 0;
                 if (_Image.Length > 0)
                 {
                     AtalaFileStream afs = new AtalaFileStream(_Image, FileMode.Open, FileAccess.Read);
@@ -112,8 +114,6 @@ namespace Simple.FileEditor.Client
                     ataThumbPage.Items.Clear();
                     ataAnno.Image = null;
                 }
-                // Every new or cleared file starts again at the first page.
-                _PageNumber = 0;
             }
         }
 

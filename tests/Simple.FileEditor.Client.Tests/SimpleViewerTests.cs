@@ -1,4 +1,5 @@
 using System;
+using System.Drawing;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -32,11 +33,21 @@ public class SimpleViewerTests
             v.PageNumber = 4;
             Assert.Equal(3, v.PageNumber);
             Assert.Equal(2, thumbs.SelectedItems.Single().FrameIndex);
+            // Each thumbnail draws its (white) page in its frame: on a grey view, white shows.
+            thumbs.BackColor = Color.DimGray;
+            using (var shot = new Bitmap(thumbs.Width, thumbs.Height))
+            {
+                thumbs.DrawToBitmap(shot, new Rectangle(Point.Empty, shot.Size));
+                Assert.True(Enumerable.Range(0, shot.Width * shot.Height).Count(i => shot.GetPixel(i % shot.Width, i / shot.Width).ToArgb() == -1) > 3000);
+            }
 
             v.PageZoom = 2;
             Assert.Equal(10, viewer.Controls.OfType<Atalasoft.Annotate.UI.AnnotateViewer>().Single().Zoom);
             v.ZoomWidth();
             Assert.NotEqual(2, v.PageZoom);
+
+            v.Image = Path.Combine(Data, "barcodes.png");   // one page after page 3 of 3
+            Assert.Single(thumbs.Items);
         }
     }
 }

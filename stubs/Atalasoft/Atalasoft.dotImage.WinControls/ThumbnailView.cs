@@ -1,9 +1,10 @@
 // Stand-in for Atalasoft DotImage's Windows Forms thumbnail views and image clipboard copy (not
 // served; image printing is in ImagePrintDocument.cs). A thumbnail view is a control that keeps a
 // list of file/frame thumbnails, their selection in the order it was made, a grid layout for hit
-// tests, dragging of the selection (moved inside the view with AutoDragDrop), and a plain
-// painting of each cell (a frame and its text). The folder view lists the files of a folder that
-// match its extension filter.
+// tests, dragging of the selection (moved inside the view with AutoDragDrop), and the painting
+// of each cell: its page image (the item's Image, else the file's frame read through the
+// registered decoders, so PDF pages too) scaled into the frame, with its text. The folder view
+// lists the files of a folder that match its extension filter.
 using System;
 using System.Collections.ObjectModel;
 using System.Drawing;
@@ -36,6 +37,7 @@ namespace Atalasoft.Imaging.WinControls
         public string ToolTipText { get; set; }
         public object Tag { get; set; }
         public AtalaImage Image { get; set; }
+        internal Bitmap Picture;
 
         public bool Selected
         {
@@ -72,6 +74,7 @@ namespace Atalasoft.Imaging.WinControls
         public void Update(Thumbnail item, AtalaImage image)
         {
             item.Image = image;
+            item.Picture = null;
             _view.Invalidate();
         }
 
@@ -79,7 +82,10 @@ namespace Atalasoft.Imaging.WinControls
         public void Reload()
         {
             foreach (Thumbnail t in this)
+            {
                 t.Image = null;
+                t.Picture = null;
+            }
             _view.Invalidate();
         }
 
@@ -304,11 +310,32 @@ namespace Atalasoft.Imaging.WinControls
             {
                 Rectangle r = CellBounds(i);
                 if (Items[i].Selected) e.Graphics.FillRectangle(SystemBrushes.Highlight, r);
+                var box = new Size(r.Width - 4, r.Height - Font.Height - 4);
+                Bitmap b = Picture(Items[i], box);
+                if (b != null) e.Graphics.DrawImage(b, r.X + 2 + (box.Width - b.Width) / 2, r.Y + 2 + (box.Height - b.Height) / 2, b.Width, b.Height);
                 e.Graphics.DrawRectangle(Pens.Gray, r);
                 TextRenderer.DrawText(e.Graphics, Items[i].Text, Font, r, ForeColor,
                     TextFormatFlags.Bottom | TextFormatFlags.HorizontalCenter);
             }
             base.OnPaint(e);
+        }
+
+        /// <summary>The item's page image scaled into the box, made once; null when the page can't be read.</summary>
+        private static Bitmap Picture(Thumbnail t, Size box)
+        {
+            if (t.Picture != null || box.Width < 1 || box.Height < 1) return t.Picture;
+            AtalaImage img = null;
+            try
+            {
+                img = t.Image ?? new AtalaImage(t.FilePath, t.FrameIndex);
+                double k = Math.Min((double)box.Width / img.Width, (double)box.Height / img.Height);
+                t.Picture = new Bitmap(Math.Max(1, (int)(img.Width * k)), Math.Max(1, (int)(img.Height * k)));
+                using (Bitmap full = img.ToBitmap())
+                using (Graphics g = Graphics.FromImage(t.Picture)) g.DrawImage(full, 0, 0, t.Picture.Width, t.Picture.Height);
+            }
+            catch (Exception) { }
+            finally { if (img != null && img != t.Image) img.Dispose(); }
+            return t.Picture;
         }
     }
 
