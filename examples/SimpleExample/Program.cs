@@ -22,6 +22,7 @@ static class Program
         reader.BarcodeCount = args.Length > 2 ? int.Parse(args[2]) : 1;
         reader.EnableBarX = args.Contains("barx");
         reader.RecognizeBarcodes();
+        if (reader.BarcodeResults == null) { Console.WriteLine("No barcodes read: image not found or no barcode type selected"); return; }
         foreach (BarcodeStats b in reader.BarcodeResults)
             Console.WriteLine("{0} {1} {2} checksum={3} at {4},{5} ({6})", b.Sequence, b.BarcodeType, b.Value, b.CheckSumOK, b.x, b.y, b.Engine);
         Console.WriteLine("Result: " + reader.GetResultString());
@@ -34,6 +35,7 @@ static class Program
         settings.OpenConfigFile(Path.GetFullPath(args[1]));
         var editor = new Simple.BarcodeEdit.BarcodeEditor(args[0], settings);
         editor.RecognizeBarcodes();
+        if (editor.BarcodeResults == null) { Console.WriteLine("No barcodes read: image not found or no barcode type selected"); return; }
         foreach (var b in editor.BarcodeResults)
             Console.WriteLine("{0} {1} {2} checksum={3} at {4},{5} {6}x{7}", b.Sequence, b.BarcodeType, b.Value, b.CheckSumOK, b.BoundsX, b.BoundsY, b.BoundsWidth, b.BoundsHeight);
         Console.WriteLine("Result: " + editor.GetResultString());

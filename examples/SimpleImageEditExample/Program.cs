@@ -29,7 +29,7 @@ static class Program
         {
             case "count": result = fc.GetPageCount(a[1]); break;
             case "append": result = fc.AppendFiles(a[1], a[2]); break;
-            case "split": result = string.Join(" ", fc.SplitFile(a[1], a[2])); break;
+            case "split": string[] parts = fc.SplitFile(a[1], a[2]); result = parts == null ? fc.LastException.Message : string.Join(" ", parts); break;
             case "merge": result = fc.MergeFile(a.Skip(2).ToArray(), a[1], false); break;
             case "insert": result = fc.InsertPages(a[1], a[2], int.Parse(a[3])); break;
             case "replace": result = fc.ReplacePages(a[1], a[2], Pages(a[3])); break;

@@ -21,6 +21,7 @@ static class Program
         else
             ok = editor.RotatePages(args[1], args[2], int.Parse(args[3]), args.Length > 4 ? int.Parse(args[4]) : 0);
         Console.WriteLine(ok ? "OK" : "Failed");
+        if (!ok) return 1;
         var doc = PdfReader.Open(args[2], PdfDocumentOpenMode.Import);
         for (int i = 0; i < doc.PageCount; i++)
             Console.WriteLine("Page {0}: rotate {1}, {2}", i + 1, doc.Pages[i].Rotate, doc.Pages[i].Width.Point);
