@@ -112,9 +112,12 @@ namespace Simple.ControlLibrary.Tests
             steps[0].ViewModel.SetRouteOptionGroup(new List<IRouteOption> { folder, scan });
             Provide(typeof(Page2), typeof(Page3), typeof(Page4));
             Assert.Equal(4, OnRoute.Count);
+            var notices = new List<string>();
+            wizard.PropertyChanged += (s, e) => notices.Add(e.PropertyName);
 
             folder.IsSelected = true;
             Assert.Equal(new[] { typeof(Page1), typeof(Page3), typeof(Page4) }, OnRoute);
+            Assert.Equal(new[] { "CurrentLinkedListStep", "IsOnLastStep" }, notices.Distinct());
             wizard.MoveNextCommand.Execute(null);
             Assert.Equal(typeof(Page3), Current);
 

@@ -19,6 +19,11 @@ namespace Simple.ControlLibrary.Wizard
         public LinkedListNode<CompleteStep<WizardBusinessObject>> CurrentLinkedListStep { get; set; }
 
         /// <summary>
+        /// Raised after every rebuild of the route, so the wizard can tell its view.
+        /// </summary>
+        public event EventHandler RouteChanged;
+
+        /// <summary>
         /// Every step starts on the route, in list order; the first one is current.
         /// </summary>
         public void ProvideSteps(List<CompleteStep<WizardBusinessObject>> steps)
@@ -84,6 +89,7 @@ namespace Simple.ControlLibrary.Wizard
                     else _route.AddBefore(node, step);
                 }
             }
+            RouteChanged?.Invoke(this, EventArgs.Empty);
         }
     }
 }

@@ -26,6 +26,8 @@ namespace Simple.ControlLibrary.Wizard.Models
         public WizardViewModel()
         {
             this._stepManager = new StepManager<WizardBusinessObject>();
+            // A rebuilt route keeps the current node, so the view hears of it through these notices.
+            this._stepManager.RouteChanged += (s, e) => { OnPropertyChanged("CurrentLinkedListStep"); OnPropertyChanged("IsOnLastStep"); };
             // This needs a public parameterless constructor on WizardBusinessObject; otherwise it
             // throws MissingMethodException.
             this._businessObject = Activator.CreateInstance<WizardBusinessObject>();

@@ -1,4 +1,5 @@
 using System;
+using System.ComponentModel;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Data;
@@ -20,6 +21,12 @@ namespace Simple.ControlLibrary.Wizard.Views
         {
             InitializeComponent();
             SetBinding(CurrentStepProperty, "CurrentLinkedListStep.Value");
+            // A rebuilt route keeps the current step, so the step list is refreshed on the notice.
+            DataContextChanged += (s, e) =>
+            {
+                if (e.NewValue is INotifyPropertyChanged model)
+                    model.PropertyChanged += (o, a) => { if (a.PropertyName == "CurrentLinkedListStep") StepList.Items.Refresh(); };
+            };
         }
 
         void ShowStep(IProvideViewType step)
