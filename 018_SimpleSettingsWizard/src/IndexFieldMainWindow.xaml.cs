@@ -13,9 +13,10 @@ namespace Simple.Settings.Wizard
     {
         /// <summary>
         /// Set by ExitWizard from the wizard's Canceled flag; read after the window closes to
-        /// decide whether to keep the edits.
+        /// decide whether to keep the edits. It starts true, so only Finish keeps them (closing
+        /// the window with its title-bar X cancels).
         /// </summary>
-        public bool IsCanceled { get; private set; }
+        public bool IsCanceled { get; private set; } = true;
         public Simple.ControlLibrary.Wizard.Models.WizardViewModel<IndexFieldSettings> wizModel;
 
         public IndexFieldMainWindow(IndexField indexField, Database databaseField)
