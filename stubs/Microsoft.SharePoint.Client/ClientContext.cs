@@ -37,6 +37,7 @@ namespace Microsoft.SharePoint.Client
         {
             var actions = PendingRequest.Actions;
             PendingRequest = new ClientRequest(url);
+            if (!Directory.Exists(MapPath(new Uri(url).AbsolutePath))) throw new WebException("Site Not Found: " + url);
             foreach (var action in actions) action();
         }
 
