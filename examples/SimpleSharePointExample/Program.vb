@@ -11,8 +11,12 @@ Module Program
         ElseIf args.Length > 4 Then
             Console.WriteLine("UploadAndSetData=" & sp.UploadAndSetData(args(2), args(3), args(4)))
         Else
-            sp.UploadFile(args(2), args(3))
-            Console.WriteLine("Uploaded " & args(3))
+            Try
+                sp.UploadFile(args(2), args(3))
+                Console.WriteLine("Uploaded " & args(3))
+            Catch ex As Exception
+                Console.WriteLine("UploadFile=" & ex.Message)
+            End Try
         End If
     End Sub
 End Module
