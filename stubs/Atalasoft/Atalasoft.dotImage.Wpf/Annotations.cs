@@ -1,6 +1,7 @@
 // Stand-in for Atalasoft DotImage's annotation objects (not served): pens, brushes, fonts and
-// the WPF annotation classes hold the values they are given; the annotations are kept in layers
-// but are not drawn (annotation rendering is a plain stand-in).
+// the WPF annotation classes hold the values they are given; the annotations are kept in layers,
+// which tell their viewer of each change, and turn to and from annotation data (rectangles,
+// ellipses, lines and text; other kinds are neither kept in files nor exported).
 using System;
 using System.Collections.ObjectModel;
 using System.Drawing;
@@ -69,15 +70,50 @@ namespace Atalasoft.Annotate.Wpf
             set { SetValue(OutlineProperty, value); }
         }
 
+        private bool _visible = true;
+
         public Rect Bounds { get; set; }
-        public bool IsVisible { get; set; } = true;
+        public bool IsVisible
+        {
+            get { return _visible; }
+            set { _visible = value; Layer?.Changed?.Invoke(); }
+        }
         public bool CanSelect { get; set; } = true;
         public AnnotationGripMode GripMode { get; set; }
 
-        /// <summary>The annotation's data: its place and size (a layer's data holds its items').</summary>
+        /// <summary>The annotation's data: kind, place, size, colours and text (a layer's data holds its items').</summary>
         public virtual object CreateDataSnapshot()
         {
-            return new AnnotationData { Location = new PointF((float)Bounds.X, (float)Bounds.Y), Size = new SizeF((float)Bounds.Width, (float)Bounds.Height) };
+            var text = this as WpfTextAnnotation;
+            var line = this as WpfLineAnnotation;
+            return new AnnotationData
+            {
+                Kind = line != null ? AnnotationKind.Line : text != null ? AnnotationKind.Text : this is WpfEllipseAnnotation ? AnnotationKind.Ellipse
+                    : this is WpfRectangleAnnotation ? AnnotationKind.Rectangle : AnnotationKind.None,
+                Location = line != null ? new PointF((float)line.Start.X, (float)line.Start.Y) : new PointF((float)Bounds.X, (float)Bounds.Y),
+                Size = line != null ? new SizeF((float)(line.End.X - line.Start.X), (float)(line.End.Y - line.Start.Y)) : new SizeF((float)Bounds.Width, (float)Bounds.Height),
+                Fill = Fill?.Color ?? Color.Empty,
+                Outline = Outline?.Color ?? Color.Empty,
+                OutlineWidth = Outline?.Width ?? 0,
+                Text = text?.Text,
+                FontName = text?.Font?.Name,
+                FontSize = text?.Font?.Size ?? 0,
+                FontColor = text?.FontBrush?.Color ?? Color.Empty
+            };
+        }
+
+        /// <summary>The annotation that data describes, its place, size and pen width times scale.</summary>
+        internal static WpfAnnotationUI FromData(AnnotationData a, double scale)
+        {
+            Point start = new Point(a.Location.X * scale, a.Location.Y * scale);
+            Point end = new Point((a.Location.X + a.Size.Width) * scale, (a.Location.Y + a.Size.Height) * scale);
+            var fill = a.Fill.A == 0 ? null : new AnnotationBrush(a.Fill);
+            var pen = a.Outline.A == 0 ? null : new AnnotationPen(a.Outline, (float)(a.OutlineWidth * scale));
+            if (a.Kind == AnnotationKind.Line) return new WpfLineAnnotation(start, end, pen);
+            if (a.Kind == AnnotationKind.Ellipse) return new WpfEllipseAnnotation(new Rect(start, end), fill, pen);
+            if (a.Kind != AnnotationKind.Text) return new WpfRectangleAnnotation(new Rect(start, end), fill, pen);
+            return new WpfTextAnnotation(a.Text, a.FontName == null ? null : new AnnotationFont(a.FontName, a.FontSize),
+                new AnnotationBrush(a.FontColor.A == 0 ? Color.Black : a.FontColor), new Rect(start, end), fill, pen);
         }
 
         /// <summary>Takes the annotation off its layer.</summary>
@@ -97,26 +133,43 @@ namespace Atalasoft.Annotate.Wpf
             item.Remove();
             item.Layer = _layer;
             base.InsertItem(index, item);
+            _layer.Changed?.Invoke();
         }
 
         protected override void RemoveItem(int index)
         {
             this[index].Layer = null;
             base.RemoveItem(index);
+            _layer.Changed?.Invoke();
         }
 
         protected override void ClearItems()
         {
             foreach (var item in this) item.Layer = null;
             base.ClearItems();
+            _layer.Changed?.Invoke();
         }
     }
 
-    /// <summary>A page's layer; Data holds the annotations read with the page (a PDF's own).</summary>
+    /// <summary>
+    /// A page's layer; Data holds the size of the annotations read with the page (a PDF's own),
+    /// Items those it shows. Changed is called when its items change (set by its controller).
+    /// </summary>
     public class WpfLayerAnnotation : WpfAnnotationUI
     {
-        public WpfLayerAnnotation() : this(new LayerData()) { }
-        public WpfLayerAnnotation(LayerData data) { Data = data; Items = new WpfAnnotationUICollection(this); }
+        internal Action Changed;
+
+        public WpfLayerAnnotation() : this(new LayerData(), 1) { }
+
+        /// <summary>A layer of the data's items, their places and sizes times scale.</summary>
+        internal WpfLayerAnnotation(LayerData data, double scale)
+        {
+            Data = (LayerData)data.Clone();
+            Data.Items.Clear();
+            Items = new WpfAnnotationUICollection(this);
+            foreach (AnnotationData a in data.Items) Items.Add(FromData(a, scale));
+        }
+
         public LayerData Data { get; private set; }
         public WpfAnnotationUICollection Items { get; private set; }
 
@@ -209,9 +262,14 @@ namespace Atalasoft.Annotate.Wpf
 
     public class WpfLineAnnotation : WpfAnnotationUI
     {
+        /// <summary>The line's end points; Bounds is the box around them.</summary>
+        internal Point Start, End;
+
         public WpfLineAnnotation(Point start, Point end, AnnotationPen outline)
         {
             Bounds = new Rect(start, end);
+            Start = start;
+            End = end;
             Outline = outline;
         }
     }

@@ -169,7 +169,10 @@ namespace Atalasoft.Imaging.Wpf
             _display.Height = _image.Height * _zoom;
         }
 
-        private Point ImagePoint(MouseEventArgs e)
+        /// <summary>The element that shows the page.</summary>
+        internal FrameworkElement Page { get { return _display; } }
+
+        internal Point ImagePoint(MouseEventArgs e)
         {
             Point p = e.GetPosition(_display);
             return new Point(p.X / _zoom, p.Y / _zoom);
