@@ -15,7 +15,8 @@ static class Program
         var editor = new PDFEditor();
         bool ok;
         if (args[0] == "extract")
-            ok = editor.ExtractPages(args[1], args[2], args[3]);
+            try { ok = editor.ExtractPages(args[1], args[2], args[3]); }
+            catch (Exception) { ok = false; } // ExtractPages reports any failure by throwing
         else if (args.Length > 5 && args[4] == "-i")
             ok = editor.RotatePages(args[1], args[2], int.Parse(args[3]), 0, args[5].Split(',').Select(int.Parse).ToArray());
         else
