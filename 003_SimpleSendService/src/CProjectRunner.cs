@@ -155,6 +155,7 @@ namespace SimpleSendService
             catch (Exception e)
             {
                 ExceptionProcessor.Process(e);
+                return;
             }
 
             // Keyed by full lock file path; a key present means this run created that lock and
@@ -294,6 +295,13 @@ namespace SimpleSendService
                     {
                         DebugLog.AddToLog("Caught error attempting to run transfer: " + lstTransfers[iTransfer].Name);
                         ExceptionProcessor.Process(err);
+                        foreach (CFileSet fileSet in lstFileSets)
+                        {
+                            foreach (CFileSet.CFileInfo fileInfo in fileSet.FileInfos)
+                            {
+                                m_TransferErrorFiles.Add(fileInfo.FullPath);
+                            }
+                        }
                     }
 
                 }

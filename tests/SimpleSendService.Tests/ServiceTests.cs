@@ -158,6 +158,19 @@ public class ServiceTests
     }
 
     [Fact]
+    public void FilesOfATransferThatThrowsAreNotRemoved()
+    {
+        string dir = NewDir("throws"), src = Path.Combine(dir, "in");
+        Directory.CreateDirectory(src);
+        File.WriteAllText(Path.Combine(src, "a.txt"), "a");
+        // A host name with a space makes the FTP transfer throw before it sends anything.
+        Run(Project(dir, FileSet("In", src, "<RemoveFiles>true</RemoveFiles>") +
+            "<FtpTransfer Name=\"Up\" Host=\"no such host\"><Item FileSet=\"In\" Destination=\"up\"/></FtpTransfer>"));
+
+        Assert.True(File.Exists(Path.Combine(src, "a.txt")));
+    }
+
+    [Fact]
     public void RunWaitsForAnothersLockThenTakesAndReleasesItsOwn()
     {
         string dir = NewDir("lock"), src = Path.Combine(dir, "in"), dest = Path.Combine(dir, "dest"), lockFile = Path.Combine(src, "SimpleSend.stop");
