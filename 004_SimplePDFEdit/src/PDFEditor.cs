@@ -43,6 +43,8 @@ namespace Simple.PDFEdit {
 
                 }
                 XCPro35_Defs.PXCp_WriteDocumentW(m_pdf, outNonExt, XCPro35_Defs.PXCp_CreationDisposition.PXCp_CreationDisposition_Overwrite, 0);
+                XCPro35_Defs.PXCp_Delete(m_pdf);
+                m_pdf = 0;
                 // overwrite output file with temp file
                 if (outNonExt != ToOutput)
                     FileFunctions.Files.Move(outNonExt, ToOutput, true, false, false);
@@ -54,6 +56,12 @@ namespace Simple.PDFEdit {
             }
 
             catch {
+            }
+            finally {
+                if (m_pdf != 0) {
+                    XCPro35_Defs.PXCp_Delete(m_pdf);
+                    m_pdf = 0;
+                }
             }
 
             return ret;
@@ -92,6 +100,7 @@ namespace Simple.PDFEdit {
         /// <returns>true : if okay</returns>
         public bool ExtractPages(string FileName, string ToOutput, string Pages) {
             bool ret = false;
+            int m_pdf_new = 0;
             try {
 
                 m_FileSize = XCPro35_Defs.GetFileSize(FileName);
@@ -107,7 +116,7 @@ namespace Simple.PDFEdit {
                 string strPagesToExtract = Pages;
                 int[] arrPagesToExtract = GetPagesArray(strPagesToExtract, m_PagesCount);
                 RemoveIdentity(ref arrPagesToExtract);
-                int retErr, m_pdf_new;
+                int retErr;
 
                 int nPages = arrPagesToExtract.Length;
 
@@ -126,18 +135,28 @@ namespace Simple.PDFEdit {
                 retErr = XCPro35_Defs.PXCp_InsertPagesTo(m_pdf, m_pdf_new,
                     RangeStruct,
                     (int)arrPagesToExtract.Length, 0);
+                if (retErr < 0)
+                    return false;
 
 
                 retErr = XCPro35_Defs.PXCp_WriteDocumentW(m_pdf_new, ToOutput, XCPro35_Defs.PXCp_CreationDisposition.PXCp_CreationDisposition_Overwrite, 0);
 
                 XCPro35_Defs.PXCp_Delete(m_pdf);
                 m_pdf = 0;
-                ret = true;
+                ret = retErr >= 0;
             }
             catch {
                 // Any failure is rethrown as a plain exception without the original one.
                 throw new System.Exception();
 
+            }
+            finally {
+                if (m_pdf_new != 0)
+                    XCPro35_Defs.PXCp_Delete(m_pdf_new);
+                if (m_pdf != 0) {
+                    XCPro35_Defs.PXCp_Delete(m_pdf);
+                    m_pdf = 0;
+                }
             }
 
 
@@ -152,13 +171,13 @@ namespace Simple.PDFEdit {
             string[] strArrPages = strPages.Split(',');
             foreach (string str in strArrPages) {
                 // Entries without a dash are single pages, clamped to the page count; an entry
-                // with no digits becomes 0.
+                // with no digits is skipped.
                 if (str.IndexOf('-') <= -1) {
                     newVal = DoIntFilter(str);
 
                     if (newVal > max_value)
                         newVal = max_value;
-                    vRetList.Add(newVal);
+                    if (newVal > 0) vRetList.Add(newVal);
 
                 }
                 else {

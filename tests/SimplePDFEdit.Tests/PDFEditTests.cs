@@ -46,6 +46,9 @@ public class PDFEditTests
         Assert.Equal(new[] { 100.0, 200.0, 300.0 }, doc.Pages.Cast<PdfSharp.Pdf.PdfPage>().Select(p => Math.Round(p.Width.Point)));
         Assert.True(new PDFEditor().ExtractPages(Three, outFile, "9-3,p3"));
         Assert.Equal(1, PdfReader.Open(outFile, PdfDocumentOpenMode.Import).PageCount);
+        // A trailing separator adds no page.
+        Assert.True(new PDFEditor().ExtractPages(Three, outFile, "2,"));
+        Assert.Equal(1, PdfReader.Open(outFile, PdfDocumentOpenMode.Import).PageCount);
         Assert.Throws<Exception>(() => new PDFEditor().ExtractPages(Temp("missing.pdf"), outFile, "1"));
     }
 
