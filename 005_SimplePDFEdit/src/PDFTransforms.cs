@@ -41,6 +41,8 @@ namespace Simple.PDFEdit
                 if (Angle >= 360) Angle -= 360;
                 XCPro35_Defs.PXCp_PageSetRotate(m_pdf, Pages, Angle);
                 XCPro35_Defs.PXCp_WriteDocumentW(m_pdf, TempFile, XCPro35_Defs.PXCp_CreationDisposition.PXCp_CreationDisposition_Overwrite, 0);
+                XCPro35_Defs.PXCp_Delete(m_pdf);
+                m_pdf = 0;
                 // This branch runs only when a temporary file was used, and the original is
                 // deleted first because File.Move fails if the target exists.
                 if (TempFile != ToOutput)
@@ -53,12 +55,17 @@ namespace Simple.PDFEdit
             catch
             {
             }
+            finally
+            {
+                if (m_pdf != 0) { XCPro35_Defs.PXCp_Delete(m_pdf); m_pdf = 0; }
+            }
             return retVal;
         }
 
         public bool ExtractPages(string FileName, string ToOutput, string Pages)
         {
             bool retVal = false;
+            int nPdfTarget = 0;
             try
             {
                 m_FileSize = XCPro35_Defs.GetFileSize(FileName);
@@ -70,7 +77,6 @@ namespace Simple.PDFEdit
                 int[] numPageList = GetPagesArray(strPageList, m_PagesCount);
                 RemoveIdentity(ref numPageList);
 
-                int nPdfTarget;
                 XCPro35_Defs.PXCp_Init(out nPdfTarget, XCPro35_Defs.g_RegKey, XCPro35_Defs.g_DevCode);
 
                 XCPro35_Defs.PXCp_CopyPageRange[] ranges = new XCPro35_Defs.PXCp_CopyPageRange[numPageList.Length];
@@ -94,13 +100,19 @@ namespace Simple.PDFEdit
                 Exception exc = new Exception();
                 throw exc;
             }
+            finally
+            {
+                if (nPdfTarget != 0) XCPro35_Defs.PXCp_Delete(nPdfTarget);
+                if (m_pdf != 0) { XCPro35_Defs.PXCp_Delete(m_pdf); m_pdf = 0; }
+            }
 
             return retVal;
         }
 
         /// <summary>
         /// Parses a list such as "1,3-5,2" into sorted page numbers, for example {1,2,3,4,5}.
-        /// Numbers above max_value are clamped to it, and unreadable parts become 0.
+        /// Numbers above max_value are clamped to it, unreadable single numbers are skipped, and
+        /// unreadable range parts become 0.
         /// </summary>
         private int[] GetPagesArray(string strPages , int max_value)
         {
@@ -132,7 +144,7 @@ namespace Simple.PDFEdit
                 {
                     pagenum = DoIntFilter(str);
                     if (pagenum > max_value) pagenum = max_value;
-                    arr.Add(pagenum);
+                    if (pagenum > 0) arr.Add(pagenum);
                 }
             }
             arr.Sort();

@@ -62,5 +62,7 @@ public class PDFEditTests
         Assert.Equal(new[] { 0, 0, 90 }, Rotations(file));
         Assert.True(t.ExtractPages(file, outFile, "2-3"));
         Assert.Equal(new[] { 0, 90 }, Rotations(outFile));
+        Assert.True(t.ExtractPages(file, outFile, "3,"));
+        Assert.Equal(new[] { 90 }, Rotations(outFile));
     }
 }
