@@ -242,6 +242,8 @@ namespace SimpleCoversheet
 
 			Rectangle r = GetNonWhitePixelRectangle(bmp, 
 				new Rectangle(0, 0, bmp.Width, bmp.Height));
+			g.Dispose();
+			bmp.Dispose();
 
 			if (exactMeasure)
 			{
@@ -289,7 +291,7 @@ namespace SimpleCoversheet
 				// locked memory.
 				int startCoordinateX = Math.Max(searchRectangle.X, 0);
 				int endCoordinateX = Math.Min(searchRectangle.Width + searchRectangle.X, bmp.Width);
-				int startCoordinateY = Math.Min(searchRectangle.Y, 0);
+				int startCoordinateY = Math.Max(searchRectangle.Y, 0);
 				int endCoordinateY = Math.Min(searchRectangle.Y + searchRectangle.Height, bmp.Height);
 
 				int minCoordinateX = -1;
@@ -305,17 +307,17 @@ namespace SimpleCoversheet
 				{
 					byte xch = whitePixelColor;
 
-					for (int y = 0; y < bmp.Height; y ++) 
+					for (int y = startCoordinateY; y < endCoordinateY; y ++) 
 					{
 						//since we use 24bpp bitmaps, and each memory cell corresponses to 
 						//a pixel info, we start from the BGR color finding the smallest number that
 						//indicates the biggest distance to white color
-						int bits = x * 3;
+						int bits = (x - searchRectangle.X) * 3;
 						// ANDing the three BGR bytes gives 255 only when all of them are 255, that
 						// is, only for a white pixel.
-						xch &= *(pPixel + y * bmpData.Stride + bits);
-						xch &= *(pPixel + y * bmpData.Stride + bits + 1);
-						xch &= *(pPixel + y * bmpData.Stride + bits + 2);
+						xch &= *(pPixel + (y - searchRectangle.Y) * bmpData.Stride + bits);
+						xch &= *(pPixel + (y - searchRectangle.Y) * bmpData.Stride + bits + 1);
+						xch &= *(pPixel + (y - searchRectangle.Y) * bmpData.Stride + bits + 2);
 
 						//if we find a pixel with non-white color, we need to track the top and bottom
 						//pixels because the non-white pixel we are tracking is not guaranted to be the
