@@ -45,7 +45,10 @@ public class BarcodeEditorTests
         Assert.Equal("ABC123|INV42|QR-7", editor.GetResultString());
         Assert.Equal(1, editor.GetMatchingField("INV42"));
         Assert.Equal(-1, editor.GetMatchingField("INV42"));
-        Assert.Equal("ABC123", new BarcodeEditor().GetFirstBarcode(Image));
+        var first = new BarcodeEditor();
+        Assert.Equal("ABC123", first.GetFirstBarcode(Image));
+        // A missing file after another one reads nothing, not the earlier image.
+        Assert.Equal("", first.GetFirstBarcode(Image + ".missing"));
     }
 
     [Fact]

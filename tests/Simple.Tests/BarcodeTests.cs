@@ -23,7 +23,9 @@ public class BarcodeTests
         reader = new BarcodeFunctions(Image) { BarcodeTypes = "QR Code" };
         reader.RecognizeBarcodes();
         Assert.Equal("QR-7", reader.GetResultString());
-        Assert.Equal("ABC123", new BarcodeFunctions().GetFirstBarcode(Image));
+        var first = new BarcodeFunctions();
+        Assert.Equal("ABC123", first.GetFirstBarcode(Image));
+        Assert.Equal("", first.GetFirstBarcode(Image + ".missing"));
     }
 
     [Fact]

@@ -456,6 +456,7 @@ namespace Simple.BarcodeEdit
         public string GetFirstBarcode(string ImageFile)
         {
             this.Image = ImageFile;
+            if (this.Image != ImageFile) return string.Empty;
             this.EnhancedAnalysis = true;
             // Unlike BarcodeTypes, this replaces the configured symbology set entirely, and
             // enhanced reading is turned on too. Both changes stay in effect for later

@@ -414,6 +414,7 @@ namespace Simple.BarcodeEditor
     public String GetFirstBarcode(string ImageFile)
     {
         this.Image = ImageFile;
+        if (this.Image != ImageFile) return String.Empty;
         this.EnhancedAnalysis = true;
         // This overwrites any symbologies chosen through BarcodeTypes, and EnhancedAnalysis stays
         // on after the call.
