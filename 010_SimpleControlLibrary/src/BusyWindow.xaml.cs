@@ -58,6 +58,11 @@ namespace Simple.ControlLibrary
             timer.Interval = 100;
             timer.Elapsed += new System.Timers.ElapsedEventHandler(t_Elapsed);
             timer.Start();
+            Closed += (s, e) =>
+            {
+                timer.Stop();
+                timer.Dispose();
+            };
         }
         private void t_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
         {
