@@ -44,7 +44,7 @@ namespace Simple.ControlLibrary.FolderBrowser.Interop
         /// <param name="ppKFId">When this method returns, contains an array of pointers to the known folder identifiers (as GUIDs).</param>
         /// <param name="pCount">When this method returns, contains the number of GUIDs returned in ppKFId.</param>
         [MethodImpl(MethodImplOptions.InternalCall)]
-        void GetFolderIds([Out] IntPtr ppKFId, [In, Out] ref uint pCount);
+        void GetFolderIds([Out] out IntPtr ppKFId, [In, Out] ref uint pCount);
 
         /// <summary>
         /// Returns a known folder object based on its KNOWNFOLDERID.
