@@ -39,9 +39,9 @@ namespace Simple.ControlLibrary
             }
             catch
             {
-                // The error is swallowed here, so a constructor can close the window before it is
-                // ever shown.
-                Close();
+                // The error is swallowed here; a window that is not yet shown closes once it loads.
+                if (IsLoaded) Close();
+                else Loaded += (s, e) => Close();
             }
         }
         public void Stop()
