@@ -333,6 +333,12 @@ namespace Simple.ImageControls
                 for (int rCol = _lastCol + 1; rCol < _ValuesTable.Columns.Count; rCol++)
                     _ValuesTable.Rows[0][rCol] = new BindableString("");
 
+                if (_lastCol == 0)
+                {
+                    _Value1 = e.AddedItems[0].ToString();
+                    _Value2 = string.Empty;
+                }
+
                 FilterCombo(_lastCol + 1, e.AddedItems[0].ToString());
             }
         }
