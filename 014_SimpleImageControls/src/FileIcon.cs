@@ -37,6 +37,10 @@ namespace Simple.ImageControls
         private const uint SHGFI_SMALLICON = 0x000000001;     // get small icon
         #endregion
 
+        [DllImport("user32.dll")]
+        [return: MarshalAs(UnmanagedType.Bool)]
+        private static extern bool DestroyIcon(IntPtr hIcon);
+
         [DllImport("shell32.dll")]
         private static extern IntPtr SHGetFileInfo(string pszPath,
                                                     uint dwFileAttributes,
@@ -52,7 +56,14 @@ namespace Simple.ImageControls
                 // The return value is ignored; a failed lookup leaves hIcon as zero, and
                 // FromHandle then throws, which the catch turns into null.
                 SHGetFileInfo(file, 0, ref shinfo, (uint)Marshal.SizeOf(shinfo), SHGFI_ICON);
-                return System.Drawing.Icon.FromHandle(shinfo.hIcon);
+                try
+                {
+                    return (Icon)System.Drawing.Icon.FromHandle(shinfo.hIcon).Clone();
+                }
+                finally
+                {
+                    if (shinfo.hIcon != IntPtr.Zero) DestroyIcon(shinfo.hIcon);
+                }
             }
             catch
             {
@@ -68,7 +79,14 @@ namespace Simple.ImageControls
                 // Adding SHGFI_SMALLICON to SHGFI_ICON asks for the small icon; plain SHGFI_ICON
                 // gives the large one.
                 SHGetFileInfo(file, 0, ref shinfo, (uint)Marshal.SizeOf(shinfo), SHGFI_ICON | SHGFI_SMALLICON);
-                return System.Drawing.Icon.FromHandle(shinfo.hIcon);
+                try
+                {
+                    return (Icon)System.Drawing.Icon.FromHandle(shinfo.hIcon).Clone();
+                }
+                finally
+                {
+                    if (shinfo.hIcon != IntPtr.Zero) DestroyIcon(shinfo.hIcon);
+                }
             }
             catch
             {
