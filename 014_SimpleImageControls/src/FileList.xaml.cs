@@ -111,7 +111,7 @@ namespace Simple.ImageControls
                 // type name. Any exception is swallowed.
                 string source = e.OriginalSource.ToString().ToLower();
                 if (!source.Contains("scroll") && !source.Contains("rectangle"))
-                    bd.OpenImageInDefaultApp(listFiles.SelectedItem.ToString());
+                    Open_Click(sender, e);
             }
             catch { }
         }
