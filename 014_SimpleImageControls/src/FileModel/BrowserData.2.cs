@@ -139,8 +139,8 @@ namespace Simple.ImageControls.FileModel
                     if ((_PageNumber != value) && !DisableUpdate && (PageCount >= value) && (value > 0) && !String.IsNullOrEmpty(_DisplayFile))
                     {
                         // DisableUpdate stays set while the page opens so that selecting a page
-                        // thumbnail below cannot re-enter this setter; it is only cleared on the
-                        // success path.
+                        // thumbnail below cannot re-enter this setter; it is cleared on success
+                        // and on an error.
                         DisableUpdate = true;
                         // Pending edits to the current page are saved before another page replaces
                         // it in the viewer.
@@ -179,7 +179,7 @@ namespace Simple.ImageControls.FileModel
                         NotifyPropertyChanged("PageNumber");
                     }
                 }
-                catch { PageNumber = _PageNumber; }
+                catch (Exception ex) { DisableUpdate = false; HandleErr(ex); PageNumber = _PageNumber; }
             }
         }
 
