@@ -468,12 +468,12 @@ namespace Simple.ImageControls.FileModel
 
                 // An existing destination without Overwrite gets the pages appended; otherwise the
                 // temp file replaces it.
-                if (File.Exists(DestFile) && !Overwrite && File.Exists(tempFile))
+                if (tempFile != DestFile && File.Exists(DestFile) && !Overwrite && File.Exists(tempFile))
                 {
                     annoEdit.AppendFiles(tempFile, DestFile);
                     Files.Delete(tempFile, true, false, 0);
                 }
-                else if (File.Exists(tempFile))
+                else if (tempFile != DestFile && File.Exists(tempFile))
                 {
                     Files.Move(tempFile, DestFile);
                 }
