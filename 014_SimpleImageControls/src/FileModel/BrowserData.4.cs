@@ -395,6 +395,16 @@ namespace Simple.ImageControls.FileModel
            StopTimer(@"OCR Convert", true);
            return;
          }
+         // This runs before any conversion, so OCR reads the selected file paths as they were taken
+         // at the start.
+         if (OCR)
+         {
+           StartTimer(selFiles.Length, 250, @"OCR");
+
+           imgOCR.OCRBatch(selFiles, @"txt", false);
+
+           StopTimer(@"OCR Convert", true);
+         }
          if (!String.IsNullOrEmpty(FileType))
          {
            StartTimer(selFiles.Count(), 200, @"Convert");
@@ -413,16 +423,6 @@ namespace Simple.ImageControls.FileModel
              annoEdit.SetColorConvertOption(0);
            }
            StopTimer(@"Convert", false);
-         }
-         // This runs after any conversion, so OCR reads the selected file paths as they were taken
-         // at the start.
-         if (OCR)
-         {
-           StartTimer(selFiles.Length, 250, @"OCR");
-
-           imgOCR.OCRBatch(selFiles, @"txt", false);
-
-           StopTimer(@"OCR Convert", true);
          }
        });
 
@@ -576,7 +576,14 @@ namespace Simple.ImageControls.FileModel
      {
        StartTimer(100, 200, ProcessName);
 
-       ProcessFunction();
+       try
+       {
+         ProcessFunction();
+       }
+       catch (Exception ex)
+       {
+         HandleErr(ex);
+       }
 
        StopTimer(ProcessName, Refresh);
      });
