@@ -476,17 +476,25 @@ namespace Simple.ImageControls.FileModel
                         // The image is cleared before the file is changed on the worker thread.
                         ClearImage(true, true);
                         StatusMessage = "Deleting All Annotations in " + Files.GetFileName(_DisplayFile);
+                        string OldFile = _DisplayFile;
                         Thread ee = new Thread(() =>
                         {
-                            annoEdit.DeleteAnnotations(_DisplayFile);
-                            ProgressDispatcher.BeginInvoke(new Action(() =>
+                            try
                             {
-                                StatusMessage = "Delete Annotations Complete";
-                                // The file is reloaded only when the page view was left empty and
-                                // the user did not cancel.
-                                if (ataThumbPage.Items.Count == 0 && !_CancelClicked)
-                                    RefreshFile();
-                            }));
+                                annoEdit.DeleteAnnotations(OldFile);
+                                ProgressDispatcher.BeginInvoke(new Action(() =>
+                                {
+                                    StatusMessage = "Delete Annotations Complete";
+                                    // The file is reloaded only when the page view was left empty and
+                                    // the user did not cancel.
+                                    if (ataThumbPage.Items.Count == 0 && !_CancelClicked)
+                                        RefreshFile();
+                                }));
+                            }
+                            catch (Exception ex)
+                            {
+                                ProgressDispatcher.BeginInvoke(new Action(() => HandleErr(ex, true, "Delete Annotations Error")));
+                            }
                         });
                         // The worker thread is set to STA apartment state before it starts, which
                         // is the only time this can be set.
