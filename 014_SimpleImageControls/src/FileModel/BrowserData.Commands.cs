@@ -146,10 +146,10 @@ namespace Simple.ImageControls.FileModel
                                     // beside it under a unique name.
                                     if (FileTypes.IsMultiPage(destName))
                                     {
-                                        annoEdit.AppendFiles(fileName, destName);
+                                        bool appended = annoEdit.AppendFiles(fileName, destName);
                                         // The source of a move is deleted only after its pages
                                         // have been appended to the target.
-                                        if (Move)
+                                        if (Move && appended)
                                             srcFileInfo.Delete();                                              
                                     }
                                     else
