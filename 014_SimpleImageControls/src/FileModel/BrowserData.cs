@@ -490,7 +490,7 @@ namespace Simple.ImageControls.FileModel
 				//OCR click and get text
 				if (_NativePDFPage)
 				{
-					if (this.OCRClickMode)
+					if (this.OCRClickMode || (sender == null))
 					{
 						// _PageNumber is 1-based and the PDF text lookup takes a 0-based page
 						// index, so page 1 is index 0.
@@ -623,7 +623,7 @@ namespace Simple.ImageControls.FileModel
 				// and the save prompt.
 				if ((target != null) || (e != null))
 				{
-		            if (ProcessingInBackground && Dialogs.MsgBoxYesNo("Please wait for processing to complete before closing the program. Failing to do so could result in loss of files! Are you sure?", "Processing in Progress"))
+		            if (ProcessingInBackground && !Dialogs.MsgBoxYesNo("Please wait for processing to complete before closing the program. Failing to do so could result in loss of files! Are you sure?", "Processing in Progress"))
 						return;
 					SavePrompt();
 				}
@@ -1109,8 +1109,8 @@ namespace Simple.ImageControls.FileModel
 		{
 			if (this.SelectionDrawn())
 			{
-				// Reuses the selection handler, which reads no sender or args, so nulls are
-				// passed.
+				// Reuses the selection handler; the null sender tells it to look up the text
+				// even outside OCR click mode.
 				ataAnno_SelectionChanged(null, null);
 			}
 		}
