@@ -306,9 +306,8 @@ namespace Simple.ImageControls
                     try
                     {
                         // This reads the folder from Tag. For the special root nodes, Tag holds
-                        // the display text rather than a path, so GetDirectories throws and the
-                        // catch leaves the node empty.
-                        foreach (string s in Directory.GetDirectories(item.Tag.ToString()))
+                        // the display text, which ReplaceMyFolders turns into the folder.
+                        foreach (string s in Directory.GetDirectories(Folders.ReplaceMyFolders(item.Tag.ToString())))
                         {
                             //skip system folders
                             if (ShowFolder(s))
@@ -354,7 +353,7 @@ namespace Simple.ImageControls
                     if (item.Parent is TreeView)
                         tvText = Folders.ReplaceMyFolders(item.Header.ToString());
                     else tvText = top.Header.ToString();
-                    if (tvText.Contains("\\")) //disk drive does not need delimiter;
+                    if (tvText.EndsWith("\\")) //disk drive does not need delimiter;
                         pathDelimiter = "";
                     SelectedImagePath = tvText + pathDelimiter + SelectedImagePath;
                     if (!item.Parent.GetType().Equals(typeof(TreeView)))
@@ -404,7 +403,7 @@ namespace Simple.ImageControls
                     if (item.Parent.GetType().Equals(typeof(TreeView)))
                         tvText = Folders.ReplaceMyFolders(item.Header.ToString());
                     else tvText = item.Header.ToString();
-                    if (tvText.Contains("\\")) //disk drive does not need delimiter;
+                    if (tvText.EndsWith("\\")) //disk drive does not need delimiter;
                         pathDelimiter = "";
                     s = tvText + pathDelimiter + s;
                     if (!item.Parent.GetType().Equals(typeof(TreeView)))
@@ -787,8 +786,12 @@ namespace Simple.ImageControls
             {
                 // The new folder is created under DisplayFolder, not under the right-clicked node.
                 // A null or empty name does nothing.
-                Directory.CreateDirectory(bd.DisplayFolder + @"\" + NewFolder);
-                RefreshFolder((TreeViewItem)this.foldersItem.SelectedItem);
+                try
+                {
+                    Directory.CreateDirectory(bd.DisplayFolder + @"\" + NewFolder);
+                    RefreshFolder((TreeViewItem)this.foldersItem.SelectedItem);
+                }
+                catch (Exception ex) { bd.HandleErr(ex, true, ""); }
             }
         }
 
@@ -835,7 +838,16 @@ namespace Simple.ImageControls
                         // not left on a folder that no longer exists. A root node has a TreeView
                         // parent, so the cast throws and the catch ends the command.
                         bd.DisplayFolder = GetNodePath((TreeViewItem)_target.Parent);
-                        Directory.Delete(DelFolder, true);
+                        try
+                        {
+                            Directory.Delete(DelFolder, true);
+                        }
+                        catch (Exception ex)
+                        {
+                            if (Directory.Exists(DelFolder))
+                                bd.DisplayFolder = DelFolder;
+                            bd.HandleErr(ex, true, "");
+                        }
                         RefreshFolder((TreeViewItem)_target.Parent);
                     }
                 }
