@@ -41,13 +41,16 @@ namespace Simple.ImageControls
 			}
 
 			var constantExpression = memberExpression.Expression as ConstantExpression;
+			var sender = constantExpression != null
+				? constantExpression.Value
+				: System.Linq.Expressions.Expression.Lambda(memberExpression.Expression).Compile().DynamicInvoke();
 			var propertyInfo = memberExpression.Member as System.Reflection.PropertyInfo;
 
 			// Each handler is invoked separately through DynamicInvoke with the same sender and
 			// arguments.
 			foreach (var @delegate in eventHandler.GetInvocationList())
 			{
-				@delegate.DynamicInvoke(constantExpression.Value, new PropertyChangedEventArgs(propertyInfo.Name));
+				@delegate.DynamicInvoke(sender, new PropertyChangedEventArgs(propertyInfo.Name));
 			}
 		}
 	}
