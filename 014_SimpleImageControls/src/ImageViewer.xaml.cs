@@ -36,7 +36,7 @@ namespace Simple.ImageControls
             ataAnno.ImageViewer.AutoZoom = AutoZoomMode.BestFit;
 
             // Also attached to the grid's PreviewMouseWheel, so one wheel notch can reach this
-            // handler twice.
+            // handler twice unless the preview call marks it handled, as a Ctrl zoom does.
             this.MouseWheel += new System.Windows.Input.MouseWheelEventHandler(ataAnno_MouseWheel);
         }
         public void SetDataObject(BrowserData fm)
@@ -93,6 +93,7 @@ namespace Simple.ImageControls
                 {
                     bd.PageZoom += 0.02;
                 }
+                e.Handled = true;
                 return;
             }
 
