@@ -356,7 +356,10 @@ namespace Simple.ImageControls
                     }
                 }
             }
-            catch { }
+            catch (Exception ex)
+            {
+                bd.StatusMessage = "Error: " + ex.Message;
+            }
         }
 
         private void CurrentThumbnails_DragDrop(object sender, System.Windows.Forms.DragEventArgs e)
