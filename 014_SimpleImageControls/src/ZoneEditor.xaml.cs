@@ -138,6 +138,7 @@ namespace Simple.ImageControls
                             this._Image = value;
                             this.SetValue(ImageProperty, value);
                             this.PageCount = RegisteredDecoders.GetImageInfo(this._Image).FrameCount;
+                            this.SetValue(PageNumberProperty, 0);
                             this.PageNumber = 1;
                             // This is read after PageNumber = 1, which opens the page into the
                             // viewer. The size is that of the shown page.
@@ -496,6 +497,7 @@ namespace Simple.ImageControls
             if (File.Exists(this._ScanFile))
             {
                 // Loading goes through the Image setter, so the scanned file opens at page 1.
+                this._Image = string.Empty;
                 this.Image = this._ScanFile;
             }
             else
