@@ -50,6 +50,11 @@ namespace Simple.ImageEdit
                 decoder = new PdfDecoder();
             }
 
+            if (decoder == null)
+            {
+                decoder = new PdfDecoder();
+            }
+
             // Unlike ReadPdfStrategy, annotations are rendered into the page image here.
             decoder.RenderSettings = new RenderSettings()
             {
@@ -122,7 +127,7 @@ namespace Simple.ImageEdit
                 return Resolution;
             }
 
-            using (Document doc = new Document(stream))
+            using (Document doc = new Document(stream, Password))
             {
                 Page pg = doc.Pages[frame];
                 // Only pages taller than twice AdjustedHeight are reduced. With the default 792
