@@ -37,6 +37,10 @@ namespace Simple.ImageEdit
                         var resultsResample = new ResampleCommand(makelarger).Apply(newImage);
                         // The resampled pixels take the target dpi but keep the source units.
                         resultsResample.Image.Resolution = rezo;
+                        if (newImage != image && newImage != resultsResample.Image)
+                        {
+                            newImage.Dispose();
+                        }
                         newImage = resultsResample.Image;
                     }
 
@@ -49,11 +53,15 @@ namespace Simple.ImageEdit
             {
                 try
                 {
-                    image = newImage;
+                    var source = newImage;
                     // Pixel formats the command does not support leave the image unchanged.
-                    if (command.IsPixelFormatSupported(image.PixelFormat))
+                    if (command.IsPixelFormatSupported(source.PixelFormat))
                     {
-                        newImage = command.Apply(image).Image;
+                        newImage = command.Apply(source).Image;
+                        if (source != image && source != newImage)
+                        {
+                            source.Dispose();
+                        }
                     }
                 }
                 catch (Exception e)
