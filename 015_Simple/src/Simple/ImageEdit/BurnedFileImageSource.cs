@@ -170,7 +170,9 @@ namespace Simple.ImageEdit
                 image.PixelFormat != PixelFormat.Pixel32bppBgra &&
                 image.PixelFormat != PixelFormat.Pixel32bppBgr)
             {
-                image = (new ChangePixelFormatCommand(PixelFormat.Pixel24bppBgr)).Apply(image).Image;
+                AtalaImage converted = (new ChangePixelFormatCommand(PixelFormat.Pixel24bppBgr)).Apply(image).Image;
+                if (converted != image) { image.Dispose(); }
+                image = converted;
             }
             return image;
         }
