@@ -51,9 +51,9 @@ namespace Simple.ImageEdit
                             ret.Image = AtaFunctions.ApplyCommand(command, ret.Image, ConvertToBW, _xres, _yres);
                             _nextPageToProcess++;
                         }
-                        else { return null; }
+                        else { ret.Image.Dispose(); return null; }
                     }
-                    else { return null; }
+                    else { ret.Image.Dispose(); return null; }
                 }
 
                 return ret;
