@@ -107,6 +107,7 @@ namespace Simple.ImageEdit
         protected override void LowLevelReset()
         {
             currentindex = 0;
+            _nextPageToProcess = 0;
         }
 
         protected override void LowLevelSkipNextImage()

@@ -101,6 +101,7 @@ namespace Simple.ImageEdit
         protected override void LowLevelReset()
         {
             currentindex = 0;
+            _nextPageToProcess = 0;
         }
 
         protected override void LowLevelSkipNextImage()
@@ -126,8 +127,8 @@ namespace Simple.ImageEdit
                 }
                 else
                 {
-                    // No stream and no cached count: fall back to the base TotalImages.
-                    return TotalImages;
+                    // No stream and no cached count: there are no images to count.
+                    return SourcePages;
                 }
             }
             catch
