@@ -258,8 +258,9 @@ namespace Simple.ImageEdit
                     MergeFile(fn, FileName, true);
                 }
             }
-            catch
+            catch (Exception anException)
             {
+                HandleErr(anException, true, "Delete Annotations");
             }
 
         }

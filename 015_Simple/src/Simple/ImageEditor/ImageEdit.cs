@@ -135,7 +135,7 @@ namespace Simple.ImageEditor {
                         LayerData ld = (LayerData)av.Annotations.CurrentLayer.CreateDataSnapshot();
 
                         pdf.OverwriteExistingAnnotations = true;
-                        pdf.ExportOver(fs, loc, AnnotationUnit.Point, r, ld, page);
+                        pdf.ExportOver(fs, loc, AnnotationUnit.Pixel, r, ld, page);
                     }
                 }
             } catch (InvalidOperationException) {
@@ -244,11 +244,13 @@ namespace Simple.ImageEditor {
                     File.Delete(FileName);
                     fc.MergeFile(tempFiles, FileName, true);
                 }
-            } catch { }
+            } catch (Exception ex) {
+                HandleErr(ex, true, "Delete Annotations");
+            }
         }
 
         public bool BurnAnnotations(string FileName) {
-            bool retVal = true;
+            bool retVal = false;
             try {
                 Simple.FileFunctions.Files.WaitForFileInUse(FileName);
                 _ataTemp = null;
@@ -282,8 +284,8 @@ namespace Simple.ImageEditor {
                     File.Delete(FileName);
                     fc.MergeFile(tempFiles, FileName, true);
                 }
-                // retVal starts as true and is never set to false, so failures are swallowed and
-                // still return true.
+                // retVal starts as false and is set to true only when the burn completes, so
+                // failures return false.
                 retVal = true;
             } catch { }
             return retVal;
