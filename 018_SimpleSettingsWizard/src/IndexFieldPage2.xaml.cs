@@ -216,8 +216,10 @@ namespace Simple.Settings.Wizard
                     }
                     else if(this.BusinessObject.MatchType == MatchingType.None)
                     {
-                        // None drops both follow-up steps and clears DictFile, but leaves
-                        // UsePattern, UseDictionary and Template as they were.
+                        // None drops both follow-up steps, clears DictFile and both matching
+                        // flags, but leaves Template as it was.
+                        this.BusinessObject.IndexField.UsePattern = false;
+                        this.BusinessObject.IndexField.UseDictionary = false;
                         this.BusinessObject.WizModel.RemoveStep(typeof(IndexFieldTemplate));
                         this.BusinessObject.WizModel.RemoveStep(typeof(IndexFieldDict));
                         this.BusinessObject.IndexField.DictFile = "";
