@@ -57,7 +57,9 @@ namespace Simple.Settings.Wizard
                     // The prefix is added only once, so setting true twice leaves the template
                     // unchanged.
                     if (!this.BusinessObject.IndexField.Template.StartsWith("---") && !this.BusinessObject.IndexField.Template.StartsWith("^^^---"))
-                        this.BusinessObject.IndexField.Template = "---" + this.BusinessObject.IndexField.Template;
+                        this.BusinessObject.IndexField.Template = this.BusinessObject.IndexField.Template.StartsWith("^^^")
+                            ? "^^^---" + this.BusinessObject.IndexField.Template.Substring(3)
+                            : "---" + this.BusinessObject.IndexField.Template;
                 }
                 else
                 {
