@@ -74,7 +74,22 @@ namespace SimpleCoverSheetShared
 
         public byte[] Decrypt( byte[] encryptedData )
         {
-            return m_encoding.GetBytes( DecryptInternal( encryptedData ) );
+            RijndaelManaged rm = new RijndaelManaged();
+
+            using ( ICryptoTransform decryptor = rm.CreateDecryptor( m_key, m_IV ) )
+            {
+                using ( MemoryStream memoryStream = new MemoryStream( encryptedData ) )
+                {
+                    using ( CryptoStream cryptoStream = new CryptoStream( memoryStream, decryptor, CryptoStreamMode.Read ) )
+                    {
+                        using ( MemoryStream outputStream = new MemoryStream() )
+                        {
+                            cryptoStream.CopyTo( outputStream );
+                            return outputStream.ToArray();
+                        }
+                    }
+                }
+            }
         }
 
         private string DecryptInternal( byte[] encrypedData )
