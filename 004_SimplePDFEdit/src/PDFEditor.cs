@@ -16,12 +16,12 @@ namespace Simple.PDFEdit {
         /// <returns>true : if okay</returns>
         public bool RotatePages(string FileName, string ToOutput, int Angle, int Page, int[] Pages = null) {
             bool ret = false;
-            string outNonExt;
+            string writeTarget;
             // Writing to the file being read goes through a temporary file, which is then moved
             // onto the output.
             if (FileName == ToOutput)
-                outNonExt = FileFunctions.Files.TempFileExt(FileFunctions.FileTypes.GetFileExtension(ToOutput), "Example Vendor");
-            else outNonExt = ToOutput;
+                writeTarget = FileFunctions.Files.TempFileExt(FileFunctions.FileTypes.GetFileExtension(ToOutput), "Example Vendor");
+            else writeTarget = ToOutput;
             try {
                 // new instance
                 XCPro35_Defs.PXCp_Init(out m_pdf, XCPro35_Defs.g_RegKey, XCPro35_Defs.g_DevCode);
@@ -31,23 +31,23 @@ namespace Simple.PDFEdit {
                 // Pages holds 0-based indices, unlike Page, which is 1-based.
                 if (Pages != null) {
                     foreach (int I in Pages)
-                        RotateImage(m_pdf, I, Angle);
+                        RotatePage(m_pdf, I, Angle);
                 }
                 else {
                     // A Page of zero or less rotates every page.
                     if (Page <= 0) {
                         for (int I = 0; I < m_PagesCount; I++)
-                            RotateImage(m_pdf, I, Angle);
+                            RotatePage(m_pdf, I, Angle);
                     }
-                    else RotateImage(m_pdf, Page - 1, Angle);
+                    else RotatePage(m_pdf, Page - 1, Angle);
 
                 }
-                XCPro35_Defs.PXCp_WriteDocumentW(m_pdf, outNonExt, XCPro35_Defs.PXCp_CreationDisposition.PXCp_CreationDisposition_Overwrite, 0);
+                XCPro35_Defs.PXCp_WriteDocumentW(m_pdf, writeTarget, XCPro35_Defs.PXCp_CreationDisposition.PXCp_CreationDisposition_Overwrite, 0);
                 XCPro35_Defs.PXCp_Delete(m_pdf);
                 m_pdf = 0;
                 // overwrite output file with temp file
-                if (outNonExt != ToOutput)
-                    FileFunctions.Files.Move(outNonExt, ToOutput, true, false, false);
+                if (writeTarget != ToOutput)
+                    FileFunctions.Files.Move(writeTarget, ToOutput, true, false, false);
 
 
                 // Results returned by the SDK calls are not checked, so true means only that
@@ -72,15 +72,15 @@ namespace Simple.PDFEdit {
         /// a page at 270 gives 0. Negative sums are passed on unchanged. Returns the last SDK
         /// result, or -1 if a call throws before any result is set.
         /// </summary>
-        private int RotateImage(int m_pdf, int page, int Angle) {
+        private int RotatePage(int pdf, int page, int Angle) {
             int iCurAngle = 0, result = 0;
 
             try {
-                result = XCPro35_Defs.PXCp_PageGetRotate(m_pdf, page, out iCurAngle);
+                result = XCPro35_Defs.PXCp_PageGetRotate(pdf, page, out iCurAngle);
                 Angle += iCurAngle;
                 if (Angle >= 360)
                     Angle -= 360;
-                result = XCPro35_Defs.PXCp_PageSetRotate(m_pdf, page, Angle);
+                result = XCPro35_Defs.PXCp_PageSetRotate(pdf, page, Angle);
             }
 
             catch {
