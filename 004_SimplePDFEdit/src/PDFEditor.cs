@@ -113,8 +113,7 @@ namespace Simple.PDFEdit {
                 XCPro35_Defs.PXCp_GetPagesCount(m_pdf, out m_PagesCount);
 
 
-                string strPagesToExtract = Pages;
-                int[] arrPagesToExtract = GetPagesArray(strPagesToExtract, m_PagesCount);
+                int[] arrPagesToExtract = GetPagesArray(Pages, m_PagesCount);
                 RemoveIdentity(ref arrPagesToExtract);
                 int retErr;
 
@@ -127,14 +126,14 @@ namespace Simple.PDFEdit {
                 for (int i = 0; i < arrPagesToExtract.Length; i++) {
                     // Range entries are 1-based and the SDK pages are 0-based, so page 5 becomes
                     // index 4. A page of 0 gives -1.
-                    RangeStruct[i].StartPage = (int)arrPagesToExtract[i] - 1;
-                    RangeStruct[i].EndPage = (int)arrPagesToExtract[i] - 1;
+                    RangeStruct[i].StartPage = arrPagesToExtract[i] - 1;
+                    RangeStruct[i].EndPage = arrPagesToExtract[i] - 1;
                     // Every entry is a one-page range. InsertBefore -1 is passed for each one.
                     RangeStruct[i].InsertBefore = -1;
                 }
                 retErr = XCPro35_Defs.PXCp_InsertPagesTo(m_pdf, m_pdf_new,
                     RangeStruct,
-                    (int)arrPagesToExtract.Length, 0);
+                    arrPagesToExtract.Length, 0);
                 if (retErr < 0)
                     return false;
 
@@ -245,8 +244,7 @@ namespace Simple.PDFEdit {
             }
             if (strRet == "")
                 strRet = "0";
-            int intRet = int.Parse(strRet); // np only numeric
-            return intRet;
+            return int.Parse(strRet); // np only numeric
         }
 
     }
