@@ -11,7 +11,7 @@ namespace Simple.PDFEdit
         private int m_PagesCount;
         private int m_FileSize;
 
-        public bool RotatePages(string FileName ,string ToOutput , int Angle , int Pages)
+        public bool RotatePages(string FileName ,string ToOutput , int Angle , int Page)
         {
             bool retVal = false;
             string TempFile;
@@ -33,13 +33,13 @@ namespace Simple.PDFEdit
                 XCPro35_Defs.PXCp_ReadDocumentW(m_pdf, FileName, 0);
                 XCPro35_Defs.PXCp_GetPagesCount(m_pdf, out m_PagesCount);
                 // The caller passes a 1-based page number, and the SDK indexes pages from 0.
-                Pages--;
-                XCPro35_Defs.PXCp_PageGetRotate(m_pdf, Pages , out ViewAngle );
+                Page--;
+                XCPro35_Defs.PXCp_PageGetRotate(m_pdf, Page , out ViewAngle );
                 Angle = Angle + ViewAngle;
                 // A single subtraction is enough only while both the requested and the current
                 // angle stay below 360; for example 270 + 180 = 450 becomes 90.
                 if (Angle >= 360) Angle -= 360;
-                XCPro35_Defs.PXCp_PageSetRotate(m_pdf, Pages, Angle);
+                XCPro35_Defs.PXCp_PageSetRotate(m_pdf, Page, Angle);
                 XCPro35_Defs.PXCp_WriteDocumentW(m_pdf, TempFile, XCPro35_Defs.PXCp_CreationDisposition.PXCp_CreationDisposition_Overwrite, 0);
                 XCPro35_Defs.PXCp_Delete(m_pdf);
                 m_pdf = 0;
@@ -123,19 +123,19 @@ namespace Simple.PDFEdit
             {
                 if (str.IndexOf('-') > -1)
                 {
-                    int p1c = 0, p2c = 0;
-                    string[] ptc = str.Split('-');
-                    if (ptc.Length > 1)
+                    int rangeStart = 0, rangeEnd = 0;
+                    string[] rangeParts = str.Split('-');
+                    if (rangeParts.Length > 1)
                     {
-                        p1c = DoIntFilter(ptc[0]);
-                        if (p1c > max_value) p1c = max_value;
-                        p2c = DoIntFilter(ptc[1]);
-                        if (p2c > max_value) p2c = max_value;
+                        rangeStart = DoIntFilter(rangeParts[0]);
+                        if (rangeStart > max_value) rangeStart = max_value;
+                        rangeEnd = DoIntFilter(rangeParts[1]);
+                        if (rangeEnd > max_value) rangeEnd = max_value;
                     }
                     // A range whose end parses to 0 adds nothing, and a reversed range such as
                     // "5-3" also adds nothing.
-                    if (p2c > 0)
-                        for (int n = p1c; n <= p2c; n++)
+                    if (rangeEnd > 0)
+                        for (int n = rangeStart; n <= rangeEnd; n++)
                         {
                             arr.Add(n);
                         }
