@@ -73,8 +73,7 @@ namespace Simple.PDFEdit
                 XCPro35_Defs.PXCp_ReadDocumentW(m_pdf, FileName, 0);
                 XCPro35_Defs.PXCp_GetPagesCount(m_pdf, out m_PagesCount);
 
-                string strPageList = Pages;
-                int[] numPageList = GetPagesArray(strPageList, m_PagesCount);
+                int[] numPageList = GetPagesArray(Pages, m_PagesCount);
                 RemoveIdentity(ref numPageList);
 
                 XCPro35_Defs.PXCp_Init(out nPdfTarget, XCPro35_Defs.g_RegKey, XCPro35_Defs.g_DevCode);
@@ -97,8 +96,7 @@ namespace Simple.PDFEdit
             }
             catch
             {
-                Exception exc = new Exception();
-                throw exc;
+                throw new Exception();
             }
             finally
             {
