@@ -508,19 +508,19 @@ namespace Simple.FileEditor
         {
             try
             {
-                bool none = CheckSourceDest(SourceFile.StringArray(), DestFile);
-                if (none)
+                bool isValid = CheckSourceDest(SourceFile.StringArray(), DestFile);
+                if (isValid)
                 {
-                    none = SourceFile.IsInType("pdf") || SourceFile.IsInType("jpg,jpe,gif,png,bmp,tif,ico");
+                    isValid = SourceFile.IsInType("pdf") || SourceFile.IsInType("jpg,jpe,gif,png,bmp,tif,ico");
 
-                    if (none)
-                        none = DestFile.IsInType("tif");
+                    if (isValid)
+                        isValid = DestFile.IsInType("tif");
                 }
 
-                if (none)  //must return false if destination folder not available
-                    none = System.IO.Directory.Exists(Files.GetFileFolder(DestFile));
+                if (isValid)  //must return false if destination folder not available
+                    isValid = System.IO.Directory.Exists(Files.GetFileFolder(DestFile));
 
-                return none;
+                return isValid;
             }
             catch (Exception e)
             {
@@ -533,11 +533,11 @@ namespace Simple.FileEditor
         {
             try
             {
-                bool none = CheckSourceDest(SourceFile.StringArray(), DestFile);
-                if (none)
-                    none =  SourceFile.IsInType("pdf") && DestFile.IsInType("pdf");
+                bool isValid = CheckSourceDest(SourceFile.StringArray(), DestFile);
+                if (isValid)
+                    isValid =  SourceFile.IsInType("pdf") && DestFile.IsInType("pdf");
 
-                return none;
+                return isValid;
             }
             catch (Exception e)
             {
