@@ -606,12 +606,12 @@ namespace Simple.Export
                         _streamReader.ReadLine();
                     }
 
-                    List<string> ValidateIndexFile = _streamReader.ReadLine().Split(_splitSeparators, StringSplitOptions.None).ToList();
+                    List<string> firstLineFields = _streamReader.ReadLine().Split(_splitSeparators, StringSplitOptions.None).ToList();
 
-                    if (ValidateIndexFile.Count == 1)
+                    if (firstLineFields.Count == 1)
                     {
                         _splitSeparators[0] = _splitSeparators[0].Replace(@"""", "");
-                        ValidateIndexFile = ValidateIndexFile[0].Split(_splitSeparators, StringSplitOptions.None).ToList();
+                        firstLineFields = firstLineFields[0].Split(_splitSeparators, StringSplitOptions.None).ToList();
                     }
 
                     _streamReader.Close();
@@ -620,7 +620,7 @@ namespace Simple.Export
                     _streamReader = new StreamReader(IndexFilePath);
 
                     int FieldCount = 0;
-                    FieldCount = ValidateIndexFile.Count;
+                    FieldCount = firstLineFields.Count;
 
                     int n = 0;
                     int m = 0;
@@ -1676,10 +1676,10 @@ namespace Simple.Export
                                                 File.Delete(Folders.Combine(_outputDirectory, outputOCRFileName));
                                             }
                                         }
-                                        catch (Exception ex5)
+                                        catch (Exception ex)
                                         {
-                                            ShowErrorMessage(ex5.Message);
-                                            WriteProcessingLog("Error: " + ex5.Message);
+                                            ShowErrorMessage(ex.Message);
+                                            WriteProcessingLog("Error: " + ex.Message);
                                         }
                                     }
                                 }
@@ -2210,7 +2210,7 @@ namespace Simple.Export
 
         private void Transform(DataSet myDataSet, string outputFile, System.Text.Encoding encoding = null)
         {
-            string sourceFile = outputFile;
+            string baseOutputFile = outputFile;
 
             if (mSeparateOutput == true)
             {
@@ -2233,7 +2233,7 @@ namespace Simple.Export
 
                         string fileExtension = Path.GetExtension(outputFile);
                         string fileNew = Path.ChangeExtension(dtImages.Rows[i][1].ToString(), fileExtension);
-                        outputFile = Folders.Combine(Path.GetDirectoryName(sourceFile), fileNew);
+                        outputFile = Folders.Combine(Path.GetDirectoryName(baseOutputFile), fileNew);
 
                         FileTransform(myDataSet, outputFile, encoding);
                     }

@@ -146,7 +146,7 @@ namespace Simple.Export
         private List<string[]> IndexParse()
         {
             List<string[]> newIndex = new List<string[]>();
-            string[] quote = new string[0];
+            string[] fieldSeparator = new string[0];
 
             if (!File.Exists(this.IndexPath))
             {
@@ -162,7 +162,7 @@ namespace Simple.Export
             // Fields are expected to be quoted, so the separator is quote-delimiter-quote. For a
             // delimiter of "Tab", the line "a"\t"b" splits into a and b once the outer quotes are
             // removed.
-            quote = new string[1] { "\"" + this.Delimiter.Replace("Tab", "\t") + "\"" };
+            fieldSeparator = new string[1] { "\"" + this.Delimiter.Replace("Tab", "\t") + "\"" };
             try
             {
                 List<string> raw = File.ReadAllLines(this.IndexPath).ToList();
@@ -176,7 +176,7 @@ namespace Simple.Export
                     // tmp is used rather than line, so that the closing quote is removed after the
                     // opening one.
                     if (line.Trim().EndsWith("\"")) { tmp = tmp.Remove(tmp.Length - 1, 1); }
-                    string[] temp = tmp.Split(quote, StringSplitOptions.None);
+                    string[] temp = tmp.Split(fieldSeparator, StringSplitOptions.None);
                     newIndex.Add(temp);
                 }
             }
