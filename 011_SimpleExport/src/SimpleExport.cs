@@ -2436,7 +2436,7 @@ namespace Simple.Export
 
             if (ReplacePathOut.Contains("%DEFAULTINPUT%"))
             {
-                ReplacePathOut = ReplacePathOut = ReplacePathOut.Replace("%DEFAULTINPUT%", GetDefaultFolder(DefaultFolders.Input));
+                ReplacePathOut = ReplacePathOut.Replace("%DEFAULTINPUT%", GetDefaultFolder(DefaultFolders.Input));
             }
 
             if (ReplacePathOut.Contains("%DEFAULTOUTPUT%"))

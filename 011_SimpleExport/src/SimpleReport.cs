@@ -176,8 +176,7 @@ namespace Simple.Export
                     // tmp is used rather than line, so that the closing quote is removed after the
                     // opening one.
                     if (line.Trim().EndsWith("\"")) { tmp = tmp.Remove(tmp.Length - 1, 1); }
-                    string[] temp = tmp.Split(fieldSeparator, StringSplitOptions.None);
-                    newIndex.Add(temp);
+                    newIndex.Add(tmp.Split(fieldSeparator, StringSplitOptions.None));
                 }
             }
             catch (Exception ex)
