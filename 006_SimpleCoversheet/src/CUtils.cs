@@ -305,24 +305,24 @@ namespace SimpleCoversheet
 				// and the last such column is the right edge.
 				for (int x = startCoordinateX; x < endCoordinateX; x++)
 				{
-					byte xch = whitePixelColor;
+					byte pixelBits = whitePixelColor;
 
 					for (int y = startCoordinateY; y < endCoordinateY; y ++) 
 					{
 						//since we use 24bpp bitmaps, and each memory cell corresponses to 
 						//a pixel info, we start from the BGR color finding the smallest number that
 						//indicates the biggest distance to white color
-						int bits = (x - searchRectangle.X) * 3;
+						int columnOffset = (x - searchRectangle.X) * 3;
 						// ANDing the three BGR bytes gives 255 only when all of them are 255, that
 						// is, only for a white pixel.
-						xch &= *(pPixel + (y - searchRectangle.Y) * bmpData.Stride + bits);
-						xch &= *(pPixel + (y - searchRectangle.Y) * bmpData.Stride + bits + 1);
-						xch &= *(pPixel + (y - searchRectangle.Y) * bmpData.Stride + bits + 2);
+						pixelBits &= *(pPixel + (y - searchRectangle.Y) * bmpData.Stride + columnOffset);
+						pixelBits &= *(pPixel + (y - searchRectangle.Y) * bmpData.Stride + columnOffset + 1);
+						pixelBits &= *(pPixel + (y - searchRectangle.Y) * bmpData.Stride + columnOffset + 2);
 
 						//if we find a pixel with non-white color, we need to track the top and bottom
 						//pixels because the non-white pixel we are tracking is not guaranted to be the
 						//top-most pixel or bottom-most pixel.
-						if (xch != whitePixelColor)
+						if (pixelBits != whitePixelColor)
 						{
 
 							//set the left-most pixel coordinate
@@ -345,7 +345,7 @@ namespace SimpleCoversheet
 							//that we found the right-most pixel from last == x
 							maxCoordinateX = x;
 							// Reset so the next pixel in the column is tested on its own.
-							xch = whitePixelColor;
+							pixelBits = whitePixelColor;
 						}
 					}
 				}

@@ -503,7 +503,7 @@ namespace SimpleCoversheet.Controls
 			{
 				// Returns table names first, then view names, each group sorted by TABLE_NAME. A
 				// failure to open propagates; the finally block closes whatever was opened.
-				string[] viewsNames = null;
+				string[] tableAndViewNames = null;
 				DbConnection cnn = null;
 
 				try
@@ -539,16 +539,16 @@ namespace SimpleCoversheet.Controls
 
 						// With 3 tables and 2 views, indexes 0–2 take the table names and 3–4 the
 						// view names.
-						viewsNames = new string[rowView.Length + rowTable.Length];
+						tableAndViewNames = new string[rowView.Length + rowTable.Length];
 						for (int i = 0; i < rowTable.Length + rowView.Length; i++)
 						{
 							if (i >= rowTable.Length)
 							{
-								viewsNames[i] = Convert.ToString(rowView[i - rowTable.Length]["TABLE_NAME"]);
+								tableAndViewNames[i] = Convert.ToString(rowView[i - rowTable.Length]["TABLE_NAME"]);
 							}
 							else
 							{
-								viewsNames[i] = Convert.ToString(rowTable[i]["TABLE_NAME"]);
+								tableAndViewNames[i] = Convert.ToString(rowTable[i]["TABLE_NAME"]);
 							}
 						}
 					}
@@ -556,10 +556,10 @@ namespace SimpleCoversheet.Controls
 					{
 						// If the provider has no "Views" collection, or its rows lack TABLE_TYPE,
 						// only the table names are returned.
-						viewsNames = new string[rowTable.Length];
+						tableAndViewNames = new string[rowTable.Length];
 						for (int i = 0; i < rowTable.Length; i++)
 						{
-							viewsNames[i] = Convert.ToString(rowTable[i]["TABLE_NAME"]);
+							tableAndViewNames[i] = Convert.ToString(rowTable[i]["TABLE_NAME"]);
 						}
 
 					}
@@ -572,7 +572,7 @@ namespace SimpleCoversheet.Controls
 						cnn.Close();
 					}
 				}
-				return viewsNames;
+				return tableAndViewNames;
 			}
 
 
@@ -792,14 +792,14 @@ namespace SimpleCoversheet.Controls
 
 				foreach (PropertyDescriptor desc in originalCol)
 				{
-					PropertyDescriptor proper = desc; 
+					PropertyDescriptor descriptor = desc; 
 					// Only browsable properties are wrapped. Hidden ones are added unchanged.
 					if (desc.IsBrowsable)
 					{
-						proper = new DisplayNamePropertyDescriptor(desc);
+						descriptor = new DisplayNamePropertyDescriptor(desc);
 					}
 
-					m_propsCollection.Add(proper);
+					m_propsCollection.Add(descriptor);
 				}
 			}
 			#endregion

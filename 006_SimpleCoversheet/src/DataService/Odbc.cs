@@ -213,14 +213,14 @@ namespace DataService
 
                     // Server Names
                     // dynamically sized
-                    StringBuilder sruc = new StringBuilder(BUFFER_SIZE);
-                    StringBuilder srdes = new StringBuilder(BUFFER_SIZE);
+                    StringBuilder nameBuffer = new StringBuilder(BUFFER_SIZE);
+                    StringBuilder descriptionBuffer = new StringBuilder(BUFFER_SIZE);
                     // ODBC reports the full name length even when it is truncated, so each
                     // capacity is kept to clamp the substring taken later.
-                    short sbret = (short)sruc.Capacity, sbrec = (short)srdes.Capacity;
+                    short nameCapacity = (short)nameBuffer.Capacity, descriptionCapacity = (short)descriptionBuffer.Capacity;
 
                     // Variables for length retrieval
-                    short slen1, slen2;
+                    short nameLength, descriptionLength;
 
                     // Initialize start position of Direction
                     switch (direction)
@@ -239,15 +239,15 @@ namespace DataService
 
                     // Fetch all data source names
                     while (IsSqlSuccess(retcode =
-                                        SQLDataSources(hEnv, direction, sruc, sbret, out slen1,
-                                                       srdes, sbrec, out slen2)))
+                                        SQLDataSources(hEnv, direction, nameBuffer, nameCapacity, out nameLength,
+                                                       descriptionBuffer, descriptionCapacity, out descriptionLength)))
                     {
                         // After the first call every further call must use Next; repeating First
                         // would return the same entry forever.
                         direction = SqlFetch.Next;
-                        // When the name is longer than the buffer, slen1 exceeds the capacity, so
-                        // the whole buffer contents are taken instead of slen1 characters.
-                        DSN.Add(sruc.ToString(0, (sbret > slen1) ? slen1 : sruc.Length));
+                        // When the name is longer than the buffer, nameLength exceeds the capacity,
+                        // so the whole buffer contents are taken instead of nameLength characters.
+                        DSN.Add(nameBuffer.ToString(0, (nameCapacity > nameLength) ? nameLength : nameBuffer.Length));
                     }
                 }
             }
@@ -281,24 +281,24 @@ namespace DataService
                 if (IsSqlSuccess(SQLAllocHandle(SqlHandle.Env, IntPtr.Zero, out hEnv)) &&
                     IsSqlSuccess(SQLSetEnvAttr(hEnv, SqlAttr.OdbcVersion, (IntPtr) SqlVersion.Odbc3, 0)))
                 {
-                    var ODriD = SqlFetch.First;
+                    var direction = SqlFetch.First;
 
                     // Server Names
                     // dynamically sized
-                    var sruc = new StringBuilder(BUFFER_SIZE);
+                    var nameBuffer = new StringBuilder(BUFFER_SIZE);
                     var srdes = new StringBuilder(BUFFER_SIZE);
-                    var sbret = (short) sruc.Capacity;
+                    var nameCapacity = (short) nameBuffer.Capacity;
                     
                     // Variables for length retrieval
-                    short slen1;
+                    short nameLength;
                     var sbrec = (short) srdes.Capacity;
                     short slen2;
 
                     // Fetch all data source names
-                    while (IsSqlSuccess(SQLDrivers(hEnv, ODriD, sruc, sbret, out slen1, srdes, sbrec, out slen2)))
+                    while (IsSqlSuccess(SQLDrivers(hEnv, direction, nameBuffer, nameCapacity, out nameLength, srdes, sbrec, out slen2)))
                     {
-                        ODriD = SqlFetch.Next;
-                        ODBCDrivers.Add(sruc.ToString(0, (sbret > slen1) ? slen1 : sruc.Length));
+                        direction = SqlFetch.Next;
+                        ODBCDrivers.Add(nameBuffer.ToString(0, (nameCapacity > nameLength) ? nameLength : nameBuffer.Length));
                     }
                 }
             }
@@ -343,22 +343,22 @@ namespace DataService
                     // Local Variables
 
                     // Connection String
-                    var OutC = new StringBuilder(SERVER_SIZE);
-                    var obuf = (short) OutC.Capacity;
-                    short olen = 0;
+                    var outBuffer = new StringBuilder(SERVER_SIZE);
+                    var outCapacity = (short) outBuffer.Capacity;
+                    short outLength = 0;
 
                     // Status
                     SqlReturn retcode;
 
                     // Browsing with only the SQL Server driver name makes the driver return a
                     // connection string that lists the servers it can reach.
-                    retcode = SQLBrowseConnect(hDbc, MSSQLServer, (short) MSSQLServer.Length, OutC, obuf, out olen);
+                    retcode = SQLBrowseConnect(hDbc, MSSQLServer, (short) MSSQLServer.Length, outBuffer, outCapacity, out outLength);
 
                     // NeedData is the normal answer to a first browse step, so it counts as
-                    // success here; olen of zero means nothing was returned.
-                    if (((IsSqlSuccess(retcode) || retcode == SqlReturn.NeedData)) && (olen > 0))
+                    // success here; outLength of zero means nothing was returned.
+                    if (((IsSqlSuccess(retcode) || retcode == SqlReturn.NeedData)) && (outLength > 0))
                     {
-                        string s = OutC.ToString(0, (obuf > olen) ? olen : OutC.Length);
+                        string s = outBuffer.ToString(0, (outCapacity > outLength) ? outLength : outBuffer.Length);
 
                         // Regular expression to find tokens
                         const string tok = @"Server={(?'Server'.*?)}";
@@ -433,9 +433,9 @@ namespace DataService
                     // Local Variables
 
                     // Connection String
-                    var OutC = new StringBuilder(BUFFER_SIZE);
-                    var obuf = (short) OutC.Capacity;
-                    short olen = 0;
+                    var outBuffer = new StringBuilder(BUFFER_SIZE);
+                    var outCapacity = (short) outBuffer.Capacity;
+                    short outLength = 0;
 
                     // Status
                     SqlReturn retcode;
@@ -450,13 +450,13 @@ namespace DataService
 
                     if (
                         IsSqlSuccess(
-                            retcode = SQLDriverConnect(hDbc, hWnd, driver, (short) driver.Length, OutC, obuf, out olen, sd)) &&
-                        (olen > 0)
+                            retcode = SQLDriverConnect(hDbc, hWnd, driver, (short) driver.Length, outBuffer, outCapacity, out outLength, sd)) &&
+                        (outLength > 0)
                         )
                     {
                         // Truncates to the returned length unless the result overflowed the
                         // buffer, in which case the whole buffer is taken.
-                        OutCS = OutC.ToString(0, (obuf > olen) ? olen : OutC.Length);
+                        OutCS = outBuffer.ToString(0, (outCapacity > outLength) ? outLength : outBuffer.Length);
 
                         // Finish browse request
                         SQLDisconnect(hDbc);
@@ -500,15 +500,15 @@ namespace DataService
             // Local variables
 
             SqlReturn retcode; // ODBC API return code
-            StringBuilder ss = new StringBuilder(8); // SQLState
-            StringBuilder dsc = new StringBuilder(ERROR_SIZE); // Error Text
-            string sqlmsg = string.Empty; // trimmed ss
+            StringBuilder sqlStateBuffer = new StringBuilder(8); // SQLState
+            StringBuilder messageBuffer = new StringBuilder(ERROR_SIZE); // Error Text
+            string sqlState = string.Empty; // trimmed sqlStateBuffer
             string sqldesc;
 
             // Contains the specific error number
-            int Nat = 0;
-            short sbrec = (short) dsc.Capacity; // Error Text length
-            short olen = 0; // Actual error info length
+            int nativeError = 0;
+            short messageCapacity = (short) messageBuffer.Capacity; // Error Text length
+            short messageLength = 0; // Actual error info length
 
             // Counter of total errors occured
             short i = 0;
@@ -520,15 +520,15 @@ namespace DataService
             if (IsSqlSuccess(sr)) return false;
 
             // Process all avaliable errors
-            while (IsSqlSuccess(retcode = SQLGetDiagRec(HandleType, Handle, ++i, ss, out Nat, dsc, sbrec, out olen)))
+            while (IsSqlSuccess(retcode = SQLGetDiagRec(HandleType, Handle, ++i, sqlStateBuffer, out nativeError, messageBuffer, messageCapacity, out messageLength)))
             {
-                sqlmsg = ss.ToString();
-                sqldesc = dsc.ToString(0, (sbrec > olen) ? olen : dsc.Length);
+                sqlState = sqlStateBuffer.ToString();
+                sqldesc = messageBuffer.ToString(0, (messageCapacity > messageLength) ? messageLength : messageBuffer.Length);
 
                 // Save into collection
                 SqlErrors.Add(typeof(OdbcError).InvokeMember(null,
                     BindingFlags.CreateInstance | BindingFlags.Instance | BindingFlags.NonPublic, null, null,
-                    new object[] {string.Empty, sqldesc, sqlmsg, Nat}));
+                    new object[] {string.Empty, sqldesc, sqlState, nativeError}));
             }
 
             // Return succeeded status

@@ -35,7 +35,7 @@ namespace SimpleCoversheet.Controls.PropertyDescriptors
 		public override string Category
 		{
 			// Resource key is "PG_Category" followed by the original category.
-			get { return GetAttributeValue("PG_Category" + m_pd.Category); }
+			get { return GetLocalizedText("PG_Category" + m_pd.Category); }
 		}
 
 		public override Type ComponentType
@@ -45,12 +45,12 @@ namespace SimpleCoversheet.Controls.PropertyDescriptors
 
 		public override string DisplayName
 		{
-			get { return GetAttributeValue("PG_DisplayName" + m_pd.Name); }
+			get { return GetLocalizedText("PG_DisplayName" + m_pd.Name); }
 		}
 
 		public override string Description
 		{
-			get { return GetAttributeValue("PG_Description" + m_pd.Name); }
+			get { return GetLocalizedText("PG_Description" + m_pd.Name); }
 		}
 
 		public override bool IsReadOnly
@@ -97,7 +97,7 @@ namespace SimpleCoversheet.Controls.PropertyDescriptors
 			return m_pd.ShouldSerializeValue(component);
 		}
 
-		private string GetAttributeValue(string key)
+		private string GetLocalizedText(string key)
 		{
 			string value = ResourceManager.GetString(key);
 
