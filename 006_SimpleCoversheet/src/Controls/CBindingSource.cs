@@ -442,9 +442,7 @@ namespace SimpleCoversheet.Controls
                 }
             }
             //get the data
-            DataTable table = GetTableData(connection, tempSqlString, true);
-
-            return table;
+            return GetTableData(connection, tempSqlString, true);
         }
 
         public static bool CompareStringArrays(String[] array1, String[] array2)

@@ -380,8 +380,7 @@ namespace SimpleCoversheet.Controls
                     }
                     
                     OnSizeFChanged(EventArgs.Empty);
-                    PropertyChangedEventArgs changedArgs = new PropertyChangedEventArgs("SizeF");
-                    OnPropertyChanged(changedArgs);
+                    OnPropertyChanged(new PropertyChangedEventArgs("SizeF"));
                 }
             }
         }
@@ -430,8 +429,7 @@ namespace SimpleCoversheet.Controls
                     
                     // PropertyChanged is raised before the pixel location is updated. Listeners
                     // therefore see the new Position while Location still holds the old pixels.
-                    PropertyChangedEventArgs changedArgs = new PropertyChangedEventArgs("Position");
-                    OnPropertyChanged(changedArgs);
+                    OnPropertyChanged(new PropertyChangedEventArgs("Position"));
                     // m_bChangingLocation stops OnLocationChanged from turning the new pixel
                     // location back into Position while it is applied. OnLocationChanged returns
                     // early during this block, so base.OnLocationChanged is not called and
@@ -1658,8 +1656,7 @@ namespace SimpleCoversheet.Controls
 			// PropertyChanged is raised for every component change, with or without a designer.
 			// e.Member must not be null. Its name is the pixel property's name, for example
 			// "MinimumSize" for a MinimumSizeF change.
-			PropertyChangedEventArgs p = new PropertyChangedEventArgs(e.Member.Name);
-			OnPropertyChanged(p);
+			OnPropertyChanged(new PropertyChangedEventArgs(e.Member.Name));
 
 			// The change service and the ComponentChanged event are reached only when both a
 			// ComponentChanged handler and a change service exist. If either is missing, neither
@@ -1755,8 +1752,7 @@ namespace SimpleCoversheet.Controls
 				handler(this, e);
 			}
 
-			PropertyChangedEventArgs args = new PropertyChangedEventArgs("DataSource");
-            OnPropertyChanged(args);
+			OnPropertyChanged(new PropertyChangedEventArgs("DataSource"));
 		}
 
         /// <summary>

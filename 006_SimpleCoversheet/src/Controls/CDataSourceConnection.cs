@@ -213,7 +213,6 @@ namespace SimpleCoversheet.Controls
                                     m_csbConnectionStringBuilder.ConnectionString = value + ";";
                             }
 							
-							PropertyChangedEventArgs e = new PropertyChangedEventArgs("ConnectionString");
 							// The DSN type has to be derived first, because the file checks below
 							// branch on it.
 							SetDSNType();
@@ -473,7 +472,7 @@ namespace SimpleCoversheet.Controls
 					if (!this.isOleDb)
 					{
 						conn = new OdbcConnection(this.ConnectionString);
-						((OdbcConnection)conn).Open();
+						conn.Open();
 						if (conn.State == System.Data.ConnectionState.Open)
 						{
 							conn.Close();
@@ -701,8 +700,7 @@ namespace SimpleCoversheet.Controls
 
 				if (call)
 				{
-					PropertyChangedEventArgs e = new PropertyChangedEventArgs(parametrName);
-					OnPropertyChanged(e);
+					OnPropertyChanged(new PropertyChangedEventArgs(parametrName));
 				}
 			}
 

@@ -161,7 +161,7 @@ namespace SimpleCoversheet.Controls
 
         private EVisibleRulers m_evrVisibleRulers;
 
-        [DefaultValue(typeof(Color), "Control")]
+        [DefaultValue(typeof(Color), STR_DEFAULT_THIS_BACKCOLOR)]
         public override Color BackColor
         {
             get
@@ -175,7 +175,7 @@ namespace SimpleCoversheet.Controls
         }
 
         [Browsable(true)]
-        [DefaultValue(0)]
+        [DefaultValue(INT_DEFAULT_VISIBLERULERS)]
         public EVisibleRulers VisibleRulers
         {
             get
@@ -190,7 +190,7 @@ namespace SimpleCoversheet.Controls
                 }
             }
         }
-        [DefaultValue(typeof(Color), "144,153,174")]
+        [DefaultValue(typeof(Color), STR_DEFAULT_HOSTPANEL_BACKCOLOR)]
         public Color DocumentHostPanelBackColor
         {
             get
@@ -202,7 +202,7 @@ namespace SimpleCoversheet.Controls
                 pnlDocumentHostPanel.BackColor = value;
             }
         }
-        [DefaultValue(2)]
+        [DefaultValue(INT_DEFAULT_MEASUREUNITS)]
         public GraphicsUnit MeasureUnits
         {
             get
@@ -564,9 +564,7 @@ namespace SimpleCoversheet.Controls
 
         private void SetRulersVisibility(EVisibleRulers visibleRulers)
         {
-            EVisibleRulers vr = visibleRulers;
-
-            switch (vr)
+            switch (visibleRulers)
             {
                 case EVisibleRulers.scsVisibleBoth:
                     rlrHorizontalRuler.Visible = true;

@@ -57,7 +57,7 @@ namespace DataService
             // The tripled braces yield one literal brace on each side, giving "FIL=MS
             // Access;Driver={Microsoft Access Driver (*.mdb)};DBQ=" with the database path
             // appended by the caller.
-            return $"FIL=MS Access;Driver={{{msaccessDriver}}};DBQ=";
+            return $"{CONNECTION_STRING_BASE_START_ACCESS_FILE}Driver={{{msaccessDriver}}};DBQ=";
         }
 
         // Supported database name defines
@@ -491,7 +491,7 @@ namespace DataService
         static bool IsSqlSuccess(SqlReturn sr)
         {
             // SuccessWithInfo counts as success; NeedData and NoData do not.
-            return ((sr == SqlReturn.Success) || (sr == SqlReturn.SuccessWithInfo)) ? true : false;
+            return (sr == SqlReturn.Success) || (sr == SqlReturn.SuccessWithInfo);
         }
 
         // Fetch ODBC error
@@ -532,7 +532,7 @@ namespace DataService
             }
 
             // Return succeeded status
-            return (SqlErrors.Count > 0) ? true : false;
+            return SqlErrors.Count > 0;
         }
         #endregion
     }

@@ -40,8 +40,7 @@ namespace SimpleCoversheet.Controls.TypeConverters
       Attribute[] extraAttrs = new Attribute[] { new ReadOnlyAttribute(true) };
       foreach (PropertyDescriptor pd in pdc)
       {
-        CustomPropertyDescriptor newPD = new CustomPropertyDescriptor(pd, extraAttrs);
-        returnPDC.Add(newPD);
+        returnPDC.Add(new CustomPropertyDescriptor(pd, extraAttrs));
       }
       return returnPDC;
     }
