@@ -335,8 +335,7 @@ namespace Simple.BarcodeEditor
                     _bxTypes.SetValue(BarcodeType.UNKNOWN, 0);
                 }
                 _barX.reader.BarcodeTypes = (BarcodeType[])_bxTypes;
-                Rectangle rect = new Rectangle(0, 0, 0, 0);
-                _barX.reader.Area = rect;
+                _barX.reader.Area = new Rectangle(0, 0, 0, 0);
                 // Any analysis failure is turned into an empty result, so a failed read looks the
                 // same as a page with no barcodes.
                 try
