@@ -352,12 +352,12 @@ namespace Simple.ImageEdit
         public double PdfHeight, PdfWidth;
         public bool ResolutionDetected;
 
-        public PreRasterEventArgs(int resolution, double height, double width, bool Intel)
+        public PreRasterEventArgs(int resolution, double height, double width, bool resolutionDetected)
         {
             Resolution = resolution;
             PdfHeight = height;
             PdfWidth = width;
-            ResolutionDetected = Intel;
+            ResolutionDetected = resolutionDetected;
         }
     }
 }

@@ -429,7 +429,7 @@ namespace Simple.ImageEdit
         public void SaveImage(string SourceFile, int PageNumber, AtalaAnnotationViewer av = null, AtalaFileStream fs = null, string DestFile = "", bool ForceReplace = false)
         {
             // True when the caller owns the stream; the stream is then never closed here.
-            bool isast = fs != null;
+            bool callerOwnsStream = fs != null;
             try
             {
                 if (av == null)
@@ -445,15 +445,15 @@ namespace Simple.ImageEdit
                     {
                         DestName = Files.TempFileExt(FileTypes.GetFileExtension(SourceFile), "Brightfield Labs");
                     }
-                    TiffFile AnnoFile;
-                    TiffFile SourceFileX;
+                    TiffFile sourceTiff;
+                    TiffFile editedPageTiff;
                     string tempFile;
                     string tempPath;
                     switch (FType)
                     {
                         case FileTypes.DocFileTypes.TIFF:
-                            AnnoFile = new TiffFile();
-                            SourceFileX = new TiffFile();
+                            sourceTiff = new TiffFile();
+                            editedPageTiff = new TiffFile();
                             tempFile = Files.TempFileExt("tif", "Brightfield Labs");
                             // The temp name must differ from the destination, otherwise saving the
                             // merged TIFF would overwrite the page file still being read.
@@ -464,19 +464,19 @@ namespace Simple.ImageEdit
                             av.Save(tempFile, enc);
                             using (FileStream fsAnno = new FileStream(tempFile, FileMode.Open, FileAccess.Read))
                             {
-                                SourceFileX.Read(fsAnno);
+                                editedPageTiff.Read(fsAnno);
                                 FileFunctions.Files.WaitForFileInUse(SourceFile, 1000, 100);
-                                if (!isast)
+                                if (!callerOwnsStream)
                                 {
                                     fs = new AtalaFileStream(SourceFile, FileMode.Open, FileAccess.ReadWrite);
                                 }
-                                AnnoFile.Read(fs);
+                                sourceTiff.Read(fs);
                                 // PageNumber is one-based, so page 3 replaces Images[2] of the
                                 // source TIFF with the single re-saved page from the temp file.
-                                AnnoFile.Images[PageNumber - 1] = SourceFileX.Images[0];
+                                sourceTiff.Images[PageNumber - 1] = editedPageTiff.Images[0];
                                 FileFunctions.Files.WaitForFileInUse(DestName, 250, 50);
-                                AnnoFile.Save(DestName);
-                                if (!isast)
+                                sourceTiff.Save(DestName);
+                                if (!callerOwnsStream)
                                 {
                                     fs.Close();
                                 }
@@ -498,7 +498,7 @@ namespace Simple.ImageEdit
                             // With a caller-supplied stream the page is copied from that stream
                             // instead of reopening the source file, which may be held open
                             // elsewhere.
-                            if (isast)
+                            if (callerOwnsStream)
                             {
                                 PdfDocument pdfLayer = new PdfDocument(fs);
                                 PdfDocument pdfDoc1 = new PdfDocument
@@ -521,41 +521,41 @@ namespace Simple.ImageEdit
                             // Annotations are written onto page 0 of the single-page temp PDF
                             // before it is spliced into the full document.
                             SavePdfAnnotations(tempPath, 0, av);
-                            PdfDocument p2 = null;
-                            PdfDocument p1 = new PdfDocument();
-                            if (isast)
+                            PdfDocument sourceDoc = null;
+                            PdfDocument rebuiltDoc = new PdfDocument();
+                            if (callerOwnsStream)
                             {
-                                p2 = new PdfDocument(fs);
+                                sourceDoc = new PdfDocument(fs);
                             }
                             else
                             {
-                                p2 = new PdfDocument(SourceFile);
+                                sourceDoc = new PdfDocument(SourceFile);
                             }
-                            PdfDocument p3 = new PdfDocument(tempPath);
+                            PdfDocument editedPageDoc = new PdfDocument(tempPath);
                             // Rebuilds the document page by page, taking only the edited page from
                             // the temp file; the page count always follows the source document.
-                            for (int i1 = 0; i1 < p2.Pages.Count; i1++)
+                            for (int i1 = 0; i1 < sourceDoc.Pages.Count; i1++)
                             {
                                 if (i1 == (PageNumber - 1))
                                 {
-                                    p1.Pages.Add(p3.Pages[0]);
+                                    rebuiltDoc.Pages.Add(editedPageDoc.Pages[0]);
                                 }
                                 else
                                 {
-                                    p1.Pages.Add(p2.Pages[i1]);
+                                    rebuiltDoc.Pages.Add(sourceDoc.Pages[i1]);
                                 }
                             }
                             FileFunctions.Files.WaitForFileInUse(DestName, 250, 50);
-                            p1.Save(DestName);
-                            p1.Close();
-                            p3.Close();
+                            rebuiltDoc.Save(DestName);
+                            rebuiltDoc.Close();
+                            editedPageDoc.Close();
                             FileFunctions.Files.WaitForFileInUse(tempPath, 250, 50);
                             File.Delete(tempPath);
                             // A caller-supplied stream is left open for its owner; only a document
                             // this method opened itself is closed.
-                            if (!isast)
+                            if (!callerOwnsStream)
                             {
-                                p2.Close();
+                                sourceDoc.Close();
                             }
                             break;
                     }
@@ -1058,12 +1058,12 @@ namespace Simple.ImageEdit
             {
                 PdfTextPage tp = GetPDFPageText(SourceFile, frame);
                 //set up a rect pair
-                PointF ptn = new PointF((float)rect.Left, (float)rect.Top);
-                PointF ptm = new PointF((float)rect.Right, (float)rect.Bottom);
+                PointF topLeft = new PointF((float)rect.Left, (float)rect.Top);
+                PointF bottomRight = new PointF((float)rect.Right, (float)rect.Bottom);
                 // Both corners are converted separately; the rectangle is then built from their
                 // differences, so its height can be negative in PDF space.
-                PointF ptOrigin = new PointF(tp.ConvertPixelsToPdfUnits(ptn, PDFdpi).X, tp.ConvertPixelsToPdfUnits(ptn, PDFdpi).Y);
-                PointF ptFarEdge = new PointF(tp.ConvertPixelsToPdfUnits(ptm, PDFdpi).X, tp.ConvertPixelsToPdfUnits(ptm, PDFdpi).Y);
+                PointF ptOrigin = new PointF(tp.ConvertPixelsToPdfUnits(topLeft, PDFdpi).X, tp.ConvertPixelsToPdfUnits(topLeft, PDFdpi).Y);
+                PointF ptFarEdge = new PointF(tp.ConvertPixelsToPdfUnits(bottomRight, PDFdpi).X, tp.ConvertPixelsToPdfUnits(bottomRight, PDFdpi).Y);
                 RectangleF R = new RectangleF(ptOrigin.X, ptOrigin.Y, ptFarEdge.X - ptOrigin.X, ptFarEdge.Y - ptOrigin.Y);
                 return tp.GetTextInBox(R);
             }

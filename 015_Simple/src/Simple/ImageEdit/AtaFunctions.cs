@@ -28,15 +28,15 @@ namespace Simple.ImageEdit
                 {
                     // The target size comes from the input image's own resolution. For example,
                     // 1275x1650 at 150 dpi becomes 2550x3300 at 300 dpi.
-                    var makelarger = GetResampledImageSize(image, resX, resY);
+                    var targetSize = GetResampledImageSize(image, resX, resY);
                     // When the size would not change, no resampling happens and the resolution is
                     // left as it was.
-                    if (makelarger.Height != image.Height || makelarger.Width != image.Width)
+                    if (targetSize.Height != image.Height || targetSize.Width != image.Width)
                     {
-                        var rezo = new Dpi(resX, resY, image.Resolution.Units);
-                        var resultsResample = new ResampleCommand(makelarger).Apply(newImage);
+                        var targetDpi = new Dpi(resX, resY, image.Resolution.Units);
+                        var resultsResample = new ResampleCommand(targetSize).Apply(newImage);
                         // The resampled pixels take the target dpi but keep the source units.
-                        resultsResample.Image.Resolution = rezo;
+                        resultsResample.Image.Resolution = targetDpi;
                         if (newImage != image && newImage != resultsResample.Image)
                         {
                             newImage.Dispose();

@@ -563,11 +563,11 @@ namespace Simple.ImageEdit {
     public bool FastFixPDF(AtalaFileStream afs) {
       bool fixApplied = false;
       //do a quick examination such that only inspected pdf needing recovery can be a target for the rebuild process
-      var prompt = new SecureString();
+      var securePassword = new SecureString();
       // The password is copied into a SecureString and used as both the user and the owner
       // password.
-      Array.ForEach(PdfPassword.ToCharArray(), prompt.AppendChar);
-      var er = Atalasoft.PdfDoc.Examiner.ExaminerResults.FromStream(afs, prompt, prompt);
+      Array.ForEach(PdfPassword.ToCharArray(), securePassword.AppendChar);
+      var er = Atalasoft.PdfDoc.Examiner.ExaminerResults.FromStream(afs, securePassword, securePassword);
       if (er != null) {
         if (er.IsIncorrectVersionForXrefStream) {
           if (!er.IsBadlyDamaged && er.ErrorsEncountered.Count == 0) {
