@@ -609,7 +609,7 @@ namespace Simple.ImageEdit
             bool returnValue = false;
             try
             {
-                returnValue = (bool)((BlankPageDetectionResults)new BlankPageDetectionCommand
+                returnValue = ((BlankPageDetectionResults)new BlankPageDetectionCommand
                 {
                     ApplyToAnyPixelFormat = true,
                     RemoveBorder = true,

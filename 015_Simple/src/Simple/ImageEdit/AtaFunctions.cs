@@ -155,7 +155,7 @@ namespace Simple.ImageEdit
         {
             if (img.PixelFormat == Atalasoft.Imaging.PixelFormat.Pixel1bppIndexed)
                 return img;
-            ImageCommand Ccommand = (ImageCommand)new ColorExtractionCommand();
+            ImageCommand Ccommand = new ColorExtractionCommand();
             Ccommand.ApplyToAnyPixelFormat = true;
             var hascolor = (Ccommand.Apply(img) as ColorExtractionResults).HasColor;
             if (hascolor)
@@ -167,7 +167,7 @@ namespace Simple.ImageEdit
             }
             if (img.PixelFormat != Atalasoft.Imaging.PixelFormat.Pixel1bppIndexed)
             {
-                ImageCommand command = (ImageCommand)new BinarizeCommand(BinarizeMethod.Fixed);
+                ImageCommand command = new BinarizeCommand(BinarizeMethod.Fixed);
                 command.ApplyToAnyPixelFormat = true;
                 return command.Apply(img).Image;
             }

@@ -629,7 +629,7 @@ namespace Simple.ImageEdit {
           return false;
       }
       // The version is the ASCII digit minus '0', so a '4' gives 4.
-      subVer = (int)(data[index + expectedHeader.Length] - '0');
+      subVer = data[index + expectedHeader.Length] - '0';
       return true;
     }
 

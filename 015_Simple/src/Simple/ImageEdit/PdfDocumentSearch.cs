@@ -110,7 +110,7 @@ namespace Simple.ImageEdit
             // before PdfTextDocument reads it from the start.
             stream.Seek(0, System.IO.SeekOrigin.Begin);
 
-            using (PdfTextDocument doc = new PdfTextDocument((System.IO.Stream)stream))
+            using (PdfTextDocument doc = new PdfTextDocument(stream))
             {
                 // The loop ends on a hit, which sets stopFind, or by break once every page has
                 // been searched again back to the starting page. Pages wrap with modulo, so with 5

@@ -559,7 +559,7 @@ namespace Simple.ImageEdit
                     indices = new int[ataThumbs.SelectedIndices.Length];
 
                     // Get the indices in the proper order
-                    ataThumbs.SelectedIndices.CopyTo((Array)indices, 0);
+                    ataThumbs.SelectedIndices.CopyTo(indices, 0);
 
                 }
                 else

@@ -74,7 +74,7 @@ namespace Simple.ImageEdit
                 {
                     // Single-frame decoders keep numFrames at 1. The stream is rewound after every
                     // probe so the next read starts at the beginning.
-                    numFrames = ((MultiFramedImageDecoder)mfDecoder).GetFrameCount(stm);
+                    numFrames = mfDecoder.GetFrameCount(stm);
                     stm.Seek(0, SeekOrigin.Begin);
                 }
                 if (decoder is TiffDecoder)
