@@ -40,13 +40,13 @@ namespace Simple.OCREdit
                 // The handler is attached on every call and never detached, so after several calls
                 // each progress event sets OCRProgress once per call made.
                 _engine.DocumentProgress += _engine_DocumentProgress;
-                string sPDFOutputFile = OutFile;
+                string outputPath = OutFile;
 
                 // If the input is also the output, the result goes to a temp file with the same
                 // extension first, so the source image is never overwritten while it is still
                 // being read.
                 if (InFile == OutFile)
-                    sPDFOutputFile = Files.TempFileExt(Simple.FileFunctions.FileTypes.GetFileExtension(OutFile));
+                    outputPath = Files.TempFileExt(Simple.FileFunctions.FileTypes.GetFileExtension(OutFile));
 
                 // The engine's translator list is expected to hold one entry after construction.
                 // The PDF translator is added only then, so repeated calls on the same instance
@@ -60,7 +60,7 @@ namespace Simple.OCREdit
                 _pdfTrans.CompressionSelector = SetCompression;
 
                 iSource = new FileSystemImageSource(InFile,true);
-                fsOut = new System.IO.FileStream(sPDFOutputFile, System.IO.FileMode.Create, System.IO.FileAccess.ReadWrite);
+                fsOut = new System.IO.FileStream(outputPath, System.IO.FileMode.Create, System.IO.FileAccess.ReadWrite);
 
                 if (FileTypes.IsInType(OutFile, new string[] { "pdf" }))
                     _engine.Translate(iSource, "application/pdf", fsOut);
@@ -72,10 +72,10 @@ namespace Simple.OCREdit
 
                 // Only reached when a temp file was used. The original is deleted first because
                 // File.Move fails if the target already exists.
-                if (sPDFOutputFile != OutFile)
+                if (outputPath != OutFile)
                 {
                     System.IO.File.Delete(OutFile);
-                    System.IO.File.Move(sPDFOutputFile, OutFile);
+                    System.IO.File.Move(outputPath, OutFile);
                 }
             }
             catch (Exception ex)
@@ -304,8 +304,8 @@ namespace Simple.OCREdit
             int ASCIIValue;
             string[] strArrTemplate;
             bool useRegEx;
-            bool bsubStr = false;
-            string sMaxTemplate = template;
+            bool searchFromEnd = false;
+            string currentTemplate = template;
             int nOffset;
             string ret = string.Empty;
 
@@ -322,10 +322,10 @@ namespace Simple.OCREdit
                     template = template.Substring(3);
                 }
 
-                bsubStr = false;
+                searchFromEnd = false;
                 if (template.Substring(0, 3) == "---")
                 {
-                    bsubStr = true;
+                    searchFromEnd = true;
                     template = template.Substring(3);
                 }
 
@@ -334,22 +334,22 @@ namespace Simple.OCREdit
                 else
                 {
                     strArrTemplate = template.Split('|');
-                    for (int tmpLoop3 = 0; tmpLoop3 <= strArrTemplate.GetUpperBound(0); tmpLoop3++)
+                    for (int alternativeIndex = 0; alternativeIndex <= strArrTemplate.GetUpperBound(0); alternativeIndex++)
                     {
-                        sMaxTemplate = strArrTemplate[tmpLoop3];
+                        currentTemplate = strArrTemplate[alternativeIndex];
                         // CountChar takes its arguments in the opposite order here from
                         // MatchTemplate. The window length is the template length minus this
                         // count.
-                        nOffset = Strings.CountChar("\\", sMaxTemplate);
+                        nOffset = Strings.CountChar("\\", currentTemplate);
                         //Exact Match
-                        if ((text == sMaxTemplate))
+                        if ((text == currentTemplate))
                         {
                             ret = text;
                             break;
                         }
-                        else if (text.Length <= sMaxTemplate.Length)
+                        else if (text.Length <= currentTemplate.Length)
                         {
-                            if (MatchTemplate(text, sMaxTemplate, bUseRegex))
+                            if (MatchTemplate(text, currentTemplate, bUseRegex))
                             {
                                 ret = text;
                                 break;
@@ -359,12 +359,12 @@ namespace Simple.OCREdit
                         }
                         else
                         {
-                            if (bsubStr)
+                            if (searchFromEnd)
                             {
-                                for (int i = (int)text.Length - (sMaxTemplate.Length - nOffset) + 1; i >= 1; i--)
+                                for (int i = (int)text.Length - (currentTemplate.Length - nOffset) + 1; i >= 1; i--)
                                 {
-                                    string strSubStr = text.Substring(i - 1, sMaxTemplate.Length - nOffset);
-                                    if (MatchTemplate(strSubStr, sMaxTemplate, bUseRegex))
+                                    string strSubStr = text.Substring(i - 1, currentTemplate.Length - nOffset);
+                                    if (MatchTemplate(strSubStr, currentTemplate, bUseRegex))
                                     {
                                         ret = strSubStr;
                                         break;
@@ -376,10 +376,10 @@ namespace Simple.OCREdit
                                 // The windows slide forward from the start, each as long as the
                                 // template minus its escapes. For example "###" over "ab123" tries
                                 // "ab1", "b12" and "123".
-                                for (int i = 1; i <= (text.Length - (sMaxTemplate.Length - Strings.CountChar("\\", sMaxTemplate))) + 1; i++)
+                                for (int i = 1; i <= (text.Length - (currentTemplate.Length - Strings.CountChar("\\", currentTemplate))) + 1; i++)
                                 {
-                                    string strSubStr = text.Substring(i - 1, sMaxTemplate.Length - Strings.CountChar("\\", sMaxTemplate));
-                                    if (MatchTemplate(strSubStr, sMaxTemplate, bUseRegex))
+                                    string strSubStr = text.Substring(i - 1, currentTemplate.Length - Strings.CountChar("\\", currentTemplate));
+                                    if (MatchTemplate(strSubStr, currentTemplate, bUseRegex))
                                     {
                                         ret = strSubStr;
                                         break;
@@ -393,15 +393,15 @@ namespace Simple.OCREdit
                 }
                 // Stripping only runs when a wildcard appears after the first character, because
                 // IndexOf > 0 skips position 0.
-                if ((ret.Length > 0 && (sMaxTemplate.IndexOf("#") > 0 || sMaxTemplate.IndexOf("A") > 0 || sMaxTemplate.IndexOf("?") > 0 || sMaxTemplate.IndexOf("X") > 0 || sMaxTemplate.IndexOf("*") > 0)))
+                if ((ret.Length > 0 && (currentTemplate.IndexOf("#") > 0 || currentTemplate.IndexOf("A") > 0 || currentTemplate.IndexOf("?") > 0 || currentTemplate.IndexOf("X") > 0 || currentTemplate.IndexOf("*") > 0)))
                 {
                     // Leading literal template characters are dropped together with the matching
                     // characters of the result, until the first wildcard is reached. An escape
                     // pair uses up two template characters but only one result character.
-                    string sChar = sMaxTemplate.Substring(0, 1);
+                    string sChar = currentTemplate.Substring(0, 1);
                     if (bStripCharsBeforeVars == true)
                     {
-                        sChar = sMaxTemplate.Substring(0, 1);
+                        sChar = currentTemplate.Substring(0, 1);
 
                         if (bUseRegex)
                         {
@@ -410,15 +410,15 @@ namespace Simple.OCREdit
                                 if (sChar == "\\")
                                 {
                                     ret = ret.Substring(1);
-                                    sMaxTemplate = sMaxTemplate.Substring(2);
+                                    currentTemplate = currentTemplate.Substring(2);
                                 }
                                 else
                                 {
                                     ret = ret.Substring(1);
-                                    sMaxTemplate = sMaxTemplate.Substring(1);
+                                    currentTemplate = currentTemplate.Substring(1);
                                 }
 
-                                sChar = sMaxTemplate.Substring(0, 1);
+                                sChar = currentTemplate.Substring(0, 1);
                             }
                         }
                         else
@@ -428,21 +428,21 @@ namespace Simple.OCREdit
                                 if (sChar == "\\")
                                 {
                                     ret = ret.Substring(1);
-                                    sMaxTemplate = sMaxTemplate.Substring(2);
+                                    currentTemplate = currentTemplate.Substring(2);
                                 }
                                 else
                                 {
                                     ret = ret.Substring(1);
-                                    sMaxTemplate = sMaxTemplate.Substring(1);
+                                    currentTemplate = currentTemplate.Substring(1);
                                 }
 
-                                sChar = sMaxTemplate.Substring(0, 1);
+                                sChar = currentTemplate.Substring(0, 1);
                             }
                         }
                     }
                     if (bStripCharsAfterVars == true)
                     {
-                        sChar = sMaxTemplate.Substring(sMaxTemplate.Length - 2);
+                        sChar = currentTemplate.Substring(currentTemplate.Length - 2);
                         if (sChar.Substring(0, 1) == "\\")
                             sChar = "\\";
                         else
@@ -455,15 +455,15 @@ namespace Simple.OCREdit
                                 if (sChar == "\\")
                                 {
                                     ret = ret.Substring(0, ret.Length - 1);
-                                    sMaxTemplate = sMaxTemplate.Substring(0, sMaxTemplate.Length - 2);
+                                    currentTemplate = currentTemplate.Substring(0, currentTemplate.Length - 2);
                                 }
                                 else
                                 {
                                     ret = ret.Substring(0, ret.Length - 1);
-                                    sMaxTemplate = sMaxTemplate.Substring(0, sMaxTemplate.Length - 1);
+                                    currentTemplate = currentTemplate.Substring(0, currentTemplate.Length - 1);
                                 }
 
-                                sChar = sMaxTemplate.Substring(sMaxTemplate.Length - 2);
+                                sChar = currentTemplate.Substring(currentTemplate.Length - 2);
                                 if (sChar.Substring(0, 1) == "\\")
                                     sChar = "\\";
                                 else
@@ -477,15 +477,15 @@ namespace Simple.OCREdit
                                 if (sChar == "\\")
                                 {
                                     ret = ret.Substring(0, ret.Length - 1);
-                                    sMaxTemplate = sMaxTemplate.Substring(0, sMaxTemplate.Length - 2);
+                                    currentTemplate = currentTemplate.Substring(0, currentTemplate.Length - 2);
                                 }
                                 else
                                 {
                                     ret = ret.Substring(0, ret.Length - 1);
-                                    sMaxTemplate = sMaxTemplate.Substring(0, sMaxTemplate.Length - 1);
+                                    currentTemplate = currentTemplate.Substring(0, currentTemplate.Length - 1);
                                 }
 
-                                sChar = sMaxTemplate.Substring(sMaxTemplate.Length - 2);
+                                sChar = currentTemplate.Substring(currentTemplate.Length - 2);
                                 if (sChar.Substring(0, 1) == "\\")
                                     sChar = "\\";
                                 else
@@ -495,16 +495,16 @@ namespace Simple.OCREdit
                     }
                     // Trailing "?" positions are dropped from the result when the character there
                     // is not a digit.
-                    while (sMaxTemplate.Substring(sMaxTemplate.Length - 1) == "?")
+                    while (currentTemplate.Substring(currentTemplate.Length - 1) == "?")
                     {
-                        if (ret.Length >= sMaxTemplate.Length)
+                        if (ret.Length >= currentTemplate.Length)
                         {
-                            string strLastChar = ret.Substring(sMaxTemplate.Length - 1);
+                            string strLastChar = ret.Substring(currentTemplate.Length - 1);
                             ASCIIValue = Strings.ord(strLastChar);
                             if ((ASCIIValue < 48) || (ASCIIValue > 57) || ((ASCIIValue >= 65) && (ASCIIValue <= 90)) || ((ASCIIValue >= 97) && (ASCIIValue <= 122)))
-                                ret = ret.Substring(0, sMaxTemplate.Length - 1);
+                                ret = ret.Substring(0, currentTemplate.Length - 1);
                         }
-                        sMaxTemplate = sMaxTemplate.Substring(0, sMaxTemplate.Length - 1);
+                        currentTemplate = currentTemplate.Substring(0, currentTemplate.Length - 1);
                     }
                 }
             } catch { }
@@ -780,8 +780,8 @@ namespace Simple.OCREdit
                 var connection = new OleDbConnection(theConn);
                 
                 var dataAdapter = new OleDbDataAdapter();
-                OleDbCommand sSelect = new OleDbCommand("Select " + field + " from " + theTable, connection);
-                dataAdapter.SelectCommand = sSelect;
+                OleDbCommand selectCommand = new OleDbCommand("Select " + field + " from " + theTable, connection);
+                dataAdapter.SelectCommand = selectCommand;
                 DataSet theDS = new DataSet();
                 // Fill opens and closes the connection itself. Any failure leaves OCRDict empty
                 // and is not reported.
@@ -803,7 +803,7 @@ namespace Simple.OCREdit
         /// </summary>
         public string SearchDict(string result, string strOCRDictSep = "|", double sngMaxOCRDictErr = 0, string strOCRFieldLength = "0", bool bExact = false, bool SplitResult = false)
         {
-            string aret = "";
+            string lastMatch = "";
             string cur;
             string[] arrResult;
             string[] arrFieldLength;
@@ -842,11 +842,11 @@ namespace Simple.OCREdit
                         string searchDict = OCRDict[i];
                         ret = SearchDictEntry(cur, searchDict, bExact, sngMaxOCRDictErr);
                         if (ret.Length > 0)
-                            aret = ret;
+                            lastMatch = ret;
                     }
                 }
             }
-            return aret;
+            return lastMatch;
         }
     }
 }
