@@ -361,7 +361,7 @@ namespace Simple.OCREdit
                         {
                             if (searchFromEnd)
                             {
-                                for (int i = (int)text.Length - (currentTemplate.Length - nOffset) + 1; i >= 1; i--)
+                                for (int i = text.Length - (currentTemplate.Length - nOffset) + 1; i >= 1; i--)
                                 {
                                     string strSubStr = text.Substring(i - 1, currentTemplate.Length - nOffset);
                                     if (MatchTemplate(strSubStr, currentTemplate, bUseRegex))
@@ -521,7 +521,6 @@ namespace Simple.OCREdit
         {
 
             string[] strArrText;
-            string ret;
 
 
             string strOutput = text;
@@ -542,31 +541,30 @@ namespace Simple.OCREdit
                         h = strArrText.GetUpperBound(0) - Y + 1;
                     for (int i = Y; i <= ((Y + h) - 1); i++)
                     {
-                        if ((i > ((int)strArrText.GetUpperBound(0))))
+                        if ((i > strArrText.GetUpperBound(0)))
                             break;
                         if ((strOutput.Length > 0))
-                            strOutput = (string)(strOutput + System.Environment.NewLine);
+                            strOutput = strOutput + System.Environment.NewLine;
                         if ((X == 0 && w == 0))
                         {
-                            strOutput = (string)(strOutput + strArrText[i]);
+                            strOutput = strOutput + strArrText[i];
                         }
                         else if ((X < strArrText[i].Length))
                         {
                             // Lines shorter than the requested width throw, and the catch then
                             // returns the partial output.
                             if ((X == 0))
-                            { strOutput = (string)(strOutput + strArrText[i].Substring(0, (int)(w))); }
+                            { strOutput = strOutput + strArrText[i].Substring(0, w); }
                             else if ((w == 0))
-                            { strOutput = (string)(strOutput + strArrText[i].Substring(X)); }
+                            { strOutput = strOutput + strArrText[i].Substring(X); }
                             else
-                            { strOutput = (string)(strOutput + strArrText[i].Substring(X - 1, (int)(w))); }
+                            { strOutput = strOutput + strArrText[i].Substring(X - 1, w); }
                         }
                     }
                 }
             }
             catch { }
-            ret = strOutput;
-            return ret;
+            return strOutput;
         }
 
         /// <summary>
@@ -821,9 +819,9 @@ namespace Simple.OCREdit
 
             arrFieldLength = strOCRFieldLength.Split(new char[]{'|'});
 
-            for (int j = 0; j <= ((int)arrResult.GetUpperBound(0)); j++)
+            for (int j = 0; j <= arrResult.GetUpperBound(0); j++)
             {
-                for (int k = 0; k <= ((int)arrFieldLength.GetUpperBound(0)); k++)
+                for (int k = 0; k <= arrFieldLength.GetUpperBound(0); k++)
                 {
                     intOCRFieldLength = 0;
                     int.TryParse(arrFieldLength[k], out intOCRFieldLength);
@@ -837,10 +835,9 @@ namespace Simple.OCREdit
                     else
                         cur = arrResult[j];
 
-                    for (int i = 0; i <= ((int)OCRDict.GetUpperBound(0)); i++)
+                    for (int i = 0; i <= OCRDict.GetUpperBound(0); i++)
                     {
-                        string searchDict = OCRDict[i];
-                        ret = SearchDictEntry(cur, searchDict, bExact, sngMaxOCRDictErr);
+                        ret = SearchDictEntry(cur, OCRDict[i], bExact, sngMaxOCRDictErr);
                         if (ret.Length > 0)
                             lastMatch = ret;
                     }
