@@ -44,7 +44,7 @@ public partial class DatasourceMainWindow : Window
 		// Reading WizardTypes has a side effect: it builds the option list now, while ShowDefault
 		// already has its final value.
 		var _ = sourceType.WizardTypes; // create our option list
-		var boundDropDown = new CompleteStep<DatasourceSettings>()
+		var typeStep = new CompleteStep<DatasourceSettings>()
 		{
 			ViewModel = sourceType,
 			ViewType = typeof(DatasourcePage1)
@@ -52,37 +52,37 @@ public partial class DatasourceMainWindow : Window
 
 		// The type page must come first. Each option skips the other source pages by view type, so
 		// every source page has to be in this list.
-		wizards.Add(boundDropDown);
+		wizards.Add(typeStep);
 
 		// these are access it the new source type dropdown sets the values
 		var wizView = new DatasourceSqlVM(wizardHost.BusinessObject);
 
-		var saveDirectory =
+		var sqlStep =
 			new CompleteStep<DatasourceSettings>()
 			{
 				ViewModel = wizView,
 				ViewType = typeof(DatasourceSql)
 			};
-		wizards.Add(saveDirectory);
+		wizards.Add(sqlStep);
 
 		var wizView2 = new DatasourceAccessVM(wizardHost.BusinessObject);
-		var contact =
+		var accessStep =
 			new CompleteStep<DatasourceSettings>()
 			{
 				ViewModel = wizView2,
 				ViewType = typeof(DatasourceAccess)
 			};
-		wizards.Add(contact);
+		wizards.Add(accessStep);
 
 		var wizView3 = new DatasourceDsnVM(wizardHost.BusinessObject);
 
-		var contact2 =
+		var dsnStep =
 			new CompleteStep<DatasourceSettings>()
 			{
 				ViewModel = wizView3,
 				ViewType = typeof(DatasourceDsn)
 			};
-		wizards.Add(contact2);
+		wizards.Add(dsnStep);
 
 		wizardHost.ProvideSteps(wizards);
 

@@ -8,7 +8,7 @@ namespace Simple.Settings.Wizard
     {
         private bool _OptionSelected;
         private RouteOptionGroupViewModel<FieldType> _WizardTypes;
-        private List<RouteOptionViewModel<FieldType>> liszt;
+        private List<RouteOptionViewModel<FieldType>> options;
 
         /// <summary>
         /// Not the current step at start. IsValid stays false until an option reports IsSelected.
@@ -31,36 +31,36 @@ namespace Simple.Settings.Wizard
         /// </summary>
         private void CreateOptions()
         {
-            liszt = new List<RouteOptionViewModel<FieldType>>();
-            liszt.Add(new RouteOptionViewModel<FieldType>(FieldType.RICH, 0) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldZones), typeof(Settings.Wizard.IndexFieldDict) } });
-            liszt.Add(new RouteOptionViewModel<FieldType>(FieldType.RICHFIXED, 1) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldZones), typeof(Settings.Wizard.IndexFieldDict) } });
-            liszt.Add(new RouteOptionViewModel<FieldType>(FieldType.BARCODE, 2) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() });
-            liszt.Add(new RouteOptionViewModel<FieldType>(FieldType.LOOKUP, 3) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldDict) } });
-            liszt.Add(new RouteOptionViewModel<FieldType>(FieldType.OPTICALMARK, 4) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldDict), typeof(Settings.Wizard.IndexFieldTemplate), typeof(Settings.Wizard.IndexFieldZones) } });
-            liszt.Add(new RouteOptionViewModel<FieldType>(FieldType.CODELINE, 5) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldZones), typeof(Settings.Wizard.IndexFieldDict) } });
-            liszt.Add(new RouteOptionViewModel<FieldType>(FieldType.KEYED, 6) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldTemplate) } });
-            liszt.Add(new RouteOptionViewModel<FieldType>(FieldType.KEYEDFIXED, 7) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldDict) } });
-            liszt.Add(new RouteOptionViewModel<FieldType>(FieldType.REPLICATOR, 8) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { } });
-            liszt.Add(new RouteOptionViewModel<FieldType>(FieldType.MULTILINE, 9) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldDict) } });
-            liszt.Add(new RouteOptionViewModel<FieldType>(FieldType.ICR, 10) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldDict) } });
-            liszt.Add(new RouteOptionViewModel<FieldType>(FieldType.OCR, 11) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { } });
-            liszt.Add(new RouteOptionViewModel<FieldType>(FieldType.SSN, 12) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldPage2), typeof(Settings.Wizard.IndexFieldDict), typeof(IndexFieldTemplate), typeof(IndexFieldZones) } });
+            options = new List<RouteOptionViewModel<FieldType>>();
+            options.Add(new RouteOptionViewModel<FieldType>(FieldType.RICH, 0) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldZones), typeof(Settings.Wizard.IndexFieldDict) } });
+            options.Add(new RouteOptionViewModel<FieldType>(FieldType.RICHFIXED, 1) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldZones), typeof(Settings.Wizard.IndexFieldDict) } });
+            options.Add(new RouteOptionViewModel<FieldType>(FieldType.BARCODE, 2) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() });
+            options.Add(new RouteOptionViewModel<FieldType>(FieldType.LOOKUP, 3) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldDict) } });
+            options.Add(new RouteOptionViewModel<FieldType>(FieldType.OPTICALMARK, 4) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldDict), typeof(Settings.Wizard.IndexFieldTemplate), typeof(Settings.Wizard.IndexFieldZones) } });
+            options.Add(new RouteOptionViewModel<FieldType>(FieldType.CODELINE, 5) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldZones), typeof(Settings.Wizard.IndexFieldDict) } });
+            options.Add(new RouteOptionViewModel<FieldType>(FieldType.KEYED, 6) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldTemplate) } });
+            options.Add(new RouteOptionViewModel<FieldType>(FieldType.KEYEDFIXED, 7) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldDict) } });
+            options.Add(new RouteOptionViewModel<FieldType>(FieldType.REPLICATOR, 8) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { } });
+            options.Add(new RouteOptionViewModel<FieldType>(FieldType.MULTILINE, 9) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldDict) } });
+            options.Add(new RouteOptionViewModel<FieldType>(FieldType.ICR, 10) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldDict) } });
+            options.Add(new RouteOptionViewModel<FieldType>(FieldType.OCR, 11) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { } });
+            options.Add(new RouteOptionViewModel<FieldType>(FieldType.SSN, 12) { ViewTypesToSkip = new System.Collections.Generic.List<System.Type>() { typeof(Settings.Wizard.IndexFieldPage2), typeof(Settings.Wizard.IndexFieldDict), typeof(IndexFieldTemplate), typeof(IndexFieldZones) } });
             // Handlers are attached before the edit-mode loop below. Any change notice raised
             // there therefore reaches OptionChanged, which sets the type and makes the step valid.
-            foreach (var option in liszt)
+            foreach (var option in options)
             {
                 option.PropertyChanged += OptionChanged;
             }
             // Passes the same option objects again, typed as IRouteOption.
-            var ReadOnlyListOptions = new List<IRouteOption>();
-            for (var i = 0; i < liszt.Count; i++) ReadOnlyListOptions.Add(liszt[i]);
-            SetRouteOptionGroup(ReadOnlyListOptions);
+            var routeOptions = new List<IRouteOption>();
+            for (var i = 0; i < options.Count; i++) routeOptions.Add(options[i]);
+            SetRouteOptionGroup(routeOptions);
             var displayName = "Select Index Field Type";
             this._WizardTypes = new RouteOptionGroupViewModel<FieldType>(displayName)
-                { RouteOptionViewModels = new ReadOnlyCollection<RouteOptionViewModel<FieldType>>(liszt) };
+                { RouteOptionViewModels = new ReadOnlyCollection<RouteOptionViewModel<FieldType>>(options) };
             if (this.BusinessObject.IsEditMode)
             {
-                foreach (var item in liszt)
+                foreach (var item in options)
                 {
                     // Case-insensitive match on DisplayName, the same string OptionChanged stores.
                     // If nothing matches, no option is selected and IsValid stays false.

@@ -19,7 +19,7 @@ namespace Simple.Settings.Wizard
         /// This list backs the read-only collection handed to the group view model.
         /// ConfigureRouting replaces it with a new list on every call.
         /// </summary>
-        private List<RouteOptionViewModel<WizardType>> liszt = new List<RouteOptionViewModel<WizardType>>();
+        private List<RouteOptionViewModel<WizardType>> options = new List<RouteOptionViewModel<WizardType>>();
 
         // Constructor
         public WizardPage1VM(UserSettings u) : base(u) { IsCurrentStep = true; }
@@ -54,7 +54,7 @@ namespace Simple.Settings.Wizard
         /// </summary>
         private void ConfigureRouting()
         {
-            liszt = new List<RouteOptionViewModel<WizardType>>();
+            options = new List<RouteOptionViewModel<WizardType>>();
 
             // !!! DO NOT CHANGE ROUTING ORDER INDEX.
 
@@ -71,7 +71,7 @@ namespace Simple.Settings.Wizard
             {
                 groupOption.IsSelected = false;
             }
-            liszt.Add(groupOption);
+            options.Add(groupOption);
             #endregion
 
             #region Folder
@@ -88,7 +88,7 @@ namespace Simple.Settings.Wizard
             {
                 groupOption.IsSelected = false;
             }
-            liszt.Add(groupOption);
+            options.Add(groupOption);
             #endregion
 
             #region Both
@@ -104,25 +104,25 @@ namespace Simple.Settings.Wizard
             {
                 groupOption.IsSelected = false;
             }
-            liszt.Add(groupOption);
+            options.Add(groupOption);
             #endregion
 
 
             // Each new option is subscribed here, so any selection change runs OptionChanged.
-            foreach (RouteOptionViewModel<WizardType> option in liszt)
+            foreach (RouteOptionViewModel<WizardType> option in options)
             {
                 option.PropertyChanged += this.OptionChanged;
             }
 
             // The options are copied one by one because a List of RouteOptionViewModel cannot be
             // passed where a List of IRouteOption is expected.
-            List<IRouteOption> test = new List<IRouteOption>();
-            for(int i = 0; i < liszt.Count; i++)
+            List<IRouteOption> routeOptions = new List<IRouteOption>();
+            for(int i = 0; i < options.Count; i++)
             {
-                test.Add(liszt[i]);
+                routeOptions.Add(options[i]);
             }
 
-            SetRouteOptionGroup(test);
+            SetRouteOptionGroup(routeOptions);
         }
 
         /// <summary>
@@ -138,7 +138,7 @@ namespace Simple.Settings.Wizard
             _WizardTypes = new RouteOptionGroupViewModel<WizardType>(displayName)
             {
                 // Initialize by creating a read-only copy of the internal collection of options
-                RouteOptionViewModels = new ReadOnlyCollection<RouteOptionViewModel<WizardType>>(liszt)
+                RouteOptionViewModels = new ReadOnlyCollection<RouteOptionViewModel<WizardType>>(options)
             };
 
 
@@ -147,7 +147,7 @@ namespace Simple.Settings.Wizard
             {
                 // Options are matched by display name ("Folder", "Scanner", "Both"). Each match
                 // writes the ConfigType for that route: Scan is 0, Full is 1 and Both is 2.
-                foreach (var opt in liszt)
+                foreach (var opt in options)
                 {
                     if (opt.DisplayName == "Folder" && BusinessObject.WizType == WizardType.Full)
                     {

@@ -255,11 +255,10 @@ namespace Simple.Settings.Wizard
             {
                 var message = "Cancel wizard and discard changes?";
 
-                bool saveYesOrNo = false;
-                saveYesOrNo = Dialogs.MsgBoxYesNo(message, "Cancel Wizard");
+                bool discardChanges = Dialogs.MsgBoxYesNo(message, "Cancel Wizard");
 
                 // Process message box results to close application or return
-                if (saveYesOrNo == false)
+                if (discardChanges == false)
                 {
                     // Declining the cancel prompt clears Canceled, so the wizard stays open and a
                     // later cancel asks again.
