@@ -229,9 +229,9 @@ namespace Simple.Wizard
       }
     }
 
-    public void DownloadFile(String FilePath)
+    public void DownloadFile(String fileUrl)
     {
-      this.filePath = Path.Combine(tempFolder, Path.GetFileName(FilePath));
+      this.filePath = Path.Combine(tempFolder, Path.GetFileName(fileUrl));
       FileFunctions.Folders.CreateAnyFolder(tempFolder);
       using (WebClient wc = new WebClient())
       {
@@ -241,7 +241,7 @@ namespace Simple.Wizard
         wc.DownloadFileCompleted += new AsyncCompletedEventHandler(wc_DownloadFileCompleted);
         wc.DownloadProgressChanged += new DownloadProgressChangedEventHandler(wc_DownloadProgressChanged);
         sw.Start();
-        wc.DownloadFileAsync(new System.Uri(FilePath), filePath);
+        wc.DownloadFileAsync(new System.Uri(fileUrl), filePath);
       }
     }
 
