@@ -1654,7 +1654,7 @@ namespace Simple.Wizard
                 {
                     wc.DownloadProgressChanged += new System.Net.DownloadProgressChangedEventHandler(wc_DownloadProgressChanged);
                     wc.DownloadFileCompleted += new System.ComponentModel.AsyncCompletedEventHandler(wc_DownloadFileCompleted);
-                    this.DownloadWizardStatus = (string)DownloadStatus.Downloading.ToString();
+                    this.DownloadWizardStatus = DownloadStatus.Downloading.ToString();
                     wc.DownloadFileAsync(new Uri(URL), Path.Combine(appFolder, Path.GetFileName(URL)));
                 }
             }
