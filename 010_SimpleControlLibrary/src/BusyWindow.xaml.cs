@@ -56,7 +56,7 @@ namespace Simple.ControlLibrary
             timer = new System.Timers.Timer();
             // At 100 ms per tick and steps of 10, one full cycle takes 11 ticks, about 1.1 s.
             timer.Interval = 100;
-            timer.Elapsed += new System.Timers.ElapsedEventHandler(t_Elapsed);
+            timer.Elapsed += new System.Timers.ElapsedEventHandler(Timer_Elapsed);
             timer.Start();
             Closed += (s, e) =>
             {
@@ -64,7 +64,7 @@ namespace Simple.ControlLibrary
                 timer.Dispose();
             };
         }
-        private void t_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
+        private void Timer_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
         {
             // Check your data value here
             double newVal = _progressValue;

@@ -34,8 +34,8 @@ namespace Simple.ControlLibrary
         {
             string result = String.Empty;
             PasswordInput input = new PasswordInput(Prompt, Default, Owner);
-            var reslt = input.ShowDialog();
-            if (reslt == true)
+            var dialogResult = input.ShowDialog();
+            if (dialogResult == true)
             {
                 result = input.DialogAnswer;
             }

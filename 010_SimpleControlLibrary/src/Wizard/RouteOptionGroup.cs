@@ -14,9 +14,9 @@ namespace Simple.ControlLibrary.Wizard
             get
             {
                 // The first selected option wins. The result is null when no option is selected.
-                var group = RouteOptions.Where(_ => _.IsSelected)
+                var selectedOption = RouteOptions.Where(_ => _.IsSelected)
                     .FirstOrDefault();
-                return group?.ViewTypesToSkip;
+                return selectedOption?.ViewTypesToSkip;
             }
         }
         public IRouteOption SelectedOption

@@ -94,7 +94,7 @@ namespace Simple.ControlLibrary.Wizard.Models
         #region Commands
 
         // Cancel Menu Command
-        private void CancelOrder()
+        private void CancelWizard()
         {
             // Listeners of RequestClose see Canceled as true and a default BusinessObject.
             // Canceled is set before the event is raised so handlers can read it. A listener that
@@ -112,7 +112,7 @@ namespace Simple.ControlLibrary.Wizard.Models
             {
                 if (_cancelCommand == null)
                 {
-                    _cancelCommand = new RelayCommand(param => this.CancelOrder());
+                    _cancelCommand = new RelayCommand(param => this.CancelWizard());
                 }
                 return _cancelCommand;
             }
