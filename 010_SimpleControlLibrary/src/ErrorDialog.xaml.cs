@@ -24,8 +24,7 @@ namespace Simple.ControlLibrary
                 string filePath= Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "logo.ico");
                 if (File.Exists(filePath))
                 {
-                    Uri filep = new Uri(filePath);
-                    this.Icon = BitmapFrame.Create(filep);
+                    this.Icon = BitmapFrame.Create(new Uri(filePath));
                 }
             }
             catch

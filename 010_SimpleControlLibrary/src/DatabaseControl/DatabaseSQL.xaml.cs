@@ -113,8 +113,6 @@ namespace Simple.ControlLibrary.DatabaseControl
                         isODBC_MySQL = true;
                     }
 
-                    BackgroundWorker bgworkerServer = new BackgroundWorker();
-
                     using (new WaitCursor())
                     {
                         if (isODBC_MySQL)
