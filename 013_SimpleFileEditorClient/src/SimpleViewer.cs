@@ -279,14 +279,14 @@ namespace Simple.FileEditor.Client
                 else
                 {
                     // Pages are supplied per index only when the dialog path is taken.
-                    ataPDoc.GetImage += new PrintImageEventHandler(imagePrintDocument1_GetImage);
+                    ataPDoc.GetImage += new PrintImageEventHandler(PrintDocument_GetImage);
                     if (PDialog.ShowDialog(this) == DialogResult.OK) { ataPDoc.Print(); }
                 }
             }
             catch (Exception) { }
         }
 
-        private void imagePrintDocument1_GetImage(object sender, PrintImageEventArgs e)
+        private void PrintDocument_GetImage(object sender, PrintImageEventArgs e)
         {
             AtalaFileStream afs = null;
             try
