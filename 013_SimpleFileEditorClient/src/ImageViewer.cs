@@ -14,7 +14,7 @@ namespace Simple.FileEditor.Client
     /// <summary>
     /// The Guid must match ClassId, and the events interface supplies the COM event source.
     /// </summary>
-    [Guid("11022eea-55a5-46e1-9eb7-7b222f224fd8"), ComSourceInterfaces(typeof(IInteropUserControlEvents)),
+    [Guid(ClassId), ComSourceInterfaces(typeof(IInteropUserControlEvents)),
      ClassInterface(ClassInterfaceType.None)]
     public class ImageViewer : UserControl, IInteropUserControl
     {
