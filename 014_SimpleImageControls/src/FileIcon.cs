@@ -96,17 +96,17 @@ namespace Simple.ImageControls
         
         public static BitmapImage GetIconBitmap(string file, bool LargeIcon=false)
         {
-            System.Drawing.Icon mySmallIcon; 
+            System.Drawing.Icon icon; 
             if (LargeIcon)
-                mySmallIcon = GetLargeIcon(file);
+                icon = GetLargeIcon(file);
             else
-                mySmallIcon = GetSmallIcon(file);
+                icon = GetSmallIcon(file);
 
             // Null here means the shell lookup failed.
-            if (mySmallIcon == null) return null;
+            if (icon == null) return null;
 
             // ToWpfBitmap always builds a BitmapImage, so this cast does not come back null.
-            return mySmallIcon.ToBitmap().ToWpfBitmap() as BitmapImage;
+            return icon.ToBitmap().ToWpfBitmap() as BitmapImage;
         }
 
         public static Bitmap ToWinFormsBitmap(this BitmapSource bitmapsource)

@@ -64,29 +64,29 @@ namespace Simple.ImageControls
                 if (!_IsReallyLoaded)
                 {
                     //construct tree view
-                    var item0 = new TreeViewItem();
-                    item0.Header = "Desktop";
-                    item0.Tag = item0.Header;
-                    item0.FontWeight = FontWeights.Normal;
-                    item0.Items.Add(dummyNode);
-                    item0.Expanded += new RoutedEventHandler(folder_Expanded);
-                    foldersItem.Items.Add(item0);
+                    var desktopItem = new TreeViewItem();
+                    desktopItem.Header = "Desktop";
+                    desktopItem.Tag = desktopItem.Header;
+                    desktopItem.FontWeight = FontWeights.Normal;
+                    desktopItem.Items.Add(dummyNode);
+                    desktopItem.Expanded += new RoutedEventHandler(folder_Expanded);
+                    foldersItem.Items.Add(desktopItem);
 
-                    var item2 = new TreeViewItem();
-                    item2.Header = "My Pictures";
-                    item2.Tag = item2.Header;
-                    item2.FontWeight = FontWeights.Normal;
-                    item2.Items.Add(dummyNode);
-                    item2.Expanded += new RoutedEventHandler(folder_Expanded);
-                    foldersItem.Items.Add(item2);
+                    var picturesItem = new TreeViewItem();
+                    picturesItem.Header = "My Pictures";
+                    picturesItem.Tag = picturesItem.Header;
+                    picturesItem.FontWeight = FontWeights.Normal;
+                    picturesItem.Items.Add(dummyNode);
+                    picturesItem.Expanded += new RoutedEventHandler(folder_Expanded);
+                    foldersItem.Items.Add(picturesItem);
 
-                    var item1 = new TreeViewItem();
-                    item1.Header = "My Documents";
-                    item1.Tag = item1.Header;
-                    item1.FontWeight = FontWeights.Normal;
-                    item1.Items.Add(dummyNode);
-                    item1.Expanded += new RoutedEventHandler(folder_Expanded);
-                    foldersItem.Items.Add(item1);
+                    var documentsItem = new TreeViewItem();
+                    documentsItem.Header = "My Documents";
+                    documentsItem.Tag = documentsItem.Header;
+                    documentsItem.FontWeight = FontWeights.Normal;
+                    documentsItem.Items.Add(dummyNode);
+                    documentsItem.Expanded += new RoutedEventHandler(folder_Expanded);
+                    foldersItem.Items.Add(documentsItem);
 
                     // Only drives that pass the accessibility check are listed, so empty card
                     // readers or unready drives get no node.
@@ -524,7 +524,7 @@ namespace Simple.ImageControls
                             {
                                 if (draggedItem.Header.ToString().Equals(_target.Header.ToString()))
                                     return;
-                                CopyItem(draggedItem, _target);
+                                MoveItem(draggedItem, _target);
                                 _target = null;
                                 draggedItem = null;
                             }
@@ -595,22 +595,21 @@ namespace Simple.ImageControls
         }
 
         /// <summary>
-        /// Despite its name, _isEqual means "drop allowed". A drop is allowed when either node is
-        /// missing or the headers differ, so a drop onto a node with the same name is refused even
-        /// in another folder.
+        /// A drop is allowed when either node is missing or the headers differ, so a drop onto a
+        /// node with the same name is refused even in another folder.
         /// </summary>
         private bool CheckDropTarget(TreeViewItem _sourceItem, TreeViewItem _targetItem)
         {
             //Check whether the target item is meeting your condition
-            bool _isEqual = false;
+            bool dropAllowed = false;
 
             if (_targetItem == null || _sourceItem == null)
-                _isEqual = true;
+                dropAllowed = true;
             else if (!_sourceItem.Header.ToString().Equals(_targetItem.Header.ToString()))
-                _isEqual = true;
+                dropAllowed = true;
             else
-                _isEqual = false;
-            return _isEqual;
+                dropAllowed = false;
+            return dropAllowed;
         }
 
         /// <summary>
@@ -673,7 +672,7 @@ namespace Simple.ImageControls
         /// Asks first, then moves the folder into the target folder under its own name and updates
         /// the tree and the view.
         /// </summary>
-        private void CopyItem(TreeViewItem _sourceItem, TreeViewItem _targetItem)
+        private void MoveItem(TreeViewItem _sourceItem, TreeViewItem _targetItem)
         {
             //Asking User whether he wants to move the Dragged node into Target node.
             if (Simple.ControlLibrary.Dialogs.MsgBoxYesNo("Would you like to move " + _sourceItem.Header.ToString() + " into " + _targetItem.Header.ToString(), ""))

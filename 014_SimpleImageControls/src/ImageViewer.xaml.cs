@@ -103,36 +103,36 @@ namespace Simple.ImageControls
             if ((vp.Y >= (int)((ScrollViewer)ataAnno.ImageViewer).ScrollableHeight && e.Delta < 0) ||
             (ataAnno.ImageViewer.ScrollPosition.Y == 0 && e.Delta>0  ))
             {
-                var zm = (int)e.Delta;
+                var step = (int)e.Delta;
 
                 // The raw delta is mapped to a step: above 500 gives 150, 151 to 500 gives 75, and
                 // anything else gives 50. For example, a standard notch of 120 gives a step of 50,
                 // so a page turns on the fourth notch in the same direction.
-                if (zm > 150 )
+                if (step > 150 )
                 {
-                    if (zm > 500)
-                        zm = 150;
+                    if (step > 500)
+                        step = 150;
                     else
-                        zm = 75;
+                        step = 75;
                 }
                 else
-                    zm = 50;
+                    step = 50;
 
                 if (e.Delta < 0)
-                    zm = zm * -1;
+                    step = step * -1;
 
                 // Same direction adds to the total; a change of direction restarts it from this
                 // step.
                 if (_delta <= 0)
-                    if (zm < 0)
-                        _delta += zm;
+                    if (step < 0)
+                        _delta += step;
                     else
-                        _delta = zm;
+                        _delta = step;
                 else if (_delta >= 0)
-                    if (zm > 0)
-                        _delta += zm;
+                    if (step > 0)
+                        _delta += step;
                     else
-                        _delta = zm;
+                        _delta = step;
 
                 if (_delta < -150 )
                 {

@@ -151,11 +151,11 @@ namespace Simple.ImageControls
             {
                 // Depends on the ribbon template's first child being a Grid whose first row holds
                 // the quick access toolbar. If the template is different, nothing is changed.
-                var ribbon = VisualTreeHelper.GetChild((DependencyObject)sender, 0) as Grid;
-                if (ribbon != null)
+                var templateRoot = VisualTreeHelper.GetChild((DependencyObject)sender, 0) as Grid;
+                if (templateRoot != null)
                 {
                     //Find the the Row which contains the quick access toolbar and set its height to 0
-                    ribbon.RowDefinitions[0].Height = new GridLength(0);
+                    templateRoot.RowDefinitions[0].Height = new GridLength(0);
                 }
             }
         }

@@ -23,7 +23,7 @@ namespace Simple.ImageControls
     /// </summary>
     public partial class ZoneEditor : UserControl, INotifyPropertyChanged
     {
-        private WpfRectangleAnnotation ann;
+        private WpfRectangleAnnotation zoneAnnotation;
 
         // dependency properties for binding
         public static readonly DependencyProperty ImageProperty = DependencyPropertyStatics.Register<string>("Image", typeof(ZoneEditor));
@@ -42,8 +42,8 @@ namespace Simple.ImageControls
         /// <summary>
         /// The transparent fill lets the page show through, leaving only the red outline.
         /// </summary>
-        private AnnotationBrush ab = new AnnotationBrush(System.Drawing.Color.Transparent);
-        private AnnotationPen ap = new AnnotationPen(System.Drawing.Color.Red);
+        private AnnotationBrush zoneFill = new AnnotationBrush(System.Drawing.Color.Transparent);
+        private AnnotationPen zoneOutline = new AnnotationPen(System.Drawing.Color.Red);
         private string _Image = "";
         private int _PageCount;
         private string _PageNumber = "0";
@@ -365,10 +365,10 @@ namespace Simple.ImageControls
             // Resetting the start point twice gives the same result.
             this.SetPosition(e.GetPosition(ataAnno), true);
             this._MouseClicked = true;
-            if (this.ann != null)
+            if (this.zoneAnnotation != null)
             {
                 // remove any previously drawn zone
-                this.ann.Remove();
+                this.zoneAnnotation.Remove();
             }
         }
 
@@ -401,19 +401,19 @@ namespace Simple.ImageControls
             // the right.
             if ((this.W > 0) && (this.H > 0))
             {
-                Int32 xx = this.X;
-                Int32 yy = this.Y;
+                Int32 drawX = this.X;
+                Int32 drawY = this.Y;
                 // A zero coordinate is drawn at 1, but the stored X and Y stay at 0.
-                if (xx == 0)
+                if (drawX == 0)
                 {
-                    xx = 1;
+                    drawX = 1;
                 }
-                if (yy == 0)
+                if (drawY == 0)
                 {
-                    yy = 1;
+                    drawY = 1;
                 }
 
-                ann = new WpfRectangleAnnotation(new Rect(xx, yy, this.W, this.H), this.ab, this.ap);
+                zoneAnnotation = new WpfRectangleAnnotation(new Rect(drawX, drawY, this.W, this.H), this.zoneFill, this.zoneOutline);
                 // Only layer 0 is used. Clearing it keeps a single zone on the page.
                 if (ataAnno.Annotations.Layers.Count == 0)
                 {
@@ -424,10 +424,10 @@ namespace Simple.ImageControls
                     // clear the layer so only one box shows
                     ataAnno.Annotations.Layers[0].Items.Clear();
                 }
-                ataAnno.Annotations.Layers[0].Items.Add(ann);
+                ataAnno.Annotations.Layers[0].Items.Add(zoneAnnotation);
                 // The box cannot be selected, so the user cannot move or resize it with the
                 // viewer's own tools. Each new press starts a fresh box instead.
-                ann.CanSelect = false;
+                zoneAnnotation.CanSelect = false;
             }
         }
 
@@ -476,19 +476,19 @@ namespace Simple.ImageControls
             Window.GetWindow(this).Close();
         }
 
-        Simple.ScanControls.TWAIN.TWAINScan ts = null;
+        Simple.ScanControls.TWAIN.TWAINScan twainScan = null;
         private void ScanButton_Click(object sender, RoutedEventArgs e)
         {
             // set file name for scan
             this._ScanFile = Dialogs.SaveDialog(GetImageFolder(), "PDF files|*.pdf|TIFF files|*.tif", "tif");
             // One scanner helper is kept and reused across scans until a scan produces no file.
-            if (ts == null)
+            if (twainScan == null)
             {
                 //  setup control
-                ts = new TWAINScan(this);
-                ts.Initialize(this.ScanDone);
+                twainScan = new TWAINScan(this);
+                twainScan.Initialize(this.ScanDone);
             }
-            ts.ScanFile(this._ScanFile);
+            twainScan.ScanFile(this._ScanFile);
         }
 
         private void ScanDone(object sender, EventArgs e)
@@ -503,17 +503,17 @@ namespace Simple.ImageControls
             else
             {
                 // get rid of helper thread
-                this.ts.ScanCloseThread();
-                this.ts = null;
+                this.twainScan.ScanCloseThread();
+                this.twainScan = null;
             }
         }
 
         private void UserControl_Unloaded(object sender, RoutedEventArgs e)
         {
-            if (this.ts != null)
+            if (this.twainScan != null)
             {
                 // This closes the scanner helper thread when the control is unloaded.
-                this.ts.ScanCloseThread();
+                this.twainScan.ScanCloseThread();
             }
         }
 

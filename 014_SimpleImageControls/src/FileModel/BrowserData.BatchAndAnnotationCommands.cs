@@ -477,7 +477,7 @@ namespace Simple.ImageControls.FileModel
                         ClearImage(true, true);
                         StatusMessage = "Deleting All Annotations in " + Files.GetFileName(_DisplayFile);
                         string OldFile = _DisplayFile;
-                        Thread ee = new Thread(() =>
+                        Thread thread = new Thread(() =>
                         {
                             try
                             {
@@ -498,9 +498,9 @@ namespace Simple.ImageControls.FileModel
                         });
                         // The worker thread is set to STA apartment state before it starts, which
                         // is the only time this can be set.
-                        ee.SetApartmentState(ApartmentState.STA);
-                        ee.Name = "Delete Annotations";
-                        ee.Start();
+                        thread.SetApartmentState(ApartmentState.STA);
+                        thread.Name = "Delete Annotations";
+                        thread.Start();
                     }
                     _DoubleDelete = false;
                 }

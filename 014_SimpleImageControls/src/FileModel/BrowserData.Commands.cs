@@ -740,9 +740,9 @@ namespace Simple.ImageControls.FileModel
         /// </summary>
         private void StartTimerInvoke(int MaxProgress, int Interval, string ModuleName = "Processing")
         {            
-            ThumbnailClock.Reset();
+            processStopwatch.Reset();
 
-            ThumbnailClock.Start();
+            processStopwatch.Start();
 
             ProgressMax = MaxProgress;
             ProcessProgress = 0;
@@ -779,7 +779,7 @@ namespace Simple.ImageControls.FileModel
                 // summary line replaces them.
                 UpdateStatus(ModuleName);
 
-                ThumbnailClock.Stop();
+                processStopwatch.Stop();
 
                 ProcessingInBackground = false;
                 _CancelClicked = false;
@@ -800,7 +800,7 @@ namespace Simple.ImageControls.FileModel
                 if (Module.LastException != null)
                     StatusMessage = Module.StatusMessage;
                 else
-                    StatusMessage = string.Format("{0} {1} pages in {2} seconds.", ModuleName, Module.CurrentProgress, Strings.ConvertMSToSeconds(ThumbnailClock.ElapsedMilliseconds));
+                    StatusMessage = string.Format("{0} {1} pages in {2} seconds.", ModuleName, Module.CurrentProgress, Strings.ConvertMSToSeconds(processStopwatch.ElapsedMilliseconds));
             }
             catch
             {

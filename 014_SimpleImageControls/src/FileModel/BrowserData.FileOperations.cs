@@ -919,7 +919,7 @@ namespace Simple.ImageControls.FileModel
             // attached on every initialize.
             if (_twain == null)
                 _twain = new TWAINScan(imgEdit);
-            _twain.Initialize(_acquisition_AcquireFinished, _acquisition_ImageAcquired, _acquisition_AcquireCanceled);
+            _twain.Initialize(Twain_AcquireFinished, Twain_ImageAcquired, Twain_AcquireCanceled);
         }
 
         public void ScanClose()
@@ -933,7 +933,7 @@ namespace Simple.ImageControls.FileModel
             catch { }
         }
 
-        private void _acquisition_AcquireCanceled(object sender, EventArgs e)
+        private void Twain_AcquireCanceled(object sender, EventArgs e)
         {
             StatusMessage = "Scan Cancelled";
             _fileBeingProcessed = string.Empty;
@@ -941,7 +941,7 @@ namespace Simple.ImageControls.FileModel
             ScanClose();
         }
 
-        private void _acquisition_AcquireFinished(object sender, EventArgs e)
+        private void Twain_AcquireFinished(object sender, EventArgs e)
         {
             // A scan to a different file switches the display to that file; a rescan of the shown
             // file refreshes only the page.
@@ -960,7 +960,7 @@ namespace Simple.ImageControls.FileModel
             ScanClose();
         }
 
-        private void _acquisition_ImageAcquired(object sender, EventArgs e)
+        private void Twain_ImageAcquired(object sender, EventArgs e)
         {
             try
             {

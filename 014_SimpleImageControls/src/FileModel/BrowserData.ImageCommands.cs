@@ -743,12 +743,12 @@ namespace Simple.ImageControls.FileModel
                 {
                     CanExecuteDelegate = (x) => { return ProcessingEnabled(); },
                     ExecuteDelegate = (x) => {
-                        Atalasoft.Imaging.ImageProcessing.Document.AutoDeskewCommand dew = new Atalasoft.Imaging.ImageProcessing.Document.AutoDeskewCommand();
+                        Atalasoft.Imaging.ImageProcessing.Document.AutoDeskewCommand deskew = new Atalasoft.Imaging.ImageProcessing.Document.AutoDeskewCommand();
                         // Deskew corrects at most 10 degrees. The resize crop mode grows the
                         // canvas so that rotated corners are not cut off.
-                        dew.LimitAngle = 10;
-                        dew.CropMode = Atalasoft.Imaging.ImageProcessing.Document.AutoDeskewCropMode.Resize;
-                        ProcessCommand(dew);
+                        deskew.LimitAngle = 10;
+                        deskew.CropMode = Atalasoft.Imaging.ImageProcessing.Document.AutoDeskewCropMode.Resize;
+                        ProcessCommand(deskew);
                     }
                 };
             }
@@ -762,52 +762,52 @@ namespace Simple.ImageControls.FileModel
                 {
                     CanExecuteDelegate = (x) => { return ProcessingEnabled(); },
                     ExecuteDelegate = (x) => {
-                        Simple.ImageEdit.CompositeCommand ccom = new Simple.ImageEdit.CompositeCommand();
+                        Simple.ImageEdit.CompositeCommand composite = new Simple.ImageEdit.CompositeCommand();
                         Atalasoft.Imaging.AtalaImage img = ataViewer.Image;
                         // Blobs are searched only in bands 200 px deep along each edge. Only blobs
                         // from 40x40 up to 150x150 px are removed, so text further in is left
                         // alone. On a 2550x3300 page, for example, the right band starts at x =
                         // 2350.
-                        int si = 200;
+                        int edgeBand = 200;
 
-                        int mx = 150;
-                        int my = 150;
-                        int ax = 40;
-                        int ay = 40;
+                        int maxBlobWidth = 150;
+                        int maxBlobHeight = 150;
+                        int minBlobWidth = 40;
+                        int minBlobHeight = 40;
 
-                        System.Drawing.Rectangle leftreg = new System.Drawing.Rectangle(0, 0, si, img.Height);
-                        Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand blobremtop = new Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand();
-                        blobremtop.MaxObjectSize = new System.Drawing.Size(mx, my);
-                        blobremtop.MinObjectSize = new System.Drawing.Size(ax,ay);
-                        blobremtop.RegionOfInterest = new Atalasoft.Imaging.ImageProcessing.RegionOfInterest(leftreg);
-                        ccom.Commands.Add(blobremtop);
+                        System.Drawing.Rectangle leftreg = new System.Drawing.Rectangle(0, 0, edgeBand, img.Height);
+                        Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand blobRemoveLeft = new Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand();
+                        blobRemoveLeft.MaxObjectSize = new System.Drawing.Size(maxBlobWidth, maxBlobHeight);
+                        blobRemoveLeft.MinObjectSize = new System.Drawing.Size(minBlobWidth,minBlobHeight);
+                        blobRemoveLeft.RegionOfInterest = new Atalasoft.Imaging.ImageProcessing.RegionOfInterest(leftreg);
+                        composite.Commands.Add(blobRemoveLeft);
 
-                        System.Drawing.Rectangle topreg = new System.Drawing.Rectangle(0, 0, img.Width, si);
-                        Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand blobremleft = new Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand();
-                        blobremleft.MaxObjectSize = new System.Drawing.Size(mx, my);
-                        blobremleft.MinObjectSize = new System.Drawing.Size(ax, ay);
-                        blobremleft.RegionOfInterest = new Atalasoft.Imaging.ImageProcessing.RegionOfInterest(topreg);
-                        ccom.Commands.Add(blobremleft);
+                        System.Drawing.Rectangle topreg = new System.Drawing.Rectangle(0, 0, img.Width, edgeBand);
+                        Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand blobRemoveTop = new Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand();
+                        blobRemoveTop.MaxObjectSize = new System.Drawing.Size(maxBlobWidth, maxBlobHeight);
+                        blobRemoveTop.MinObjectSize = new System.Drawing.Size(minBlobWidth, minBlobHeight);
+                        blobRemoveTop.RegionOfInterest = new Atalasoft.Imaging.ImageProcessing.RegionOfInterest(topreg);
+                        composite.Commands.Add(blobRemoveTop);
 
-                        System.Drawing.Rectangle botreg = new System.Drawing.Rectangle(0, img.Height-si, img.Width, si);
-                        Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand blobremright = new Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand();
-                        blobremright.MaxObjectSize = new System.Drawing.Size(mx, my);
-                        blobremright.MinObjectSize = new System.Drawing.Size(ax, ay);
-                        blobremright.RegionOfInterest = new Atalasoft.Imaging.ImageProcessing.RegionOfInterest(botreg);
-                        ccom.Commands.Add(blobremright);
+                        System.Drawing.Rectangle botreg = new System.Drawing.Rectangle(0, img.Height-edgeBand, img.Width, edgeBand);
+                        Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand blobRemoveBottom = new Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand();
+                        blobRemoveBottom.MaxObjectSize = new System.Drawing.Size(maxBlobWidth, maxBlobHeight);
+                        blobRemoveBottom.MinObjectSize = new System.Drawing.Size(minBlobWidth, minBlobHeight);
+                        blobRemoveBottom.RegionOfInterest = new Atalasoft.Imaging.ImageProcessing.RegionOfInterest(botreg);
+                        composite.Commands.Add(blobRemoveBottom);
 
-                        System.Drawing.Rectangle rightreg = new System.Drawing.Rectangle(img.Width - si, 0, si, img.Height);
-                        Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand blobremtop2 = new Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand();
-                        blobremtop2.MaxObjectSize = new System.Drawing.Size(mx, my);
-                        blobremtop2.MinObjectSize = new System.Drawing.Size(ax, ay);
-                        blobremtop2.RegionOfInterest = new Atalasoft.Imaging.ImageProcessing.RegionOfInterest(rightreg);
-                        ccom.Commands.Add(blobremtop2);
+                        System.Drawing.Rectangle rightreg = new System.Drawing.Rectangle(img.Width - edgeBand, 0, edgeBand, img.Height);
+                        Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand blobRemoveRight = new Atalasoft.Imaging.ImageProcessing.Document.BlobRemovalCommand();
+                        blobRemoveRight.MaxObjectSize = new System.Drawing.Size(maxBlobWidth, maxBlobHeight);
+                        blobRemoveRight.MinObjectSize = new System.Drawing.Size(minBlobWidth, minBlobHeight);
+                        blobRemoveRight.RegionOfInterest = new Atalasoft.Imaging.ImageProcessing.RegionOfInterest(rightreg);
+                        composite.Commands.Add(blobRemoveRight);
 
                         // This is applied directly to the displayed image through the composite
                         // command, without going through ProcessCommand. Batch selection, the
                         // reentry guard and undo are therefore not involved, and the result is not
                         // saved here.
-                        ataViewer.Image = AtaFunctions.ApplyCommand(ccom, ataViewer.Image,true);
+                        ataViewer.Image = AtaFunctions.ApplyCommand(composite, ataViewer.Image,true);
                     }
                 };
             }

@@ -913,11 +913,11 @@ namespace Simple.ImageControls.FileModel
         {
             // A full path opens the new window on that file's folder; anything else opens the
             // displayed folder. Both paths are quoted so spaces survive.
-            string ar = StartFolder;
-            string FilePath = '"' + ApplicationInfo.EXEPath + '"';
-            if (Files.IsFullPath(ar)) ar = '"' + Files.GetFileFolder(ar) + '"';
-            else ar = '"' + _DisplayFolder + '"';
-            try { Process.Start(FilePath, ar); } catch (Exception ex) { HandleErr(ex, false); }
+            string arguments = StartFolder;
+            string exePath = '"' + ApplicationInfo.EXEPath + '"';
+            if (Files.IsFullPath(arguments)) arguments = '"' + Files.GetFileFolder(arguments) + '"';
+            else arguments = '"' + _DisplayFolder + '"';
+            try { Process.Start(exePath, arguments); } catch (Exception ex) { HandleErr(ex, false); }
 
         }
 

@@ -74,9 +74,9 @@ namespace Simple.ImageControls.FileModel
 				 , _PageHeight = "0"
 				 , _PageCompression = string.Empty;
 
-		//timer for scroll and preload events
+		//measures how long a background process runs, for the status summary
 		private
-			Stopwatch ThumbnailClock = new Stopwatch();
+			Stopwatch processStopwatch = new Stopwatch();
 		private
 			string _fileBeingProcessed = string.Empty;
 		private

@@ -18,7 +18,7 @@ namespace Simple.ImageControls.ViewModel
         /// <summary>
         /// Cache for the pack URI prefix. An empty string means it has not been built yet.
         /// </summary>
-        private static string _uriBaseGet = "";
+        private static string _uriBaseCache = "";
         private const string HelpFooterTitle = "Press F1 for more help.";
 
         private static string _uriBase
@@ -27,12 +27,12 @@ namespace Simple.ImageControls.ViewModel
             {
                 // The prefix is built once, on first use. If the assembly name comes back empty,
                 // the result is still non-empty, so it is never rebuilt.
-                if (string.IsNullOrEmpty(_uriBaseGet))
+                if (string.IsNullOrEmpty(_uriBaseCache))
                 {
-                    _uriBaseGet = "pack://application:,,,/" + Simple.FileFunctions.ApplicationInfo.AssemblyName + ";component/";
+                    _uriBaseCache = "pack://application:,,,/" + Simple.FileFunctions.ApplicationInfo.AssemblyName + ";component/";
 
                 }
-                return _uriBaseGet;
+                return _uriBaseCache;
             }
         }
 
