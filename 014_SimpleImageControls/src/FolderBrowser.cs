@@ -349,10 +349,9 @@ namespace Simple.ImageControls
                 do
                 {
                     //convert path back to My Drive
-                    TreeViewItem top = item;
                     if (item.Parent is TreeView)
                         tvText = Folders.ReplaceMyFolders(item.Header.ToString());
-                    else tvText = top.Header.ToString();
+                    else tvText = item.Header.ToString();
                     if (tvText.EndsWith("\\")) //disk drive does not need delimiter;
                         pathDelimiter = "";
                     SelectedImagePath = tvText + pathDelimiter + SelectedImagePath;
@@ -385,7 +384,6 @@ namespace Simple.ImageControls
         /// </summary>
         private string GetNodePath(TreeViewItem tvi)
         {
-            TreeView TreeView1 = foldersItem;
             TreeViewItem item = tvi;
             string s = string.Empty;
             if (item == null)

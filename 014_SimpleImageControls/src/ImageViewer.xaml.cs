@@ -103,7 +103,7 @@ namespace Simple.ImageControls
             if ((vp.Y >= (int)((ScrollViewer)ataAnno.ImageViewer).ScrollableHeight && e.Delta < 0) ||
             (ataAnno.ImageViewer.ScrollPosition.Y == 0 && e.Delta>0  ))
             {
-                var step = (int)e.Delta;
+                var step = e.Delta;
 
                 // The raw delta is mapped to a step: above 500 gives 150, 151 to 500 gives 75, and
                 // anything else gives 50. For example, a standard notch of 120 gives a step of 50,

@@ -820,8 +820,7 @@ namespace Simple.ImageControls.FileModel
                 {
                     CanExecuteDelegate = (x) => { return ProcessingEnabled(); },
                     ExecuteDelegate = (x) => {
-                        Atalasoft.Imaging.ImageProcessing.Document.DocumentDespeckleCommand cmd = new Atalasoft.Imaging.ImageProcessing.Document.DocumentDespeckleCommand();
-                        ProcessCommand(cmd);
+                        ProcessCommand(new Atalasoft.Imaging.ImageProcessing.Document.DocumentDespeckleCommand());
                     }
                 };
             }
@@ -835,8 +834,7 @@ namespace Simple.ImageControls.FileModel
                 {
                     CanExecuteDelegate = (x) => { return ProcessingEnabled(); },
                     ExecuteDelegate = (x) => {
-                        Atalasoft.Imaging.ImageProcessing.Document.BorderRemovalCommand cmd = new Atalasoft.Imaging.ImageProcessing.Document.BorderRemovalCommand();
-                        ProcessCommand(cmd);
+                        ProcessCommand(new Atalasoft.Imaging.ImageProcessing.Document.BorderRemovalCommand());
                     }
                 };
             }
@@ -850,8 +848,7 @@ namespace Simple.ImageControls.FileModel
                 {
                     CanExecuteDelegate = (x) => { return ProcessingEnabled(); },
                     ExecuteDelegate = (x) => {
-                        Atalasoft.Imaging.ImageProcessing.Channels.InvertCommand cmd = new Atalasoft.Imaging.ImageProcessing.Channels.InvertCommand();
-                        ProcessCommand(cmd);
+                        ProcessCommand(new Atalasoft.Imaging.ImageProcessing.Channels.InvertCommand());
                     }
                 };
             }
@@ -865,8 +862,7 @@ namespace Simple.ImageControls.FileModel
                 {
                     CanExecuteDelegate = (x) => { return ProcessingEnabled(); },
                     ExecuteDelegate = (x) => {
-                        Atalasoft.Imaging.ImageProcessing.ResampleCommand cmd = new Atalasoft.Imaging.ImageProcessing.ResampleCommand();
-                        ProcessCommand(cmd);
+                        ProcessCommand(new Atalasoft.Imaging.ImageProcessing.ResampleCommand());
                     }
                 };
             }
@@ -884,8 +880,7 @@ namespace Simple.ImageControls.FileModel
                         // ResampleCommand picks up 200 DPI from the page resolution settings.
                         PageResolutionX = 200;
                         PageResolutionY = 200;
-                        Atalasoft.Imaging.ImageProcessing.ResampleCommand cmd = new Atalasoft.Imaging.ImageProcessing.ResampleCommand();
-                        ProcessCommand(cmd);
+                        ProcessCommand(new Atalasoft.Imaging.ImageProcessing.ResampleCommand());
                     }
                 };
             }
@@ -901,8 +896,7 @@ namespace Simple.ImageControls.FileModel
                     ExecuteDelegate = (x) => {
                         PageResolutionX = 300;
                         PageResolutionY = 300;
-                        Atalasoft.Imaging.ImageProcessing.ResampleCommand cmd = new Atalasoft.Imaging.ImageProcessing.ResampleCommand();
-                        ProcessCommand(cmd);
+                        ProcessCommand(new Atalasoft.Imaging.ImageProcessing.ResampleCommand());
                     }
                 };
             }
@@ -916,8 +910,7 @@ namespace Simple.ImageControls.FileModel
                 {
                     CanExecuteDelegate = (x) => { return ProcessingEnabled(); },
                     ExecuteDelegate = (x) => {
-                        Atalasoft.Imaging.ImageProcessing.Document.BinarizeCommand cmd = new Atalasoft.Imaging.ImageProcessing.Document.BinarizeCommand();
-                        ProcessCommand(cmd);
+                        ProcessCommand(new Atalasoft.Imaging.ImageProcessing.Document.BinarizeCommand());
                     }
                 };
             }

@@ -834,8 +834,7 @@ namespace Simple.ImageControls.FileModel
 							this.ExportSelectedPages(filePath, true, false, null);
 
 							List<MailAttachment> attach = new List<MailAttachment>();
-							MailAttachment mailAtt = new MailAttachment(filePath);
-							attach.Add(mailAtt);
+							attach.Add(new MailAttachment(filePath));
 							MailMessage mailDlg = new MailMessage("See Attached Document","", attach, null);
 							mailDlg.ShowDialog();
 							File.Delete(filePath);
