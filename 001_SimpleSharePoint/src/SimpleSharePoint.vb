@@ -45,8 +45,8 @@ Public Class SimpleSharePoint
     Public Function FileExists(fileUrl As String) As Boolean
         Try
             fileUrl = GetRelativePath(fileUrl)
-            Dim file__1 = ClientContext.Web.GetFileByServerRelativeUrl(fileUrl)
-            ClientContext.Load(file__1)
+            Dim spFile = ClientContext.Web.GetFileByServerRelativeUrl(fileUrl)
+            ClientContext.Load(spFile)
             ClientContext.ExecuteQuery()
             Return True
         Catch
@@ -57,8 +57,8 @@ Public Class SimpleSharePoint
     Public Function FolderExists(folderUrl As String) As Boolean
         Try
             folderUrl = GetRelativePath(folderUrl)
-            Dim folder__1 = ClientContext.Web.GetFolderByServerRelativeUrl(folderUrl)
-            ClientContext.Load(folder__1)
+            Dim spFolder = ClientContext.Web.GetFolderByServerRelativeUrl(folderUrl)
+            ClientContext.Load(spFolder)
             ClientContext.ExecuteQuery()
             Return True
         Catch
@@ -72,10 +72,10 @@ Public Class SimpleSharePoint
     Private Function GetFolder(folderUrl As String) As Folder
         Try
             folderUrl = GetRelativePath(folderUrl)
-            Dim folder__1 = ClientContext.Web.GetFolderByServerRelativeUrl(folderUrl)
-            ClientContext.Load(folder__1)
+            Dim spFolder = ClientContext.Web.GetFolderByServerRelativeUrl(folderUrl)
+            ClientContext.Load(spFolder)
             ClientContext.ExecuteQuery()
-            Return folder__1
+            Return spFolder
         Catch
             Return Nothing
         End Try
@@ -84,10 +84,10 @@ Public Class SimpleSharePoint
     Private Function GetFile(fileUrl As String) As Microsoft.SharePoint.Client.File
         Try
             fileUrl = GetRelativePath(fileUrl)
-            Dim file__1 = ClientContext.Web.GetFileByServerRelativeUrl(fileUrl)
-            ClientContext.Load(file__1)
+            Dim spFile = ClientContext.Web.GetFileByServerRelativeUrl(fileUrl)
+            ClientContext.Load(spFile)
             ClientContext.ExecuteQuery()
-            Return file__1
+            Return spFile
         Catch
             Return Nothing
         End Try
@@ -206,7 +206,7 @@ Public Class SimpleSharePoint
         Dim errorText As String
         Dim nextFileField As String()
         Dim ParentFolder As Folder
-        Dim ParsedFile As Microsoft.SharePoint.Client.File
+        Dim uploadedFile As Microsoft.SharePoint.Client.File
         Try
             ParentFolder = EnsureParentFolder(DestUrl)
             If ParentFolder Is Nothing Then Throw New Exception("Could Not Create Parent Folder: " + DestUrl)
@@ -214,8 +214,8 @@ Public Class SimpleSharePoint
             UploadFile(SrcFile, DestUrl)
 
             'get the uploaded file
-            ParsedFile = GetFile(DestUrl)
-            ClientContext.Load(ParsedFile)
+            uploadedFile = GetFile(DestUrl)
+            ClientContext.Load(uploadedFile)
             ClientContext.ExecuteQuery()
 
             Dim AllNewVals As String()
@@ -231,8 +231,8 @@ Public Class SimpleSharePoint
                     ' Each field is saved in its own round trip, so one bad name or value does not
                     ' stop the rest.
                     Try
-                        ParsedFile.ListItemAllFields.Item(nextFileField(0)) = nextFileField(1)
-                        ParsedFile.ListItemAllFields.Update()
+                        uploadedFile.ListItemAllFields.Item(nextFileField(0)) = nextFileField(1)
+                        uploadedFile.ListItemAllFields.Update()
                         ClientContext.ExecuteQuery()
                     Catch partEx As Exception
                     End Try
