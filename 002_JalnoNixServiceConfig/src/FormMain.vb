@@ -213,7 +213,7 @@ Public Class FormMain
         e.Graphics.DrawString(ddlServiceAccount.Items(e.Index).ToString, ddlServiceAccount.Font, Brushes.Black, New RectangleF(e.Bounds.X + 18, e.Bounds.Y + 2, e.Bounds.Width, e.Bounds.Height))
     End Sub
 
-    Private Sub cmdBrowse_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdAddJobFile.Click
+    Private Sub cmdAddJobFile_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdAddJobFile.Click
         Dim dialog As OpenFileDialog
         dialog = New OpenFileDialog
 
@@ -224,10 +224,10 @@ Public Class FormMain
             .Title = "Job Configuration File"
 
             If .ShowDialog = Windows.Forms.DialogResult.OK Then
-                ' JobAlreadyExists returns False when a row already has the same file name,
+                ' JobNotInList returns False when a row already has the same file name,
                 ' comparing names only and not folders. This matches the registry keys, which are
                 ' named by base name.
-                If JobAlreadyExists(.FileName) = False Then
+                If JobNotInList(.FileName) = False Then
                     MessageBox.Show("Job File: " & Path.GetFileName(.FileName) & " Already Installed.", strOEM, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Else
                     If CheckPreIndexBatch(.FileName) = False Then
@@ -610,7 +610,7 @@ Public Class FormMain
     ''' Returns False as soon as a list row has the same file name as FileName, and True when no row
     ''' matches.
     ''' </summary>
-    Private Function JobAlreadyExists(ByVal FileName As String) As Boolean
+    Private Function JobNotInList(ByVal FileName As String) As Boolean
         Dim Count As Integer
         For Count = 0 To ListViewJobFiles.Items.Count - 1
             If Path.GetFileName(FileName).ToString = Path.GetFileName(ListViewJobFiles.Items(Count).SubItems(1).Text.Trim) Then
