@@ -259,11 +259,7 @@ Public Class FormMain
             Else
                 If File.Exists(strPathInstall & "JalnoNixService.exe") Then
                     Dim StartupMode As New ServiceStartupMode
-                    Dim result As System.Windows.Forms.DialogResult = New Windows.Forms.DialogResult
-
-                    result = StartupMode.ShowDialog
-
-                    If result = Windows.Forms.DialogResult.Cancel Then
+                    If StartupMode.ShowDialog = Windows.Forms.DialogResult.Cancel Then
                         Exit Sub
                     End If
 
@@ -377,9 +373,7 @@ Public Class FormMain
         JobSave(sJobFile)
         ' Saving marks the job Restart. Answering Yes sets it to Started through RestartJob.
         SetRunState(sJobFile, RunState.Restart)
-        Dim a As DialogResult
-        a = MessageBox.Show("Restart job?", "Service Control", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
-        If a = DialogResult.Yes Then
+        If MessageBox.Show("Restart job?", "Service Control", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
             RestartJob()
         End If
     End Sub
@@ -1164,8 +1158,7 @@ Public Class FormMain
         ' the new values even when the registry write fails.
         dlgWebURL.URL = sWebURL
         dlgWebURL.PollingInterval = iPollingInterval
-        Dim dlgResult As DialogResult = dlgWebURL.ShowDialog
-        If dlgResult = Windows.Forms.DialogResult.OK Then
+        If dlgWebURL.ShowDialog = Windows.Forms.DialogResult.OK Then
             sWebURL = CStr(dlgWebURL.URL)
             iPollingInterval = CInt(dlgWebURL.PollingInterval)
             Try
