@@ -206,9 +206,9 @@ Public Class ServiceJob
                         ' not running, it is started.
                         If ProcessIsRunning(Me.ProcessID) Then
                             'See if we can get the regvalue of JobRun
-                            Dim vKey As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\JalnoNixService\" & MyJobName, "JobRun", "")
+                            Dim strJobRun As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\JalnoNixService\" & MyJobName, "JobRun", "")
                             Dim dStartTime As DateTime
-                            If (DateTime.TryParse(vKey, dStartTime)) Then
+                            If (DateTime.TryParse(strJobRun, dStartTime)) Then
                                 'Compare to see if start time is less than now
                                 Dim DeltaTime = DateTime.Now.Subtract(dStartTime)
                                 'If the job has been running over the time limit, restart it
@@ -666,7 +666,7 @@ Public Class ServiceJob
     Private Sub JobStatusUpadate(ByVal StartTime As System.DateTime, ByVal JobName As String, ByVal PID As Integer, Optional ByVal Retry As Integer = 0)
         'Do not know the timer value
 
-        Dim LastRunI, strTimeStartJob As String
+        Dim strPreviousRun, strTimeStartJob As String
 
         'Log to the system registry when last the job started
         If Retry > 0 Then
@@ -677,8 +677,8 @@ Public Class ServiceJob
             Try
                 ' The old JobRun is copied to JobRunPrevious before being overwritten. If that
                 ' read or write fails, nothing more is recorded.
-                LastRunI = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\JalnoNixService\" & JobName, "JobRun", "")
-                My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\JalnoNixService\" & JobName, "JobRunPrevious", LastRunI)
+                strPreviousRun = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\JalnoNixService\" & JobName, "JobRun", "")
+                My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\JalnoNixService\" & JobName, "JobRunPrevious", strPreviousRun)
             Catch ex As Exception
                 Exit Sub
             End Try

@@ -172,10 +172,10 @@ Module SiModule
             Try
                 keySI = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs", True)
                 'Load all Jobs
-                Dim JobKey As String
+                Dim JobName As String
 
-                For Each JobKey In keySI.GetValueNames()
-                    JobList.Add(keySI.GetValue(JobKey))
+                For Each JobName In keySI.GetValueNames()
+                    JobList.Add(keySI.GetValue(JobName))
                 Next
 
                 'Check Is Any Job Files Missing
@@ -246,12 +246,12 @@ Module SiModule
 
             Dim keySI As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs", True)
             'Load all Jobs
-            Dim JobKey As String
-            For Each JobKey In keySI.GetValueNames()
-                If System.IO.File.Exists(CType(keySI.GetValue(JobKey), String)) Then
-                    JobList.Add(JobKey)
+            Dim JobName As String
+            For Each JobName In keySI.GetValueNames()
+                If System.IO.File.Exists(CType(keySI.GetValue(JobName), String)) Then
+                    JobList.Add(JobName)
                 Else
-                    AddToAppLog("Job File Is Missing (GetJobs)", CType(keySI.GetValue(JobKey), String), EventLogEntryType.Error, True)
+                    AddToAppLog("Job File Is Missing (GetJobs)", CType(keySI.GetValue(JobName), String), EventLogEntryType.Error, True)
                 End If
             Next
 
@@ -266,10 +266,10 @@ Module SiModule
 
             ' Set HKCU so that users can see the last batch (HKLM is running as service so this info is more appropriately stored there)
             Dim strLastBatch As String = CType(My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\VB and VBA Program Settings\" & strOEM & "\" & JobName, "LastBatch", ""), String)
-            Dim iResumeStep As String = CType(My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\VB and VBA Program Settings\" & strOEM & "\" & JobName, "ResumeStep", "0"), String)
+            Dim strResumeStep As String = CType(My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\VB and VBA Program Settings\" & strOEM & "\" & JobName, "ResumeStep", "0"), String)
 
             My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\JalnoNixService\" & JobName, "LastBatch", strLastBatch)
-            My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\JalnoNixService\" & JobName, "ResumeStep", iResumeStep)
+            My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\JalnoNixService\" & JobName, "ResumeStep", strResumeStep)
 
         Finally
 

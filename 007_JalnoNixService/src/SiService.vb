@@ -80,7 +80,7 @@ Public Class SiService
 		'get the different jobs
 		Dim JobArray As New ArrayList
 		JobArray = GetJobs("JalnoNixService")
-		Dim RunningJobs As ServiceJob
+		Dim newJob As ServiceJob
 
 		'Run the indexing processes for each DB
 		If Not String.IsNullOrEmpty(strCulture) Then
@@ -100,8 +100,8 @@ Public Class SiService
 			strCulture = "en-US"
 		End If
 		For j As Integer = 0 To JobArray.Count - 1
-			RunningJobs = New ServiceJob(JobArray.Item(j).ToString, j)
-			myJobsCollection.Add(RunningJobs)
+			newJob = New ServiceJob(JobArray.Item(j).ToString, j)
+			myJobsCollection.Add(newJob)
 			' Workers start one second apart, so five jobs delay OnStart by about five
 			' seconds.
 			System.Threading.Thread.Sleep(1000)
