@@ -533,9 +533,7 @@ Public Class ServiceJob
 
                 Case "Mon - Fri"
                     ''Poll on weekdays and the start day/time 
-                    Dim strTemp As String = Now.DayOfWeek.ToString
-
-                    Select Case strTemp
+                    Select Case Now.DayOfWeek.ToString
 
                         Case "Friday"
                             'should run on monday
@@ -651,8 +649,7 @@ Public Class ServiceJob
     Private Function GetKey(ByVal JobName As String) As Microsoft.Win32.RegistryKey
         ' Opened writable, so RunState and other values can be written through it. Returns Nothing
         ' when the job key does not exist.
-        Dim MyJobKey As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\" & JobName, True)
-        Return MyJobKey
+        Return My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\" & JobName, True)
 
     End Function
 

@@ -47,8 +47,7 @@ Module SiModule
         Return System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
     End Function
     Public Function GetJalnoNixPath() As String
-        Dim strPath As String = strPathInstall & "JalnoNix.exe"
-        Return strPath
+        Return strPathInstall & "JalnoNix.exe"
     End Function
     Public Sub JobCheckTimerElapsed()
         JobCheck("JalnoNixService")

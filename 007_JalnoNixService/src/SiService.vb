@@ -127,17 +127,15 @@ Public Class SiService
 		' Windows calls OnShutdown, not OnStop, at system shutdown, so the workers are stopped
 		' here.
 		OnStop()
-		Dim Ixws As System.ServiceProcess.ServiceBase
 		Dim intWaits As Integer = 0
 		Dim WaitPeriod As Integer = 5000
-		Ixws = Me
 		For Each item As ServiceJob In myJobsCollection
 			'wait while the processes stop
 			While ProcessIsRunning(item.ProcessID) And intWaits < 30
 				System.Threading.Thread.Sleep(WaitPeriod)
 				intWaits += 1
 			End While
-			Ixws.RequestAdditionalTime(WaitPeriod)
+			Me.RequestAdditionalTime(WaitPeriod)
 		Next
 	End Sub
 
