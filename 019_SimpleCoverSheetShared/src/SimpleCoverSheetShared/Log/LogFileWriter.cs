@@ -44,12 +44,12 @@ namespace SimpleCoverSheetShared.Log
                 //only lookup the version the first time
                 if ( strAppVersion == null )
                 {
-                    Assembly executingAssembly = Assembly.GetEntryAssembly();
-                    if ( executingAssembly == null )
+                    Assembly entryAssembly = Assembly.GetEntryAssembly();
+                    if ( entryAssembly == null )
                         return SharedLocalizer.LogFileWriter_Unknown;
 
                     //get the version of the entry assembly
-                    strAppVersion = executingAssembly.GetName().Version.ToString();
+                    strAppVersion = entryAssembly.GetName().Version.ToString();
                 }
 
                 return strAppVersion;
@@ -62,12 +62,12 @@ namespace SimpleCoverSheetShared.Log
             {
                 if ( strAppName == null )
                 {
-                    Assembly executingAssembly = Assembly.GetEntryAssembly();
-                    if ( executingAssembly == null )
+                    Assembly entryAssembly = Assembly.GetEntryAssembly();
+                    if ( entryAssembly == null )
                         return SharedLocalizer.LogFileWriter_Unknown;
 
                     //get the name of the entry assembly
-                    strAppName = executingAssembly.GetName().Name;
+                    strAppName = entryAssembly.GetName().Name;
                 }
 
                 return strAppName;
