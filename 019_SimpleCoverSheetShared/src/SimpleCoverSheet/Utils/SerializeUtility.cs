@@ -52,11 +52,8 @@ namespace SimpleCoverSheet.Utils
 
         public static T DeserializeXML<T>( XmlReader reader )
         {
-            T retVal;
             XmlSerializer szer = new XmlSerializer( typeof( T ) );
-            retVal = (T)szer.Deserialize( reader );
-
-            return retVal;
+            return (T)szer.Deserialize( reader );
         }
 
         public static void SerializeBinary<T>( string sFileName, T obj )
