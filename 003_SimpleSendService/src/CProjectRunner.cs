@@ -132,24 +132,24 @@ namespace SimpleSendService
                 // Transfers run in this order: FTP, e-mail, automailers, then folder syncs.
                 for (int iIndex = 0; iIndex < Project.FTPTransfers.Count; iIndex++)
                 {
-                    CFtpTransfer ftpTransfer = (CFtpTransfer)Project.FTPTransfers[iIndex];
+                    CFtpTransfer ftpTransfer = Project.FTPTransfers[iIndex];
                     ftpTransfer.LoggingEvent += new EventHandler<SimpleSend.Utils.Network.BrowserLoggingEventArgs>(ftpTransfer_LoggingEvent);
-                    lstTransfers.Add((ITransfer)ftpTransfer);
+                    lstTransfers.Add(ftpTransfer);
                 }
 
                 for (int iIndex = 0; iIndex < Project.EMailTransfers.Count; iIndex++)
                 {
-                    lstTransfers.Add((ITransfer)Project.EMailTransfers[iIndex]);
+                    lstTransfers.Add(Project.EMailTransfers[iIndex]);
                 }
 
                 for (int iIndex = 0; iIndex < Project.Automailers.Count; iIndex++)
                 {
-                    lstTransfers.Add((ITransfer)Project.Automailers[iIndex]);
+                    lstTransfers.Add(Project.Automailers[iIndex]);
                 }
 
                 for (int iIndex = 0; iIndex < Project.FileSyncs.Count; iIndex++)
                 {
-                    lstTransfers.Add((ITransfer)Project.FileSyncs[iIndex]);
+                    lstTransfers.Add(Project.FileSyncs[iIndex]);
                 }
             }
             catch (Exception e)
@@ -235,7 +235,6 @@ namespace SimpleSendService
                 {
                     try
                     {
-                        ITransfer transfer = lstTransfers[iTransfer];
                         DebugLog.AddToLog("Processing Transfer: " + lstTransfers[iTransfer].Name);
 
                         // Handlers are attached before the transfer runs so every per-file result
@@ -376,7 +375,6 @@ namespace SimpleSendService
 
                 // make sure the log folder exists
                 string sLogFileName = StringHelper.ReplaceStrings(StringHelper.ReplaceJalnoNixFolders(Project.Options.LogFile));
-                bool bOverwriteLog = Project.Options.OverwriteLog;
 
                 // Creates the log folder so SaveLog in the finally block can write the log file.
                 if (!Directory.Exists(Path.GetDirectoryName(sLogFileName)))
