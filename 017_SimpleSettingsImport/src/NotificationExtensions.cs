@@ -18,7 +18,7 @@ namespace Simple.Settings.Import
       if (eventHandler == null)
         return;
 
-      LambdaExpression lambdaExpression = (LambdaExpression)expression;
+      LambdaExpression lambdaExpression = expression;
 
       MemberExpression memberExpression;
       // A value-type property is boxed to object, which wraps the member access in a Convert node.
