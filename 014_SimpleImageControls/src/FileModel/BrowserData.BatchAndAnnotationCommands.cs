@@ -479,22 +479,16 @@ namespace Simple.ImageControls.FileModel
                         string OldFile = _DisplayFile;
                         Thread thread = new Thread(() =>
                         {
-                            try
+                            // DeleteAnnotations reports its own errors through HandleErr.
+                            annoEdit.DeleteAnnotations(OldFile);
+                            ProgressDispatcher.BeginInvoke(new Action(() =>
                             {
-                                annoEdit.DeleteAnnotations(OldFile);
-                                ProgressDispatcher.BeginInvoke(new Action(() =>
-                                {
-                                    StatusMessage = "Delete Annotations Complete";
-                                    // The file is reloaded only when the page view was left empty and
-                                    // the user did not cancel.
-                                    if (ataThumbPage.Items.Count == 0 && !_CancelClicked)
-                                        RefreshFile();
-                                }));
-                            }
-                            catch (Exception ex)
-                            {
-                                ProgressDispatcher.BeginInvoke(new Action(() => HandleErr(ex, true, "Delete Annotations Error")));
-                            }
+                                StatusMessage = "Delete Annotations Complete";
+                                // The file is reloaded only when the page view was left empty and
+                                // the user did not cancel.
+                                if (ataThumbPage.Items.Count == 0 && !_CancelClicked)
+                                    RefreshFile();
+                            }));
                         });
                         // The worker thread is set to STA apartment state before it starts, which
                         // is the only time this can be set.

@@ -125,11 +125,6 @@ namespace Simple.ImageEdit
                     // Rewinds because reading the frame count moves the stream position.
                     fs.Seek(0, SeekOrigin.Begin);
                 }
-                else
-                {
-                    // No stream and no cached count: there are no images to count.
-                    return SourcePages;
-                }
             }
             catch
             {
