@@ -189,9 +189,12 @@ Public Class SimpleSharePoint
         ClientContext.RequestTimeout = 36000000 '10 hour timeout, just to be safe
 
         Dim fs As New FileStream(SrcFile, FileMode.Open)
-        ' The final True overwrites any existing file at DestUrl.
-        Microsoft.SharePoint.Client.File.SaveBinaryDirect(ClientContext, DestUrl, fs, True)
-        fs.Close()
+        Try
+            ' The final True overwrites any existing file at DestUrl.
+            Microsoft.SharePoint.Client.File.SaveBinaryDirect(ClientContext, DestUrl, fs, True)
+        Finally
+            fs.Close()
+        End Try
     End Sub
 
     ''' <summary>

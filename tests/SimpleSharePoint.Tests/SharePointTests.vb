@@ -51,5 +51,9 @@ Public Class SharePointTests
 
         Assert.EndsWith(" File: /sites/a/w.txt", sp.UploadAndSetData(Path.Combine(root, "missing.txt"), "/sites/a/w.txt", "Title=Bob"))
         Assert.Equal("Not Connected to SharePoint", New SimpleSharePoint.SimpleSharePoint().UploadAndSetData(src, "/x.txt", ""))
+
+        ' An upload that fails (here onto a folder) leaves the source file free.
+        Assert.NotEqual("", sp.UploadAndSetData(src, "/sites/a", "Title=Bob"))
+        File.Open(src, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Close()
     End Sub
 End Class
