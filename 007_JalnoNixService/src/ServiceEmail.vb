@@ -118,7 +118,7 @@ Public Class ServiceEmail
 
     Public Function Send() As Boolean
         Try
-            Dim Message As New System.Net.Mail.MailMessage
+            Using Message As New System.Net.Mail.MailMessage
             Message.From = New System.Net.Mail.MailAddress(Me.From)
             ' A comma-separated list in the To value adds several recipients.
             Message.To.Add(Me.SendTo)
@@ -126,7 +126,7 @@ Public Class ServiceEmail
             Message.Body = Me.Body
             ' Port is kept as text and converted to a number here, so an empty or non-numeric Port
             ' value throws and Send returns False.
-            Dim MailSend As System.Net.Mail.SmtpClient = New System.Net.Mail.SmtpClient(Me.Server, Me.Port)
+            Using MailSend As System.Net.Mail.SmtpClient = New System.Net.Mail.SmtpClient(Me.Server, Me.Port)
             MailSend.EnableSsl = Me.UseSSL
             ' Or evaluates both sides, so Password is decoded here even when UserName is set.
             ' Credentials are attached only if at least one of them is non-empty.
@@ -134,8 +134,10 @@ Public Class ServiceEmail
                 MailSend.Credentials = New System.Net.NetworkCredential(Me.UserName, Me.Password)
             End If
             If (Me.Enabled) Then
+                MailSend.Send(Message)
             End If
-            MailSend.Send(Message)
+            End Using
+            End Using
             Return True
         Catch ex As Exception
             ' Any failure ends here as False with the exception dropped, including a bad address,
@@ -166,6 +168,9 @@ Public Class ServiceEmail
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             ' Only allow to be called once.
+            If disposing AndAlso MyEmailKey IsNot Nothing Then
+                MyEmailKey.Close()
+            End If
         End If
         Me.disposedValue = True
     End Sub

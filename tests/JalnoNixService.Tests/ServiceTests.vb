@@ -184,6 +184,13 @@ Public Class ServiceTests
         JobCheck("JalnoNixService")
 
         Assert.True(Server.Join(20000))
+        ' Mail switched off in the manager while the service runs: the next entry is not mailed.
+        Registry.SetValue(Email, "Enabled", "False")
+        Dim Check As New Thread(Sub() JobCheck("JalnoNixService"))
+        Check.IsBackground = True
+        Check.Start()
+        Assert.True(Check.Join(20000))
+        Assert.False(Smtp.Pending())
         Smtp.Stop()
         Assert.Contains("Job File Is Missing (JobCheck)", Mail)
         Assert.Contains("Job/File: " & Missing, Mail)
