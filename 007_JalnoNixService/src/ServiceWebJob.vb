@@ -101,6 +101,7 @@ Public Class ServiceWebJob
                 startInfo.Arguments = e.Argument.ToString
             End If
             ExeProcess = System.Diagnostics.Process.Start(startInfo)
+            Using ExeProcess
             ExeProcess.WaitForInputIdle()
             'wait for the timeout specified by the registry value or default to 60 minutes
             'by default, WaitForExit() will wait infinitely.
@@ -119,6 +120,7 @@ Public Class ServiceWebJob
                     Return
                 End If
             End If
+            End Using
 
         Catch ex As Exception
             Dim strInnerMessage As String = String.Empty
