@@ -30,6 +30,7 @@ Module SiModule
         Dim response As Net.HttpWebResponse
         Try
             response = CType(request.GetResponse(), Net.HttpWebResponse)
+            response.Close()
             running = True
         Catch ex As Exception
             Return False
@@ -107,9 +108,12 @@ Module SiModule
         Try
             If boolEmailEnabled Then
                 Dim myServiceEmail As New ServiceEmail
-                myServiceEmail.Body = strLog
-                myServiceEmail.Send()
-                myServiceEmail.Dispose()
+                Try
+                    myServiceEmail.Body = strLog
+                    myServiceEmail.Send()
+                Finally
+                    myServiceEmail.Dispose()
+                End Try
             End If
 
         Catch ex As Exception
@@ -158,15 +162,18 @@ Module SiModule
 
         keyOptions.SetValue("JobEnabled", JobEnabled.ToString)
         keyOptions.Close() ' saved at once: the service may stop right after
+        keyWizard.Close()
 
     End Sub
     Public Sub JobCheck(ByVal ServiceName As String)
 
         Dim JobList As New ArrayList
 
-        If My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs", True) IsNot Nothing Then
+        Dim keyJobs As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs", True)
+        If keyJobs IsNot Nothing Then
+            keyJobs.Close()
 
-            Dim keySI As RegistryKey
+            Dim keySI As RegistryKey = Nothing
 
             Try
                 keySI = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs", True)
@@ -202,6 +209,8 @@ Module SiModule
 
             Catch ex As Exception
                 AddToAppLog("Error in Job Check: " & ex.Message, String.Empty, EventLogEntryType.Error, True)
+            Finally
+                If keySI IsNot Nothing Then keySI.Close()
             End Try
 
         End If
@@ -241,7 +250,9 @@ Module SiModule
         Dim JobList As New ArrayList
 
 
-        If My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs", True) IsNot Nothing Then
+        Dim keyJobs As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs", True)
+        If keyJobs IsNot Nothing Then
+            keyJobs.Close()
 
             Dim keySI As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs", True)
             'Load all Jobs
@@ -253,6 +264,7 @@ Module SiModule
                     AddToAppLog("Job File Is Missing (GetJobs)", CType(keySI.GetValue(JobName), String), EventLogEntryType.Error, True)
                 End If
             Next
+            keySI.Close()
 
         End If
 
