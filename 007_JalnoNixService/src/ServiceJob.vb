@@ -291,8 +291,9 @@ Public Class ServiceJob
     Private Function GetJobRunState() As Integer
         ' 0 = Disabled, 1 Enabled, 2 Enabled & Running
         Dim runState As Integer = -1
+        Dim JobRunStateKey As RegistryKey = Nothing
         Try
-            Dim JobRunStateKey As RegistryKey = GetKey(MyJobName)
+            JobRunStateKey = GetKey(MyJobName)
             runState = CInt(JobRunStateKey.GetValue("RunState"))
             ' While paused with the process still alive it reports 2 without acting on the
             ' registry value, so no new run is started.
@@ -319,6 +320,7 @@ Public Class ServiceJob
             End If
             Return runState
         Finally
+            If JobRunStateKey IsNot Nothing Then JobRunStateKey.Close()
         End Try
     End Function
     Private Function SetJobRunState(ByVal NewRunState As Integer) As Boolean
