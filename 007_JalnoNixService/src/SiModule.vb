@@ -93,10 +93,7 @@ Module SiModule
     End Function
     Public Function KillProcess(ByVal PID As Integer) As Boolean
 
-        Dim boolSuccess As Boolean = False
-        Dim ProcessToKill As New Process
-
-        ProcessToKill = Process.GetProcessById(PID)
+        Dim ProcessToKill As Process = Process.GetProcessById(PID)
         ProcessToKill.Kill()
 
         Return True
