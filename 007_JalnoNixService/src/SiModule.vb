@@ -166,14 +166,10 @@ Module SiModule
 
         Dim JobList As New ArrayList
 
-        Dim keyJobs As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs", True)
-        If keyJobs IsNot Nothing Then
-            keyJobs.Close()
-
-            Dim keySI As RegistryKey = Nothing
+        Dim keySI As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs", True)
+        If keySI IsNot Nothing Then
 
             Try
-                keySI = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs", True)
                 'Load all Jobs
                 Dim JobName As String
 
@@ -207,7 +203,7 @@ Module SiModule
             Catch ex As Exception
                 AddToAppLog("Error in Job Check: " & ex.Message, String.Empty, EventLogEntryType.Error, True)
             Finally
-                If keySI IsNot Nothing Then keySI.Close()
+                keySI.Close()
             End Try
 
         End If
@@ -247,11 +243,9 @@ Module SiModule
         Dim JobList As New ArrayList
 
 
-        Dim keyJobs As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs", True)
-        If keyJobs IsNot Nothing Then
-            keyJobs.Close()
+        Dim keySI As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs", True)
+        If keySI IsNot Nothing Then
 
-            Dim keySI As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\JalnoNixService\Jobs", True)
             'Load all Jobs
             Dim JobName As String
             For Each JobName In keySI.GetValueNames()
