@@ -168,7 +168,7 @@ Public Class ServiceJob
                 ' always started.
                 If Not Me._boolJobFirstRun Then
                     UpdateCheckinTime()
-                    dTimeDifference = Now.TimeOfDay.Subtract(_dateLastCheckin.TimeOfDay)
+                    dTimeDifference = Now.Subtract(_dateLastCheckin)
                     If dTimeDifference.TotalMinutes > Me._lngMintuesToRecycle Then
                         'Need to restart
                     Else
@@ -386,12 +386,16 @@ Public Class ServiceJob
     Private Sub MyBgw_DoWork(ByVal sender As Object, ByVal e As DoWorkEventArgs)
         Dim myProcessInfo As ProcessStartInfo = TryCast(e.Argument, ProcessStartInfo)
         If myProcessInfo IsNot Nothing Then
-            myProcessInfo.UseShellExecute = False
-            myProcess = Process.Start(myProcessInfo)
-            ' The PID and start time are written to the registry, where the Hourly check reads
-            ' JobRun back.
-            _intPID = myProcess.Id
-            JobStatusUpadate(DateTime.Now, _strJobName, _intPID)
+            Try
+                myProcessInfo.UseShellExecute = False
+                myProcess = Process.Start(myProcessInfo)
+                ' The PID and start time are written to the registry, where the Hourly check reads
+                ' JobRun back.
+                _intPID = myProcess.Id
+                JobStatusUpadate(DateTime.Now, _strJobName, _intPID)
+            Catch ex As Exception
+                AddToAppLog("Failed To Start Job: " & DateTime.Now.ToString & vbCrLf & ex.Message, _strJobPath, EventLogEntryType.Error, True)
+            End Try
         End If
     End Sub
 

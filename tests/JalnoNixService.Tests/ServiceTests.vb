@@ -92,6 +92,23 @@ Public Class ServiceTests
         Assert.True(CInt(Registry.GetValue(ServiceKey & "\" & Name, "JobPID", "0")) > 0)
     End Sub
 
+    ' A launcher that can't be started is logged, not lost on the worker thread.
+    <Fact>
+    Public Sub LauncherThatCannotStartIsLogged()
+        AddJob("NoLauncher", "False", "Daily", "Minutes", "5", DateTime.Now.AddHours(3), "")
+        Dim Job As New ServiceJob("NoLauncher", 0)
+        strPathInstall = Path.Combine(Dir, "none") & Path.DirectorySeparatorChar
+        Dim EventLog As String = Path.Combine(Dir, "eventlog")
+
+        Job.StartServerProcess()
+
+        Dim Until As DateTime = DateTime.Now.AddSeconds(20)
+        Do Until Directory.Exists(EventLog) AndAlso Directory.GetFiles(EventLog, "*.log", SearchOption.AllDirectories).Any(Function(f) File.ReadAllText(f).Contains("Failed To Start Job"))
+            Assert.True(DateTime.Now < Until)
+            Thread.Sleep(200)
+        Loop
+    End Sub
+
     ' Time until the first scheduled run: the next time StartTime comes round on a day the
     ' frequency allows; a minutes/hours job repeats every FrequencyValue units.
     <Theory>
@@ -137,8 +154,6 @@ Public Class ServiceTests
     <InlineData(True)>
     <InlineData(False)>
     Public Sub StalledJobIsKilledAndRestarted(ByVal Stalled As Boolean)
-        ' The service compares times of day, so a check-in before midnight can't be stalled.
-        If Stalled AndAlso DateTime.Now.TimeOfDay.TotalMinutes < 62 Then Return
         Dim Name As String = "Stall" & Stalled.ToString
         Dim Token As String = "-t" & Guid.NewGuid().ToString("N")
         AddJob(Name, "True", "", "Minutes", "5", DateTime.Now, Token)
@@ -151,7 +166,7 @@ Public Class ServiceTests
         If Not File.Exists(Hung) Then File.Copy("/bin/sleep", Hung)
         Dim Running As Process = Process.Start(Hung, "120")
         Job.ProcessID = Running.Id
-        Registry.SetValue(UserKey(Name), "LastCheck", If(Stalled, DateTime.Today, DateTime.Now.AddSeconds(-20)).ToString())
+        Registry.SetValue(UserKey(Name), "LastCheck", If(Stalled, DateTime.Now.AddDays(-1), DateTime.Now.AddSeconds(-20)).ToString())
 
         Tick(Job)
 
