@@ -323,8 +323,9 @@ namespace Simple.FileEditor.Client
             if (_ctrl)
             {
                 ataAnno.AutoZoom = AutoZoomMode.None;
-                PageZoom = ataAnno.Zoom;
-                // Each wheel step changes the zoom by 0.02.
+                // The zoom shown is turned back into PageZoom's scale (exponential above 1).
+                PageZoom = ataAnno.Zoom > 1 ? Math.Log10(ataAnno.Zoom) + 1 : ataAnno.Zoom;
+                // Each wheel step changes PageZoom by 0.02.
                 if (e.Delta < 0 && PageZoom > .02)
                 {
                     PageZoom = PageZoom - .02;

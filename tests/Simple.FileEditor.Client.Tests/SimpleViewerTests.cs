@@ -2,6 +2,7 @@ using System;
 using System.Drawing;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Windows.Forms;
 using Atalasoft.Imaging.WinControls;
 using Simple.FileEditor.Client;
@@ -42,7 +43,12 @@ public class SimpleViewerTests
             }
 
             v.PageZoom = 2;
-            Assert.Equal(10, viewer.Controls.OfType<Atalasoft.Annotate.UI.AnnotateViewer>().Single().Zoom);
+            var anno = viewer.Controls.OfType<Atalasoft.Annotate.UI.AnnotateViewer>().Single();
+            Assert.Equal(10, anno.Zoom);
+            // Ctrl + one wheel step up: PageZoom goes up by 0.02.
+            typeof(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(viewer, new object[] { new KeyEventArgs(Keys.Control | Keys.ControlKey) });
+            typeof(Control).GetMethod("OnMouseWheel", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(anno, new object[] { new MouseEventArgs(MouseButtons.None, 0, 0, 0, 120) });
+            Assert.Equal(2.02, v.PageZoom, 6);
             v.ZoomWidth();
             Assert.NotEqual(2, v.PageZoom);
 
