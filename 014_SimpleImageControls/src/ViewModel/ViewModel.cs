@@ -4576,16 +4576,15 @@ namespace Simple.ImageControls.ViewModel
                         string title = "None" ;
                         string description = "Default. Use to select and edit annotations.";
 
-                        // GroupName is set to this entry's own key, so the four mouse options all
-                        // carry different group names ("MouseNone", "MouseZoom", "MouseSelect",
-                        // "MousePan").
+                        // The four mouse options share GroupName "Mouse", so checking one clears
+                        // the others.
                         RadioButtonData item = new RadioButtonData
                         {
                             Label = title,
                             SmallImage = new Uri(_uriBase + "Images/Pointer_16.png"),                           
                             ToolTipTitle = title,
                             ToolTipDescription = description,
-                            GroupName = key,
+                            GroupName = "Mouse",
                             
                             KeyTip = "N"
                         };
@@ -4609,14 +4608,13 @@ namespace Simple.ImageControls.ViewModel
                         string title = "Zoom";
                         string description = "Automatically zoom in to selected region. Right-click zooms out.";
 
-                        // GroupName "MouseZoom" is this option's own key.
                         RadioButtonData item = new RadioButtonData
                         {
                             Label = title,
                             SmallImage = new Uri(_uriBase + "Images/Zoom_16.png"),                           
                             ToolTipTitle = title,
                             ToolTipDescription = description,
-                            GroupName = key,                           
+                            GroupName = "Mouse",                           
                             KeyTip = "Z"
                         };
                         _dataCollection[key] = item;
@@ -4644,7 +4642,7 @@ namespace Simple.ImageControls.ViewModel
                             SmallImage = new Uri(_uriBase + "Images/Select_16.png"),                           
                             ToolTipTitle = title,
                             ToolTipDescription = description,                            
-                            GroupName = key,
+                            GroupName = "Mouse",
                             KeyTip = "L"
                         };
                         _dataCollection[key] = item;
@@ -4675,7 +4673,7 @@ namespace Simple.ImageControls.ViewModel
                             SmallImage = new Uri(_uriBase + "Images/Pan_16BW.png"),                           
                             ToolTipTitle = title,
                             ToolTipDescription = description,                            
-                            GroupName = key,
+                            GroupName = "Mouse",
                             KeyTip = "K"
                         };
                         _dataCollection[key] = item;
