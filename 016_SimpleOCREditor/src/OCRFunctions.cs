@@ -68,6 +68,7 @@ namespace Simple.OCREdit
                     _engine.Translate(iSource, "text/plain", fsOut);
 
                 fsOut.Close();
+                iSource.Dispose();
                 _engine.ShutDown();
 
                 // Only reached when a temp file was used. The original is deleted first because
