@@ -213,8 +213,8 @@ namespace Simple.Settings.Wizard
             // The back reference lets the first step call RecalculateLists when the route changes.
             model.BusinessObject.WizModel = model;
 
-            // A missing icon or a config file that fails to open is ignored, and the wizard stays
-            // on its defaults.
+            // A missing icon is skipped. A config file that fails to open is reported, and the
+            // wizard stays on its defaults.
             try
             {
                 if (File.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, @"logo.ico")))
@@ -232,8 +232,9 @@ namespace Simple.Settings.Wizard
                     wiz1.CreateOptions();
                 }
             }
-            catch
+            catch (Exception ex)
             {
+                Dialogs.MsgBox(ex.Message, "Open Job File", true);
             }
         }
 
