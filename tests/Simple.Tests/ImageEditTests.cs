@@ -136,6 +136,11 @@ public class ImageEditTests : IDisposable
         Assert.Equal(PixelFormat.Pixel1bppIndexed, new AtalaImage(F("b.tif"), 2).PixelFormat);
         using (Bitmap page = new AtalaImage(F("b.tif"), 0).ToBitmap())   // the text "one" is on the page
             Assert.True(Enumerable.Range(0, page.Width * page.Height).Any(i => page.GetPixel(i % page.Width, i / page.Width).GetBrightness() < 0.5));
+        // A file that is not converted (no JPEG target; a PDF that does not open) is kept.
+        File.WriteAllText(F("bad.pdf"), "not a pdf");
+        fc.ConvertFiles(new[] { Tiff("c.tif") }, "jpg");
+        fc.ConvertFiles(new[] { F("bad.pdf") }, "tif");
+        Assert.True(File.Exists(F("c.tif")) && File.Exists(F("bad.pdf")));
     }
 
     [Fact]

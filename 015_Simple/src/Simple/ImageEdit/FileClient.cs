@@ -997,6 +997,8 @@ namespace Simple.ImageEdit {
                 pdfpages.ConvertToBW = ColorConvert == ConvertOption.NoConvert;
                 this.SaveToTiff(pdfpages, DestFile);
               }
+            } else {
+              return false;
             }
           }
         }
@@ -1388,10 +1390,9 @@ namespace Simple.ImageEdit {
             file = SourceFiles[i];
             this.UpdateFileProgress(i);
             if (!file.IsInType(FileType)) {
-              // Each file is converted and the original is then deleted. Files already of the
-              // target type are left unchanged.
-              ConvertMultiPage(file, file.SetType(FileType));
-              Files.Delete(file, true, false, 2000);
+              // Each file is converted and the original is then deleted; a file that could not be
+              // converted is kept. Files already of the target type are left unchanged.
+              if (ConvertMultiPage(file, file.SetType(FileType))) Files.Delete(file, true, false, 2000);
             }
           }
           this.EndProgress();
