@@ -528,8 +528,11 @@ namespace Simple.ImageEdit {
             PdfDocument.Repair(fs, fos, GetPDFRepairOptions());
           } catch (PdfException) {
             try {
+              // Each later pass starts again from the start of the source and an empty target.
+              fs.Seek(0, SeekOrigin.Begin); fos.SetLength(0);
               PdfDocument.Repair(fs, fos, GetPDFRepairOptions(true));
             } catch (Exception ex) {
+              fs.Seek(0, SeekOrigin.Begin); fos.SetLength(0);
               fs.CopyTo(fos);
               return "FAILED! " + ex.Message + Environment.NewLine + _PDFProblems;
             }
