@@ -124,6 +124,20 @@ public class ImageEditTests : IDisposable
     }
 
     [Fact]
+    public void OpensAPasswordProtectedPdfWithTheConfiguredPassword()
+    {
+        var doc = PdfSharp.Pdf.IO.PdfReader.Open(Pdf("a.pdf", null, "one", "two"), PdfSharp.Pdf.IO.PdfDocumentOpenMode.Modify);
+        doc.SecuritySettings.UserPassword = "pw";
+        doc.Save(F("pw.pdf"));
+        var fc = new FileClient { PdfPassword = "pw" };
+        Assert.True(fc.ExtractPages(F("pw.pdf"), F("x.png"), new[] { 1 }, false));
+        Assert.True(File.Exists(F("x_0001.png")));
+        Assert.Equal("two", Words(fc, fc.SplitFile(F("pw.pdf"), F("s.pdf"))[1]));
+        Assert.True(fc.InsertPages(F("pw.pdf"), Pdf("b.pdf", null, "three"), 2));
+        Assert.Equal("three one two", Words(fc, F("b.pdf")));
+    }
+
+    [Fact]
     public void ConvertsTiffToPdfAndPdfToTiff()
     {
         var fc = new FileClient();

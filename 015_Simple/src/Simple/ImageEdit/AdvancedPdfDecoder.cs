@@ -256,6 +256,7 @@ namespace Simple.ImageEdit
             {
                 pdf = new PdfDecoder();
                 pdf.Resolution = adjustedRes;
+                pdf.Password = Password;
             }
             else 
             { 
@@ -278,6 +279,7 @@ namespace Simple.ImageEdit
                 {
                     pdf = new PdfDecoder();
                     pdf.Resolution = 72;
+                    pdf.Password = Password;
                     img = new AtalaImage(stream, frame, pdf, null);
                 }
                 catch (Exception exy)

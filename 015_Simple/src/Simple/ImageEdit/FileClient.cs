@@ -1229,7 +1229,7 @@ namespace Simple.ImageEdit {
                 this.SaveToSinglePages(tiffpages, DestFile);
               }
             } else if (FileFunctions.FileTypes.IsPDF(SourceFile)) {
-              PdfDocument doc = new PdfDocument("", "", fs, null, GetPDFRepairOptions());
+              PdfDocument doc = new PdfDocument(_PdfPassword, _PdfPassword, fs, null, GetPDFRepairOptions());
               using (var pdfpages = 
                 new PdfDocumentImageSource(doc, null, pages, 300, 300, null)) {
                 this.SaveToSinglePages(pdfpages, DestFile);
@@ -1460,7 +1460,7 @@ namespace Simple.ImageEdit {
               PdfDocument doc = null;
               PdfDocument newdoc = new PdfDocument();
               try {
-                doc = new PdfDocument("", "", fs, null, null);
+                doc = new PdfDocument(_PdfPassword, _PdfPassword, fs, null, null);
               } catch {
                 // If we have a problem lets try to repair and then retry
                 var tempName = SourceFile.TempFileExt("RenraNix");
@@ -1679,8 +1679,8 @@ namespace Simple.ImageEdit {
           }
         } else {
           PdfDocument doc = new PdfDocument();
-          PdfDocument ds1 = new PdfDocument("", "", DestFile, GetPDFRepairOptions());
-          PdfDocument insertDoc = new PdfDocument("", "", SourceFile, GetPDFRepairOptions());
+          PdfDocument ds1 = new PdfDocument(_PdfPassword, _PdfPassword, DestFile, GetPDFRepairOptions());
+          PdfDocument insertDoc = new PdfDocument(_PdfPassword, _PdfPassword, SourceFile, GetPDFRepairOptions());
           // This uses the same one-based layout as the TIFF branch. Both PDFs are opened without a
           // password.
           for (int iBefore = 0; iBefore < InsertBeforePage - 1; iBefore++) doc.Pages.Add(ds1.Pages[iBefore]);
