@@ -98,6 +98,9 @@ public class ImageEditTests : IDisposable
         Assert.False(File.Exists(tifs[0]));
         Assert.True(fc.MergeFile(pdfs, F("m.pdf"), false));
         Assert.Equal("one two three", Words(fc, F("m.pdf")));
+        // One page file of a single-page type (as the annotation burn merges a JPEG back).
+        Assert.True(fc.SaveImageAs(F("m.tif"), F("p.png"), 1) && fc.MergeFile(new[] { F("p.png") }, F("m.png")));
+        Assert.Equal(120, new AtalaImage(F("m.png")).Width);
     }
 
     [Fact]

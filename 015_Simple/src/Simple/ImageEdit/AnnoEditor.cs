@@ -305,7 +305,15 @@ namespace Simple.ImageEdit
                                 // goes to a file beside it first.
                                 using (Stream stream = File.Open(fn[i] + ".burn", FileMode.Create, FileAccess.ReadWrite, FileShare.Read))
                                 {
-                                    ie.Save(stream, ise, null);
+                                    // A JPEG holds its one page as JPEG data.
+                                    if (FileTypes.IsInType(FileName, "jpg,jpe"))
+                                    {
+                                        GetImageEncoder(FileName).Save(stream, ise.AcquireNext(), null);
+                                    }
+                                    else
+                                    {
+                                        ie.Save(stream, ise, null);
+                                    }
                                 }
                             }
                             Files.Move(fn[i] + ".burn", fn[i], true, true, false);

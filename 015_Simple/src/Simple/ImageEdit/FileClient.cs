@@ -1613,7 +1613,7 @@ namespace Simple.ImageEdit {
       try {
         if (base.MergeFile(SourceFiles, DestFile, RemoveSource)) {
           // The destination is removed first so Combine writes a fresh file. Text files are
-          // appended in order.
+          // appended in order; a single file of a one-page type is copied.
           if (File.Exists(DestFile)) Files.Delete(DestFile, false, false, 2000);
           if (DestFile.IsInType("pdf")) {
             PdfDocument.Combine(DestFile, SourceFiles);
@@ -1623,6 +1623,8 @@ namespace Simple.ImageEdit {
             foreach (string sfile in SourceFiles) {
               FileFunctions.TextFiles.AppendTextFiles(DestFile, sfile);
             }
+          } else if (SourceFiles.Length == 1 && FileFunctions.FileTypes.GetFileType(SourceFiles[0]) == FileFunctions.FileTypes.GetFileType(DestFile)) {
+            File.Copy(SourceFiles[0], DestFile);
           }
           if (RemoveSource) {
             foreach (string sfile in SourceFiles) {
