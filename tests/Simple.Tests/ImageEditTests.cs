@@ -191,6 +191,16 @@ public class ImageEditTests : IDisposable
     }
 
     [Fact]
+    public void ThumbnailHelpersTakeNoSelectionAndDropRepeatedPages()
+    {
+        var view = new Atalasoft.Imaging.WinControls.ThumbnailView();
+        foreach (string text in new[] { "Page 1", "Page 1", "Page 2" }) view.Items.Add(F("a.tif"), 0, text);
+        Assert.Empty(ThumbnailEdit.SelectedPagesToCollection(view));
+        ThumbnailEdit.RemoveDuplicateThumbnails(view);
+        Assert.Equal(new[] { "Page 1", "Page 2" }, view.Items.Select(t => t.Text));
+    }
+
+    [Fact]
     public void ReadsPageTextAndFindsAWordWhereItStands()
     {
         var fc = new FileClient();

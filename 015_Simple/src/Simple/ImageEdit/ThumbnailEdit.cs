@@ -528,8 +528,8 @@ namespace Simple.ImageEdit
                 imgCollect = new ImageCollection();
 
                 // Each page is loaded from its tag's file and frame. This is the source frame, not
-                // the current position in the view.
-                foreach (FileFramePair fp in ThumbnailEdit.GetSelectedPages(ataThumbs))
+                // the current position in the view. No selection gives an empty collection.
+                foreach (FileFramePair fp in ThumbnailEdit.GetSelectedPages(ataThumbs) ?? new FileFramePair[0])
                 {
                     imgCollect.Add(new AtalaImage(fp.FileName, fp.Frame, null));
                 }
