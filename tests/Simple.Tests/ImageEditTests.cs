@@ -101,6 +101,10 @@ public class ImageEditTests : IDisposable
         // One page file of a single-page type (as the annotation burn merges a JPEG back).
         Assert.True(fc.SaveImageAs(F("m.tif"), F("p.png"), 1) && fc.MergeFile(new[] { F("p.png") }, F("m.png")));
         Assert.Equal(120, new AtalaImage(F("m.png")).Width);
+        // Several one-page files can't be merged into one: false, and the sources stay.
+        Assert.True(fc.SaveImageAs(F("m.tif"), F("q.png"), 1));
+        Assert.False(fc.MergeFile(new[] { F("m.png"), F("q.png") }, F("n.png")));
+        Assert.True(File.Exists(F("q.png")));
     }
 
     [Fact]

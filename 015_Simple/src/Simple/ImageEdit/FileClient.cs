@@ -1613,7 +1613,8 @@ namespace Simple.ImageEdit {
       try {
         if (base.MergeFile(SourceFiles, DestFile, RemoveSource)) {
           // The destination is removed first so Combine writes a fresh file. Text files are
-          // appended in order; a single file of a one-page type is copied.
+          // appended in order; a single file of a one-page type is copied. Nothing else is merged,
+          // so the sources stay.
           if (File.Exists(DestFile)) Files.Delete(DestFile, false, false, 2000);
           if (DestFile.IsInType("pdf")) {
             PdfDocument.Combine(DestFile, SourceFiles);
@@ -1625,6 +1626,8 @@ namespace Simple.ImageEdit {
             }
           } else if (SourceFiles.Length == 1 && FileFunctions.FileTypes.GetFileType(SourceFiles[0]) == FileFunctions.FileTypes.GetFileType(DestFile)) {
             File.Copy(SourceFiles[0], DestFile);
+          } else {
+            return false;
           }
           if (RemoveSource) {
             foreach (string sfile in SourceFiles) {
@@ -1683,8 +1686,8 @@ namespace Simple.ImageEdit {
           PdfDocument doc = new PdfDocument();
           PdfDocument ds1 = new PdfDocument(_PdfPassword, _PdfPassword, DestFile, GetPDFRepairOptions());
           PdfDocument insertDoc = new PdfDocument(_PdfPassword, _PdfPassword, SourceFile, GetPDFRepairOptions());
-          // This uses the same one-based layout as the TIFF branch. Both PDFs are opened without a
-          // password.
+          // This uses the same one-based layout as the TIFF branch. Both PDFs are opened with the
+          // configured password.
           for (int iBefore = 0; iBefore < InsertBeforePage - 1; iBefore++) doc.Pages.Add(ds1.Pages[iBefore]);
           for (int iInsert = 0; iInsert < insertDoc.Pages.Count; iInsert++) doc.Pages.Add(insertDoc.Pages[iInsert]);
           for (int iAfter = InsertBeforePage - i; iAfter < ds1.Pages.Count; iAfter++) doc.Pages.Add(ds1.Pages[iAfter]);
