@@ -4,6 +4,8 @@ using System.Collections.Generic;
 using System.Data;
 using System.Drawing;
 using System.IO;
+using System.Reflection;
+using System.Reflection.Emit;
 using System.Text;
 using System.Xml;
 using System.Xml.Serialization;
@@ -94,6 +96,14 @@ public class CoversheetTests
         var reader = XmlReader.Create(new StringReader(sb + "<Next />"), new XmlReaderSettings { ConformanceLevel = ConformanceLevel.Fragment });
         Assert.Empty(SerializeHelper.DeserializeStringArray(reader));
         Assert.Equal("Next", reader.LocalName);
+    }
+
+    [Fact]
+    public void TypeLocatorFindsAClassByNameBesideADynamicAssembly()
+    {
+        AppDomain.CurrentDomain.DefineDynamicAssembly(new AssemblyName("Emitted"), AssemblyBuilderAccess.Run).DefineDynamicModule("Emitted");
+        CTypeLocator.GetInstance().RefreshAssembliesList();
+        Assert.Equal(typeof(CTextLabel), CTypeLocator.GetInstance().GetTypeFromLoadedAssembly("CTextLabel", null));
     }
 
     class ListControl : CCustomizedUserControl

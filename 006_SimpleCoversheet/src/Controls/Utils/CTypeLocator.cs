@@ -94,6 +94,10 @@ namespace SimpleCoversheet.Controls.Utils
 
             foreach (KeyValuePair<string, Assembly> childAssembly in m_lstLoadedAssemblies)
             {
+                // A dynamic assembly cannot list its exported types, so it is passed over.
+                if (childAssembly.Value.IsDynamic)
+                    continue;
+
                 // Only public types are searched.
                 Type[] lstLoadedTypes = childAssembly.Value.GetExportedTypes();
 
