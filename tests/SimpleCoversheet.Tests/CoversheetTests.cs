@@ -6,6 +6,8 @@ using System.Drawing;
 using System.IO;
 using System.Reflection;
 using System.Reflection.Emit;
+using System.Runtime.Serialization;
+using System.Runtime.Serialization.Formatters.Binary;
 using System.Text;
 using System.Xml;
 using System.Xml.Serialization;
@@ -73,6 +75,25 @@ public class CoversheetTests
         Assert.Equal(new PointF(1.5f, 2), copy.Position);
         Assert.Equal(new Point(144, 192), copy.Location);
         Assert.Equal(new Size(192, 48), copy.Size);
+    }
+
+    [Serializable]
+    class SavedControl : CCustomizedUserControl
+    {
+        public SavedControl() { }
+        protected SavedControl(SerializationInfo si, StreamingContext context) : base(si, context) { }
+    }
+
+    [Fact]
+    public void ControlIsRestoredThroughItsSerializationConstructor()
+    {
+        var control = new SavedControl { Position = new PointF(25.4f, 50.8f) };
+        var stream = new MemoryStream();
+        new BinaryFormatter().Serialize(stream, control);
+        stream.Position = 0;
+        var copy = (SavedControl)new BinaryFormatter().Deserialize(stream);
+        Assert.Equal(new PointF(25.4f, 50.8f), copy.Position);
+        Assert.Equal(new Point(96, 192), copy.Location);
     }
 
     [Fact]

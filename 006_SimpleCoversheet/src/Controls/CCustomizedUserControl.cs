@@ -1469,6 +1469,7 @@ namespace SimpleCoversheet.Controls
         /// </param>
         /// <param name="context">Describes the source and destination of a given serialized stream.</param>
         protected CCustomizedUserControl(SerializationInfo si, StreamingContext context)
+			: this()
 		{
 			PropertyDescriptorCollection colProps = TypeDescriptor.GetProperties(this);
 			// Keys are property names and values are the objects stored by GetObjectData. Names
@@ -1478,6 +1479,9 @@ namespace SimpleCoversheet.Controls
 			Hashtable htProperties = si.GetValue("Properties", typeof(Hashtable)) as Hashtable;
 			if (htProperties != null)
 			{
+				// A formatter fills the table only when the whole graph is read, after this
+				// constructor, so it is filled here first.
+				htProperties.OnDeserialization(this);
 				string sPropertyName;
 				object oValue;
 				PropertyDescriptor pd;
