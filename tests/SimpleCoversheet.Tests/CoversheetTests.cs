@@ -1,6 +1,7 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.ComponentModel;
 using System.Data;
 using System.Drawing;
 using System.IO;
@@ -146,5 +147,10 @@ public class CoversheetTests
         Assert.NotNull(control.Items);
         Assert.Equal(2, control.Items.Count);
         Assert.Equal("Name", control.DisplayMember);
+
+        var names = new BindingList<string> { "Bob" };
+        var other = new ListControl { DataSource = names };
+        names.Add("Ann");
+        Assert.Equal(2, other.Items.Count);
     }
 }

@@ -2162,9 +2162,10 @@ namespace SimpleCoversheet.Controls
 		{
 			if (BindingManager != null)
 			{
-				// Null arguments mean a full reload requested by SetDataConnection. Otherwise only
-				// the item at e.Index is passed on.
-				if (e == null)
+				// Null arguments (a full reload requested by SetDataConnection) and index -1 (the
+				// manager's reset) reload the whole list. Otherwise only the item at e.Index is
+				// passed on.
+				if (e == null || e.Index < 0)
 				{
 					SetItemsList(BindingManager.List);
 				}
