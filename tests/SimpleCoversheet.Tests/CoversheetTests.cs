@@ -111,6 +111,9 @@ public class CoversheetTests
         Assert.True(source.ContainsColumn("Total"));
         Assert.Equal("Connection1", source.ConnectionName);
         Assert.Equal("MySQL", source.DatabaseType);
+        source.Refresh();
+        Assert.Equal("orders", source.TableName);
+        Assert.Equal(new[] { "Id", "Total" }, source.DataSourceColumns);
 
         var sb = new StringBuilder();
         using (var writer = XmlWriter.Create(sb, new XmlWriterSettings { ConformanceLevel = ConformanceLevel.Fragment }))

@@ -530,9 +530,6 @@ namespace SimpleCoversheet.Controls
             //Get current table and columns names
             String sCurrentTableName = m_sTableName;
             List<string>  PrevColumns = new List<String>(m_saTableColumns);
-            //Clear table and colum names cache
-            m_sTableName = null;
-            m_saTableColumns = null;
 
             //clear current schema
             m_dtDataTable = null;
@@ -540,6 +537,10 @@ namespace SimpleCoversheet.Controls
             //no connection, no refresh
             if (m_dscDataSourceConnection == null)
                 return;
+
+            //Clear table and colum names cache
+            m_sTableName = null;
+            m_saTableColumns = null;
 
             //get table names for connection
             StringCollection scTableNames = new StringCollection();
