@@ -114,6 +114,7 @@ public class CoversheetTests
         source.Refresh();
         Assert.Equal("orders", source.TableName);
         Assert.Equal(new[] { "Id", "Total" }, source.DataSourceColumns);
+        new CBindingSource().Refresh();
 
         var sb = new StringBuilder();
         using (var writer = XmlWriter.Create(sb, new XmlWriterSettings { ConformanceLevel = ConformanceLevel.Fragment }))

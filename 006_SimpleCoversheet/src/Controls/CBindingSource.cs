@@ -529,7 +529,7 @@ namespace SimpleCoversheet.Controls
         {
             //Get current table and columns names
             String sCurrentTableName = m_sTableName;
-            List<string>  PrevColumns = new List<String>(m_saTableColumns);
+            List<string>  PrevColumns = new List<String>(m_saTableColumns ?? new string[0]);
 
             //clear current schema
             m_dtDataTable = null;
