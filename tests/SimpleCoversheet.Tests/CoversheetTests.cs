@@ -125,6 +125,18 @@ public class CoversheetTests
     }
 
     [Fact]
+    public void ConnectionXmlOfAnOracleSourceKeepsItsConnectionString()
+    {
+        var connection = new CDataSourceConnection { ConnectionString = "DSN=old;CNType=0" };
+        connection.ReadXml(XmlReader.Create(new StringReader(
+            "<CDataSourceConnection><Name>Connection1</Name><DatabaseType>Oracle</DatabaseType>" +
+            "<ConnectionString><Dsn>orders</Dsn><cntype>0</cntype><uid>scott</uid></ConnectionString></CDataSourceConnection>")));
+        Assert.Equal("Oracle", connection.DatabaseType);
+        Assert.Equal("orders", connection.DSN);
+        Assert.Equal("scott", connection.UserId);
+    }
+
+    [Fact]
     public void TypeLocatorFindsAClassByNameBesideADynamicAssembly()
     {
         AppDomain.CurrentDomain.DefineDynamicAssembly(new AssemblyName("Emitted"), AssemblyBuilderAccess.Run).DefineDynamicModule("Emitted");

@@ -876,8 +876,12 @@ namespace SimpleCoversheet.Controls
 				}
 				reader.ReadEndElement();
 				// Assigning through ConnectionString reruns type detection, the file checks and
-				// the OLE DB probe, so loading may show dialogs.
+				// the OLE DB probe, so loading may show dialogs. The setter keeps no incoming
+				// string for the "Oracle" type, so the type read above is held back meanwhile.
+				string sDatabaseType = DatabaseType;
+				DatabaseType = null;
 				this.ConnectionString = csbConnectionStringBuilder.ConnectionString;
+				DatabaseType = sDatabaseType;
 				reader.ReadEndElement();
 			}
 
