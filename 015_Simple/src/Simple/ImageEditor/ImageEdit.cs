@@ -680,6 +680,9 @@ namespace Simple.ImageEditor {
                         File.Delete(TempFile);
                         if (Simple.FileFunctions.FileTypes.IsInType(TempFile, "pdf")) {
                             PdfDocument.Combine(TempFile, temppages);
+                        } else if (framecount == 1 && !Simple.FileFunctions.FileTypes.IsTIFF(TempFile)) {
+                            // A single page of a one-page type (JPEG, PNG) keeps its own encoding.
+                            File.Copy(temppages[0], TempFile);
                         } else {
                             TiffDocument.Combine(TempFile, temppages);
                         }
