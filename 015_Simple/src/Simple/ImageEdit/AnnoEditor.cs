@@ -949,6 +949,7 @@ namespace Simple.ImageEdit
                 }
                 else
                 {
+                    GetPDFTextDoc(SourceFile, afs);
                     OpenPdfTextPage(frame, afs);
                 }
             }
@@ -981,12 +982,13 @@ namespace Simple.ImageEdit
 
         public void OpenPdfTextPage(int frame, AtalaFileStream afs)
         {
-            // A new text document is built from the stream whenever the frame changes, replacing
-            // the cached one.
-            if ((_lastPDFDoc == null) || (_lastPDFFrame != frame))
+            // The text document is built from the given stream on every call, replacing the cached
+            // one, because the stream may hold another file than the cached document.
+            if (_lastPDFDoc != null)
             {
-                _lastPDFDoc = new PdfTextDocument(afs);
+                _lastPDFDoc.Dispose();
             }
+            _lastPDFDoc = new PdfTextDocument(afs);
             CurrentPageText = string.Empty;
             _lastPDFTextPage = _lastPDFDoc.GetPage(frame);
             CurrentPageText = _lastPDFTextPage.GetText(0, _lastPDFTextPage.CharCount);
