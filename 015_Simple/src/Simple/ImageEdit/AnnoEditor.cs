@@ -916,9 +916,10 @@ namespace Simple.ImageEdit
                 }
             }
 
-            catch (Exception)
+            catch (Exception ex)
             {
                 NewSearch = true;
+                HandleErr(ex, true, "PDF Search");
             }
             return MatchText;
         }
