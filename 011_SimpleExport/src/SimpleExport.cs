@@ -978,7 +978,7 @@ namespace Simple.Export
 
                                             if (mSourceFilesToBase64)
                                             {
-                                                _tableIndex.Rows[_indexLine][j] = ImageToBase64(ImageFolder + _arrayIndexFileLine[j]);
+                                                _tableIndex.Rows[_indexLine][j] = ImageToBase64(Folders.Combine(ImageFolder, _arrayIndexFileLine[j]));
                                             }
                                             else
                                             {
@@ -1033,7 +1033,7 @@ namespace Simple.Export
                                     _tableImages.Rows[_imageRow]["Target"] = _arrayIndexFileLine[j];
                                     if (mSourceFilesToBase64)
                                     {
-                                        _tableIndex.Rows[_indexLine][j] = ImageToBase64(ReplacePath(ImageFolder) + _arrayIndexFileLine[j]);
+                                        _tableIndex.Rows[_indexLine][j] = ImageToBase64(Folders.Combine(ReplacePath(ImageFolder), _arrayIndexFileLine[j]));
                                     }
                                     else
                                     {

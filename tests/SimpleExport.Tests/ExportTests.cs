@@ -199,6 +199,17 @@ public class ExportTests : IDisposable
     }
 
     [Fact]
+    public void Base64ModeWritesTheImageBytesInPlaceOfItsPath()
+    {
+        var export = Job("\"Ann\",\"x\",\"1\",\"img1.tif\"\n");
+        export.mSourceFilesToBase64 = true;
+        export.mDuplicatesSaveBoth = true;
+        export.RunJob();
+
+        Assert.Equal("IMAGEPATH=SUkqAA==", Documents("batch1.xml").Single()[2]);
+    }
+
+    [Fact]
     public void PathKeywordsExpandFromTheJobFolderTheRegistryAndSpecialFolders()
     {
         var export = Job("\"Ann\",\"x\",\"1\",\"\\img1.tif\"\n");
