@@ -1870,7 +1870,8 @@ namespace Simple.Export
                     }
                     else
                     {
-                        tempOutput.WriteProcessingInstruction("xml", "version='1.0' encoding='UTF-8'");
+                        // The declaration names the encoding the writer was made with.
+                        tempOutput.WriteProcessingInstruction("xml", "version='1.0' encoding='" + encoding.WebName + "'");
                     }
                 }
 
