@@ -315,16 +315,14 @@ namespace Simple.OCREdit
                 ret = "";
                 template = ReplaceDefaultTemplates(template);
                 useRegEx = bUseRegex;
-                // Substring(0, 3) throws on templates shorter than three characters. The empty
-                // catch then makes the call return "".
-                if (template.Substring(0, 3) == "^^^")
+                if (template.StartsWith("^^^"))
                 {
                     useRegEx = true;
                     template = template.Substring(3);
                 }
 
                 searchFromEnd = false;
-                if (template.Substring(0, 3) == "---")
+                if (template.StartsWith("---"))
                 {
                     searchFromEnd = true;
                     template = template.Substring(3);

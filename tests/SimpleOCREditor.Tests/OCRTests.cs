@@ -93,6 +93,7 @@ public class OCRTests
     [InlineData("due March 3, 2021.", "%DATE%", "March 3, 2021")]
     [InlineData("order AB-1234", "^^^[A-Z]{2}-\\d+", "AB-1234")]
     [InlineData("no digits", "###", "")]
+    [InlineData("page 42", "##", "42")]
     public void TemplatesFindTheirFirstMatch(string text, string template, string expected)
     {
         Assert.Equal(expected, new OCRMatch().SearchTemplate(text, template));
