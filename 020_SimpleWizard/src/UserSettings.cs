@@ -91,10 +91,10 @@ namespace Simple.Wizard
                             //Add write permissions if config folder didn't exist.
                             DirectoryInfo directory = new DirectoryInfo(_ConfigFolder);
                             System.Security.AccessControl.DirectorySecurity ds = directory.GetAccessControl();
-                            ds.AddAccessRule(new System.Security.AccessControl.FileSystemAccessRule("Everyone",
+                            ds.AddAccessRule(new System.Security.AccessControl.FileSystemAccessRule(new System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.WorldSid, null),
                                 System.Security.AccessControl.FileSystemRights.Modify,
-                                System.Security.AccessControl.InheritanceFlags.ObjectInherit,
-                                System.Security.AccessControl.PropagationFlags.InheritOnly,
+                                System.Security.AccessControl.InheritanceFlags.ContainerInherit | System.Security.AccessControl.InheritanceFlags.ObjectInherit,
+                                System.Security.AccessControl.PropagationFlags.None,
                                 System.Security.AccessControl.AccessControlType.Allow));
                             directory.SetAccessControl(ds);
                         }
