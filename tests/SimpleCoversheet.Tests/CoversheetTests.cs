@@ -118,6 +118,11 @@ public class CoversheetTests
 
         var sb = new StringBuilder();
         using (var writer = XmlWriter.Create(sb, new XmlWriterSettings { ConformanceLevel = ConformanceLevel.Fragment }))
+            source.WriteXml(writer);
+        Assert.Contains("<ConnectionName>Connection1</ConnectionName><DatabaseType>MySQL</DatabaseType>", sb.ToString());
+
+        sb.Clear();
+        using (var writer = XmlWriter.Create(sb, new XmlWriterSettings { ConformanceLevel = ConformanceLevel.Fragment }))
             SerializeHelper.SerializeStringArray(writer, new string[0], "DataSourceColumns");
         var reader = XmlReader.Create(new StringReader(sb + "<Next />"), new XmlReaderSettings { ConformanceLevel = ConformanceLevel.Fragment });
         Assert.Empty(SerializeHelper.DeserializeStringArray(reader));

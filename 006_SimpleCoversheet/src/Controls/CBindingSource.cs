@@ -818,7 +818,7 @@ namespace SimpleCoversheet.Controls
             writer.WriteElementString("TableName", m_sTableName);
             SerializeHelper.SerializeStringArray(writer, m_saTableColumns, "DataSourceColumns");
             writer.WriteElementString("ConnectionName", ConnectionName);
-            writer.WriteElementString("DatabaseType", Connection.DatabaseType);
+            writer.WriteElementString("DatabaseType", Connection != null ? Connection.DatabaseType : m_DatabaseType);
             //----------------------------
         }
         #endregion
