@@ -173,5 +173,9 @@ public class CoversheetTests
         var other = new ListControl { DataSource = names };
         names.Add("Ann");
         Assert.Equal(2, other.Items.Count);
+        other.DataSource = null;
+        other.Items = null;
+        names.Add("Cy");
+        Assert.Null(other.Items);
     }
 }

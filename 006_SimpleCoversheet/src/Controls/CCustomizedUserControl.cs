@@ -765,8 +765,12 @@ namespace SimpleCoversheet.Controls
                     {
                         m_bDataSourceChanging = false;
                     }
-                    // For a list source, SetDataConnection has normally stored the value and
-                    // raised DataSourceChanged already, so listeners can receive that event twice.
+                    // A value that is no list is stored without a connection, so the old source
+                    // and its binding manager are let go first. SetDataConnection has then, as for
+                    // a list source, normally raised DataSourceChanged already, so listeners can
+                    // receive that event twice.
+                    if (!(value is IList || value is IListSource))
+                        SetDataConnection(null, m_bmiDisplayMember, false);
                     m_oDataSource = value;
                     OnDataSourceChanged(EventArgs.Empty);
                 }
