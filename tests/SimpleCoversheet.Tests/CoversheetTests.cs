@@ -178,4 +178,20 @@ public class CoversheetTests
         names.Add("Cy");
         Assert.Null(other.Items);
     }
+
+    [Fact]
+    public void ControlTellsItsParentChangeAndItsDesignerOfSizeLimits()
+    {
+        var surface = new System.ComponentModel.Design.DesignSurface();
+        surface.BeginLoad(typeof(System.Windows.Forms.UserControl));
+        var host = (System.ComponentModel.Design.IDesignerHost)surface.GetService(typeof(System.ComponentModel.Design.IDesignerHost));
+        var label = (CTextLabel)host.CreateComponent(typeof(CTextLabel));
+        var changes = new List<string>();
+        label.ParentChanged += (s, e) => changes.Add("Parent");
+        ((System.ComponentModel.Design.IComponentChangeService)surface.GetService(typeof(System.ComponentModel.Design.IComponentChangeService)))
+            .ComponentChanged += (s, e) => changes.Add(e.Member.Name);
+        new System.Windows.Forms.Panel().Controls.Add(label);
+        label.MaximumSizeF = new SizeF(5, 5);
+        Assert.Equal(new[] { "Parent", "MaximumSize" }, changes);
+    }
 }

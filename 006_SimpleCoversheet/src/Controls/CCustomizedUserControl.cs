@@ -1544,13 +1544,13 @@ namespace SimpleCoversheet.Controls
 		protected override void OnParentChanged(EventArgs e)
 		{
 			// The parent's units are taken whenever the new parent implements
-			// IMeasureUnitsDependant; otherwise the current units stay. base.OnParentChanged is
-			// not called, so ParentChanged is not raised from here.
+			// IMeasureUnitsDependant; otherwise the current units stay.
 			IMeasureUnitsDependant p = this.Parent as IMeasureUnitsDependant;
 			if (p != null)
 			{
 				MeasureUnits = p.MeasureUnits;
 			}
+			base.OnParentChanged(e);
 		}
 
 		protected override void ScaleControl(System.Drawing.SizeF factor, BoundsSpecified specified)
@@ -1666,14 +1666,11 @@ namespace SimpleCoversheet.Controls
 			// "MinimumSize" for a MinimumSizeF change.
 			OnPropertyChanged(new PropertyChangedEventArgs(e.Member.Name));
 
-			// The change service and the ComponentChanged event are reached only when both a
-			// ComponentChanged handler and a change service exist. If either is missing, neither
-			// one is notified.
-			if (handler != null && svcComponentChange != null)
-			{
+			// The change service and the ComponentChanged event are each notified when present.
+			if (svcComponentChange != null)
 				svcComponentChange.OnComponentChanged(e.Component, e.Member, e.OldValue, e.NewValue);
+			if (handler != null)
 				handler(this, e);
-			}
 		}
 
         /// <summary>
