@@ -950,7 +950,7 @@ namespace Simple.ImageEdit
                 }
                 else
                 {
-                    GetPDFTextDoc(SourceFile, afs);
+                    _lastPDFFile = SourceFile;
                     OpenPdfTextPage(frame, afs);
                 }
             }
